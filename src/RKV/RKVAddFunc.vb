@@ -91,7 +91,7 @@ Public Class RKVAddFunc
                 If ExecResult Then
                     ' Preparation runs in this order on the model layout before any object is
                     ' collected. The first False skips the rest, and the function itself.
-                    ExecResult = RKVGeomLib.prepareDwgForHandling(AcadDoc:=AcadDoc, docLayoutName:="Model")
+                    ExecResult = RKVGeomLib.prepareDwgForHandling(AcadDoc:=AcadDoc, LayoutName:="Model")
                 End If
                 If ExecResult Then
                     ExecResult = RKVGeomLib.registerEedAppNames(AcadDoc:=AcadDoc)
@@ -116,7 +116,7 @@ Public Class RKVAddFunc
                             GewerkItems.Add(GewerkItemBase)
                             RKVGeomLib.deletePreviousResultObjects(AcadDoc:=AcadDoc, GewerkItems:=GewerkItems)
 
-                            ExecResult = RKVGeomLib.getResultGeomObjects(AcadDoc:=AcadDoc, GewerkItem:=GewerkItemBase, ConfigID:=AddFuncItem.ConfigID, onlyBaselineLabels:=False, AttDic:=Nothing, AttTransColl:=AttTransColl, ResultObjects:=ObjectsBase, RKVSettings:=RKVSettings)
+                            ExecResult = RKVGeomLib.getResultGeomObjects(AcadDoc:=AcadDoc, GewerkItem:=GewerkItemBase, ConfigID:=AddFuncItem.ConfigID, DrawIdErrors:=False, CheckAttValueItems:=Nothing, AttTransColl:=AttTransColl, ReturnResultObjects:=ObjectsBase, RKVSettings:=RKVSettings)
                         Else
                             ExecResult = False
                         End If
@@ -135,7 +135,7 @@ Public Class RKVAddFunc
                             GewerkItems.Add(GewerkItemDest)
                             RKVGeomLib.deletePreviousResultObjects(AcadDoc:=AcadDoc, GewerkItems:=GewerkItems)
 
-                            ExecResult = RKVGeomLib.getResultGeomObjects(AcadDoc:=AcadDoc, GewerkItem:=GewerkItemDest, ConfigID:=AddFuncItem.ConfigID, onlyBaselineLabels:=False, AttDic:=Nothing, AttTransColl:=AttTransColl, ResultObjects:=ObjectsDest, RKVSettings:=RKVSettings)
+                            ExecResult = RKVGeomLib.getResultGeomObjects(AcadDoc:=AcadDoc, GewerkItem:=GewerkItemDest, ConfigID:=AddFuncItem.ConfigID, DrawIdErrors:=False, CheckAttValueItems:=Nothing, AttTransColl:=AttTransColl, ReturnResultObjects:=ObjectsDest, RKVSettings:=RKVSettings)
                         Else
                             ExecResult = False
                         End If
@@ -2436,12 +2436,12 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                         ' xrefs get no mark.
                                         Call RKVGeomLib.createErrorGeometry(AcadDoc:=AcadDoc,
                                                                                TrAct:=trAct,
-                                                                               errval:=eFehlermeldung.WarnBaugrNachbarwerte,
-                                                                               RKVObjEntID:=LabelLine.pOrigEntID,
-                                                                               ModelSpaceBlkTblRcrd:=modelSpace,
-                                                                               layerId:=ErrorLayerId,
-                                                                               partnerEntID:="",
-                                                                               XRef:=Nothing)
+                                                                               GeomType:=9,
+                                                                               ObjID:=LabelLine.pOrigEntID,
+                                                                               ModSp:=modelSpace,
+                                                                               ErrLayerID:=ErrorLayerId,
+                                                                               HyperLinkStr:="",
+                                                                               xrefConn:=Nothing)
                                     End If
 
                                 End If

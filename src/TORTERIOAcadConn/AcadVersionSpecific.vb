@@ -1,0 +1,40 @@
+Imports Bricscad.ApplicationServices
+Imports BricscadApp
+
+Namespace TORTERIOAcadConn
+
+    ''' <summary>
+    ''' Host calls whose form depends on the host version: the COM document and closing a drawing.
+    ''' </summary>
+    Public Class AcadVersionSpecific
+
+        ''' <summary>
+        ''' The COM document (IAcadDocument) of doc. arg2 is accepted for the callers' parameter
+        ''' form; its meaning is not derivable from the calls, and it is not used.
+        ''' </summary>
+        Public Shared Function getAcadDocCOM(ByVal doc As Document, Optional ByVal arg2 As Boolean = True) As IAcadDocument
+            Return CType(doc.GetAcadDocument(), IAcadDocument)
+        End Function
+
+        ''' <summary>
+        ''' Closes doc if it is open in docs: with save it is saved under its own name first,
+        ''' otherwise its changes are discarded. discard is accepted for the callers' parameter form
+        ''' (a drawing closed without save is always discarded).
+        ''' </summary>
+        Public Shared Sub closeAcadDocument(ByVal docs As DocumentCollection, ByVal doc As Document, ByVal save As Boolean, ByVal discard As Boolean)
+            Dim isOpen As Boolean = False
+            For Each d As Document In docs
+                If d Is doc Then isOpen = True : Exit For
+            Next
+            If Not isOpen Then Return
+
+            If save Then
+                doc.CloseAndSave(doc.Name)
+            Else
+                doc.CloseAndDiscard()
+            End If
+        End Sub
+
+    End Class
+
+End Namespace
