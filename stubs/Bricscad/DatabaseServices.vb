@@ -332,6 +332,7 @@ Namespace Teigha.DatabaseServices
         Private ReadOnly _snapshots As New Dictionary(Of DBObject, DBObject)(ReferenceComparer.Instance)
         Private ReadOnly _order As New List(Of DBObject)
         Private ReadOnly _new As New List(Of DBObject)
+        Private ReadOnly _newSet As New HashSet(Of DBObject)(ReferenceComparer.Instance)
         Private _ended As Boolean
 
         Friend Sub New(tm As TransactionManager)
@@ -357,13 +358,13 @@ Namespace Teigha.DatabaseServices
         End Sub
 
         Friend Sub Touch(obj As DBObject)
-            If _ended OrElse _snapshots.ContainsKey(obj) OrElse _new.Contains(obj) Then Return
+            If _ended OrElse _snapshots.ContainsKey(obj) OrElse _newSet.Contains(obj) Then Return
             _snapshots.Add(obj, obj.TakeSnapshot())
             _order.Add(obj)
         End Sub
 
         Friend Sub MarkNew(obj As DBObject)
-            If _ended OrElse _new.Contains(obj) Then Return
+            If _ended OrElse Not _newSet.Add(obj) Then Return
             _new.Add(obj)
         End Sub
 
@@ -376,13 +377,13 @@ Namespace Teigha.DatabaseServices
             If idx > 0 Then
                 Dim parent = _tm.Stack(idx - 1)
                 For Each o In _order
-                    If Not parent._snapshots.ContainsKey(o) AndAlso Not parent._new.Contains(o) Then
+                    If Not parent._snapshots.ContainsKey(o) AndAlso Not parent._newSet.Contains(o) Then
                         parent._snapshots.Add(o, _snapshots(o))
                         parent._order.Add(o)
                     End If
                 Next
                 For Each o In _new
-                    If Not parent._new.Contains(o) Then parent._new.Add(o)
+                    If parent._newSet.Add(o) Then parent._new.Add(o)
                 Next
             End If
             _tm.Stack.Remove(Me)

@@ -289,6 +289,12 @@ Namespace Teigha.DatabaseServices
                 If layerTbl.Find(l.Name) Is Nothing Then layerTbl.AddRecord(l)
             Next
             If layerTbl.Find("0") Is Nothing Then layerTbl.AddRecord(New LayerTableRecord With {.Name = "0"})
+            ' Layers the entities name but the file does not list are added.
+            For Each b In btrs
+                For Each e In b.Entities.Concat(b.Entities.OfType(Of BlockReference).SelectMany(Function(x) x.Attribs))
+                    If layerTbl.Find(e.Layer) Is Nothing Then layerTbl.AddRecord(New LayerTableRecord With {.Name = e.Layer})
+                Next
+            Next
             _db.ClayerRec = layerTbl.Find("0")
             For Each a In apps
                 If regAppTbl.Find(a.Name) Is Nothing Then regAppTbl.AddRecord(a)
