@@ -29,20 +29,16 @@ Public Module IslandGen
                     Dim outerPoly As Polyline = outer.getRkvPoly(trAct:=trAct, openMode:=OpenMode.ForRead)
                     If outerPoly Is Nothing Then Continue For
 
-                    Dim islandIds As New ObjectIdCollection
+                    Dim islands As New List(Of Polyline)
                     For Each inner As RKVResultArea In areas
                         If inner Is outer Then Continue For
                         Dim innerPoly As Polyline = inner.getRkvPoly(trAct:=trAct, openMode:=OpenMode.ForRead)
-                        If innerPoly Is Nothing Then Continue For
-                        ' An island has every vertex inside the outer area, within the tolerance.
-                        Dim inside As Boolean = True
-                        For i As Integer = 0 To innerPoly.NumberOfVertices - 1
-                            If Not RKVResultObj.isInsidePolygon(outerPoly, innerPoly.GetPoint3dAt(i), tol, tol, 5, 5) Then
-                                inside = False
-                                Exit For
-                            End If
-                        Next
-                        If inside Then islandIds.Add(innerPoly.ObjectId)
+                        If innerPoly IsNot Nothing AndAlso liesInside(innerPoly, outerPoly, tol) Then islands.Add(innerPoly)
+                    Next
+                    ' An island inside a larger island lies in that island's hole: it is no loop here.
+                    Dim islandIds As New ObjectIdCollection
+                    For Each isl As Polyline In islands
+                        If Not islands.Exists(Function(o) o.Area > isl.Area AndAlso liesInside(isl, o, tol)) Then islandIds.Add(isl.ObjectId)
                     Next
 
                     If islandIds.Count > 0 Then
@@ -71,5 +67,13 @@ Public Module IslandGen
             End Try
         End Using
         Return result
+    End Function
+
+    ''' <summary>True when every vertex of inner lies inside outer, within the tolerance.</summary>
+    Private Function liesInside(ByVal inner As Polyline, ByVal outer As Polyline, ByVal tol As Double) As Boolean
+        For i As Integer = 0 To inner.NumberOfVertices - 1
+            If Not RKVResultObj.isInsidePolygon(outer, inner.GetPoint3dAt(i), tol, tol, 5, 5) Then Return False
+        Next
+        Return True
     End Function
 End Module

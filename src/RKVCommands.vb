@@ -8,7 +8,7 @@ Imports Bricscad.EditorInput
 Public Class RKVCommands
     ''' <summary>
     ''' Asks for the add-on function ID on the command line and runs it with the plug-in's
-    ''' settings.
+    ''' settings; whether xref drawings are written is the user setting RKVImport_SaveXrefs.
     ''' </summary>
     <CommandMethod("RKVADDFUNC")>
     Public Sub RKVAddFunc()
@@ -16,7 +16,7 @@ Public Class RKVCommands
         If doc Is Nothing Then Return
         Dim res As PromptIntegerResult = doc.Editor.GetInteger(vbLf & "ID der Zusatzfunktion: ")
         If res.Status = PromptStatus.OK Then
-            RKV.RKVAddFunc.StartAddFunc(res.Value, New RKV.RKVBase.RKVSettings)
+            RKV.RKVAddFunc.StartAddFunc(res.Value, New RKV.RKVBase.RKVSettings With {.RKVImport_SaveXrefs = My.Settings.RKVImport_SaveXrefs})
         End If
     End Sub
 End Class

@@ -51,12 +51,14 @@ CREATE TABLE T_RKV_ATT_TRANSLATE (
 );
 
 -- Result items (RKVDataTableNames 0, 1, 2). A new row is an open row: END_DATE '30001231'.
+-- DWG_NAME compares without case, as in Access: rows are written with the file name as it is
+-- and looked up with it in upper case.
 CREATE TABLE T_ITEMS_POINT (
     ID          INTEGER PRIMARY KEY AUTOINCREMENT,
     GEWERK_ID   INTEGER,
     CONFIG_ID   INTEGER,
     RKV_ID      TEXT,
-    DWG_NAME    TEXT,
+    DWG_NAME    TEXT COLLATE NOCASE,
     HANDLE      TEXT,
     LAYERNAME   TEXT,
     UPDATE_DATE TEXT,
@@ -87,7 +89,7 @@ CREATE TABLE T_ITEMS_LINE (
     GEWERK_ID    INTEGER,
     CONFIG_ID    INTEGER,
     RKV_ID       TEXT,
-    DWG_NAME     TEXT,
+    DWG_NAME     TEXT COLLATE NOCASE,
     HANDLE       TEXT,
     LAYERNAME    TEXT,
     UPDATE_DATE  TEXT,
@@ -117,7 +119,7 @@ CREATE TABLE T_ITEMS_AREA (
     GEWERK_ID   INTEGER,
     CONFIG_ID   INTEGER,
     RKV_ID      TEXT,
-    DWG_NAME    TEXT,
+    DWG_NAME    TEXT COLLATE NOCASE,
     HANDLE      TEXT,
     LAYERNAME   TEXT,
     UPDATE_DATE TEXT,
@@ -143,7 +145,7 @@ CREATE TABLE T_ITEMS_DRAWING_REF (
     GEWERK_ID   INTEGER NOT NULL,
     CONFIG_ID   INTEGER NOT NULL,
     RKV_ID      TEXT,
-    DWG_NAME    TEXT NOT NULL,
+    DWG_NAME    TEXT NOT NULL COLLATE NOCASE,
     DWF_NAME    TEXT NOT NULL,
     HANDLE      TEXT,
     END_DATE    TEXT DEFAULT '30001231',

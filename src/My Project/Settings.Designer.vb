@@ -85,6 +85,18 @@ Namespace My
                 Me("RKVConfig_MdbFullFileName") = value
             End Set
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property RKVImport_SaveXrefs() As Boolean
+            Get
+                Return CType(Me("RKVImport_SaveXrefs"),Boolean)
+            End Get
+            Set
+                Me("RKVImport_SaveXrefs") = value
+            End Set
+        End Property
     End Class
 End Namespace
 

@@ -337,7 +337,7 @@ Public Class RKVAddFunc
                             ' Polylines with nothing to drop are not touched, not even set to
                             ' closed.
                             If poly.Count <> polyl.NumberOfVertices Then
-                                For i As Integer = 0 To polyl.NumberOfVertices - 2
+                                For i As Integer = 0 To polyl.NumberOfVertices - 1
                                     polyl.RemoveVertexAt(polyl.NumberOfVertices - 1)
                                 Next
                                 For i As Integer = 0 To poly.Count - 1
@@ -1494,7 +1494,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                         blockZURAUMID = blockZURAUMID & "-AP" & numid
 
                         TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(trAct, blk.AttributeCollection, APIDAtr, blockZURAUMID)
-
+                        count = count + 1
                     End If
 
 

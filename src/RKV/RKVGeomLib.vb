@@ -2391,7 +2391,7 @@ Public Class RKVGeomLib
                                                     RKVConfigDb.GetNewParameter("GEWERK_ID", resObj.GewerkID),
                                                     RKVConfigDb.GetNewParameter("CONFIG_ID", resObj.ConfigID),
                                                     RKVConfigDb.GetNewParameter("RKV_ID", DbText(resObj.IDValue)),
-                                                    RKVConfigDb.GetNewParameter("DWG_NAME", DbText(resObj.pAcadDocName)),
+                                                    RKVConfigDb.GetNewParameter("DWG_NAME", DbText(getAcadDocFileName(AcadDoc))),
                                                     RKVConfigDb.GetNewParameter("DWF_NAME", DbText(tLayout.dwfName)),
                                                     RKVConfigDb.GetNewParameter("HANDLE", Hex(resObj.pOrigEntID.Handle.Value)),
                                                     RKVConfigDb.GetNewParameter("UPDATE_DATE", CDateStr),
@@ -2751,6 +2751,7 @@ Public Class RKVGeomLib
                     If RKVSettings.RKVConfig_AutoRegen Then AcadVersionSpecific.getAcadDocCOM(AcadDoc, True).Regen(BricscadDb.AcRegenType.acActiveViewport)
                     If RKVSettings.RKVConfig_AutoSave Then AcadDoc.Database.Save()
                 End If
+                RetVal = True
             End If
         Catch ex As System.Exception
             MessageAdd("Unbekannter Fehler beim Beenden des Import/Export-Vorgangs (Zeichnung: '" &

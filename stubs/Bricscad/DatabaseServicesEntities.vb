@@ -119,15 +119,11 @@ Namespace Teigha.DatabaseServices
 
         ''' <summary>A matrix from 16 values, row-major.</summary>
         Friend Function MatrixFrom(a As Double()) As Matrix3d
-            ' Teigha.Geometry has no public element constructor yet (requested: New Matrix3d(data As Double()));
-            ' until then the structure's own constructor from a 4x4 array is used.
-            Dim pub = GetType(Matrix3d).GetConstructor({GetType(Double())})
-            If pub IsNot Nothing Then Return CType(pub.Invoke({a}), Matrix3d)
             Dim m(3, 3) As Double
             For k = 0 To 15
                 m(k \ 4, k Mod 4) = a(k)
             Next
-            Return CType(GetType(Matrix3d).GetConstructor(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {GetType(Double(,))}, Nothing).Invoke({m}), Matrix3d)
+            Return New Matrix3d(m)
         End Function
 
         Friend Function NoGeometry() As System.Exception

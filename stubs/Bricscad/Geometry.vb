@@ -193,7 +193,7 @@ Namespace Teigha.Geometry
     Public Structure Matrix3d
         Private _m As Double(,)
 
-        Private Sub New(m As Double(,))
+        Friend Sub New(m As Double(,))
             _m = m
         End Sub
 
