@@ -1,22 +1,34 @@
-''' <summary>Job 25: StartAddFunc itself.</summary>
+''' <summary>Job 25 through the start command: StartAddFunc with the plug-in's settings.</summary>
 Public Class StartTests
+    Private Shared Function RunCommand(answer As String) As String
+        Dim out As New StringWriter
+        Dim oldOut = Console.Out, oldIn = Console.In
+        Console.SetOut(out)
+        Console.SetIn(New StringReader(answer))
+        Try
+            Call New TORTERIO.RKVCommands().RKVAddFunc()
+        Finally
+            Console.SetOut(oldOut)
+            Console.SetIn(oldIn)
+        End Try
+        Return out.ToString
+    End Function
+
     <Fact>
     Public Sub UnknownIdDoesNothing()
         Using b As New Bench
-            b.AddFunc("BRABELIX_SUB_CALCCELLID")
-            Dim out As New StringWriter
-            Console.SetOut(out)
-            RKVAddFunc.StartAddFunc(99, b.Settings)
-            Console.SetOut(New StreamWriter(Console.OpenStandardOutput()) With {.AutoFlush = True})
-            Assert.Equal("", out.ToString)
+            b.AddFunc("BRABELIX_SUB_GROUPCELLS")
+            Assert.Equal(vbLf & "ID der Zusatzfunktion: " & vbLf, RunCommand("99" & vbLf))
         End Using
     End Sub
 
     <Fact>
-    Public Sub NotImplementedFunctionShowsItsMessage()
+    Public Sub FailingFunctionShowsItsMessages()
         Using b As New Bench
-            b.AddFunc("BRABELIX_SUB_GROUPCELLS")
-            Assert.Contains("noch nicht implementiert", b.Run())
+            b.AddFunc("BRABELIX_SUB_SET_UMFANG", baseId:=7)
+            Dim out = RunCommand("1" & vbLf)
+            Assert.Contains("Keine Elemente für Basisgewerk abrufbar (GewerkID = 7)", out)
+            Assert.Contains("konnte nicht fehlerfrei durchgeführt werden", out)
         End Using
     End Sub
 End Class

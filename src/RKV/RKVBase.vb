@@ -335,7 +335,6 @@ Public Module RKVBase
         Private ReadOnly _configID As Integer
         Private ReadOnly _docName As String
         Private ReadOnly _inModelSpace As Boolean
-        Private ReadOnly _xrefMatrix As Matrix3d
         Private _idValue As String = ""
         Private _idValueHID As String = ""
         Private _errString As String = ""
@@ -359,7 +358,6 @@ Public Module RKVBase
             _configID = ConfigID
             _docName = If(docName, "")
             _inModelSpace = inModelSpace
-            _xrefMatrix = XRefMatrix
         End Sub
 
         '------------------------------------------------------------------------------------------
@@ -381,12 +379,6 @@ Public Module RKVBase
         Public ReadOnly Property pOrigEntInModelSpace As Boolean
             Get
                 Return _inModelSpace
-            End Get
-        End Property
-        ''' <summary>The xref block transform (all-zero default for host objects).</summary>
-        Public ReadOnly Property pXRefMatrix As Matrix3d
-            Get
-                Return _xrefMatrix
             End Get
         End Property
         Public ReadOnly Property pIsFromXRef As Boolean

@@ -55,12 +55,6 @@ Namespace Bricscad.ApplicationServices
             Return doc
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _docs.Count
-            End Get
-        End Property
-
         ''' <summary>Takes a closed document out; another open document (or Nothing) becomes active.</summary>
         Friend Sub Remove(doc As Document)
             _docs.Remove(doc)
@@ -153,10 +147,6 @@ Namespace Bricscad.ApplicationServices
             _manager.Remove(Me)
             _database.Dispose()
         End Sub
-
-        Public Overrides Function ToString() As String
-            Return _name
-        End Function
     End Class
 
     ''' <summary>A lock on a document, released by Dispose.</summary>

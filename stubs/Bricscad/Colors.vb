@@ -35,21 +35,10 @@ Namespace Teigha.Colors
 
         ''' <summary>A true colour.</summary>
         Public Shared Function FromColor(c As System.Drawing.Color) As Color
-            Return FromRgb(c.R, c.G, c.B)
+            Dim res As New Color With {._method = ColorMethod.ByColor, ._rgb = System.Drawing.Color.FromArgb(c.R, c.G, c.B)}
+            res._index = NearestAci(c.R, c.G, c.B)
+            Return res
         End Function
-
-        ''' <summary>A true colour; ColorIndex is the nearest ACI colour.</summary>
-        Public Shared Function FromRgb(r As Byte, g As Byte, b As Byte) As Color
-            Dim c As New Color With {._method = ColorMethod.ByColor, ._rgb = System.Drawing.Color.FromArgb(r, g, b)}
-            c._index = NearestAci(r, g, b)
-            Return c
-        End Function
-
-        Public ReadOnly Property ColorMethod As ColorMethod
-            Get
-                Return _method
-            End Get
-        End Property
 
         ''' <summary>256 = ByLayer, 0 = ByBlock, 1..255 ACI (nearest ACI for a true colour).</summary>
         Public ReadOnly Property ColorIndex As Short
@@ -64,15 +53,6 @@ Namespace Teigha.Colors
                 Return _rgb
             End Get
         End Property
-
-        Public Overrides Function ToString() As String
-            Select Case _method
-                Case ColorMethod.ByLayer : Return "BYLAYER"
-                Case ColorMethod.ByBlock : Return "BYBLOCK"
-                Case ColorMethod.ByColor : Return _rgb.R & "," & _rgb.G & "," & _rgb.B
-                Case Else : Return _index.ToString()
-            End Select
-        End Function
 
         ''' <summary>ACI 1..9 standard; 10..249 a fixed hue/shade table; 250..255 greys.</summary>
         Private Shared Function AciToRgb(index As Integer) As System.Drawing.Color
@@ -136,7 +116,7 @@ Namespace Teigha.Colors
             _alpha = alpha
         End Sub
 
-        Public ReadOnly Property Alpha As Byte
+        Friend ReadOnly Property Alpha As Byte
             Get
                 Return _alpha
             End Get

@@ -79,7 +79,6 @@ Namespace BricscadDb
     ''' <summary>Which viewports Regen regenerates.</summary>
     Public Enum AcRegenType
         acActiveViewport = 0
-        acAllViewports = 1
     End Enum
 
     ''' <summary>A layout of a document ("Model" or a paper-space layout).</summary>
@@ -90,7 +89,6 @@ Namespace BricscadDb
     ''' <summary>The layouts of a document.</summary>
     Public Interface IAcadLayouts
         Function Item(name As String) As IAcadLayout
-        ReadOnly Property Count As Integer
     End Interface
 
     ''' <summary>A named user coordinate system.</summary>
@@ -148,12 +146,6 @@ Namespace BricscadDb
             Next
             Throw New ArgumentException("No layout named '" & name & "'.")
         End Function
-
-        Public ReadOnly Property Count As Integer Implements IAcadLayouts.Count
-            Get
-                Return _names.Count
-            End Get
-        End Property
     End Class
 
     ''' <summary>A named user coordinate system: origin and the X and Y axis points.</summary>

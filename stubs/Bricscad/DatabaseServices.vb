@@ -10,20 +10,15 @@ Namespace Teigha.DatabaseServices
     Public Enum OpenMode
         ForRead = 0
         ForWrite = 1
-        ForNotify = 2
     End Enum
 
     Public Enum DxfCode
         Start = 0
-        Text = 1
         BlockName = 2
         LayerName = 8
         ExtendedDataAsciiString = 1000
         ExtendedDataRegAppName = 1001
         ExtendedDataHandle = 1005
-        ExtendedDataReal = 1040
-        ExtendedDataInteger16 = 1070
-        ExtendedDataInteger32 = 1071
     End Enum
 
     ''' <summary>Drawing format versions; a read file keeps the $ACADVER it had.</summary>
@@ -56,15 +51,10 @@ Namespace Teigha.DatabaseServices
                 Return _value
             End Get
         End Property
-
-        Public Overrides Function ToString() As String
-            Return "(" & _code & "," & Convert.ToString(_value, Globalization.CultureInfo.InvariantCulture) & ")"
-        End Function
     End Structure
 
     ''' <summary>A list of typed values (extended data, selection filters).</summary>
     Public Class ResultBuffer
-        Implements IDisposable, IEnumerable(Of TypedValue)
 
         Private ReadOnly _items As New List(Of TypedValue)
 
@@ -78,17 +68,6 @@ Namespace Teigha.DatabaseServices
 
         Public Function AsArray() As TypedValue()
             Return _items.ToArray()
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
-
-        Public Function GetEnumerator() As IEnumerator(Of TypedValue) Implements IEnumerable(Of TypedValue).GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
         End Function
     End Class
 
@@ -151,13 +130,6 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property Database As Database
-            Get
-                If Obj Is Nothing Then Return Nothing
-                Return Obj.m_db
-            End Get
-        End Property
-
         Public ReadOnly Property ObjectClass As Teigha.Runtime.RXClass
             Get
                 If Obj Is Nothing Then Return Nothing
@@ -205,10 +177,6 @@ Namespace Teigha.DatabaseServices
         Public Sub New()
         End Sub
 
-        Public Sub New(ids As ObjectId())
-            _ids.AddRange(ids)
-        End Sub
-
         Public Function Add(id As ObjectId) As Integer
             _ids.Add(id)
             Return _ids.Count - 1
@@ -218,15 +186,6 @@ Namespace Teigha.DatabaseServices
             Get
                 Return _ids.Count
             End Get
-        End Property
-
-        Default Public Property Item(index As Integer) As ObjectId
-            Get
-                Return _ids(index)
-            End Get
-            Set(value As ObjectId)
-                _ids(index) = value
-            End Set
         End Property
 
         Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
@@ -240,7 +199,7 @@ Namespace Teigha.DatabaseServices
 
     ''' <summary>A list of (live) objects.</summary>
     Public Class DBObjectCollection
-        Implements IEnumerable, IDisposable
+        Implements IEnumerable
 
         Private ReadOnly _items As New List(Of DBObject)
 
@@ -278,9 +237,6 @@ Namespace Teigha.DatabaseServices
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _items.GetEnumerator()
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
     End Class
 
     ''' <summary>The transactions of one database (a stack; the last started is the top one).</summary>
@@ -323,7 +279,7 @@ Namespace Teigha.DatabaseServices
         End Sub
     End Class
 
-    ''' <summary>Commit keeps the changes; Dispose without Commit (or Abort) restores every object
+    ''' <summary>Commit keeps the changes; Dispose without Commit restores every object
     ''' opened through it to its state at first open and removes the objects added meanwhile.</summary>
     Public Class Transaction
         Implements IDisposable
@@ -390,7 +346,7 @@ Namespace Teigha.DatabaseServices
         End Sub
 
         ''' <summary>Undoes every change made through this transaction.</summary>
-        Public Sub Abort()
+        Private Sub Abort()
             If _ended Then Return
             _ended = True
             For i = _order.Count - 1 To 0 Step -1
@@ -501,23 +457,6 @@ Namespace Teigha.DatabaseServices
             Get
                 Return LayoutDict.ObjectId
             End Get
-        End Property
-
-        Public ReadOnly Property NamedObjectsDictionaryId As ObjectId
-            Get
-                Return NamedDict.ObjectId
-            End Get
-        End Property
-
-        ''' <summary>The current layer (layer "0" by default).</summary>
-        Public Property Clayer As ObjectId
-            Get
-                If ClayerRec Is Nothing Then Return ObjectId.Null
-                Return ClayerRec.ObjectId
-            End Get
-            Set(value As ObjectId)
-                ClayerRec = CType(value.Obj, LayerTableRecord)
-            End Set
         End Property
 
         ''' <summary>The file the drawing was read from or last saved as.</summary>

@@ -188,15 +188,6 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
-        ''' <summary>The name of the block that owns the entity.</summary>
-        Public ReadOnly Property BlockName As String
-            Get
-                Dim b = TryCast(m_owner, BlockTableRecord)
-                If b Is Nothing Then Return ""
-                Return b.Name
-            End Get
-        End Property
-
         ''' <summary>The axis-aligned box around the entity; throws when it has no geometry.</summary>
         Public Overridable ReadOnly Property GeometricExtents As Extents3d
             Get
@@ -208,7 +199,7 @@ Namespace Teigha.DatabaseServices
         Public MustOverride Sub TransformBy(transform As Matrix3d)
     End Class
 
-    ''' <summary>A curve: start and end point, area, length.</summary>
+    ''' <summary>A curve: start and end point.</summary>
     Public MustInherit Class Curve
         Inherits Entity
 
@@ -226,27 +217,6 @@ Namespace Teigha.DatabaseServices
             End Get
             Set(value As Point3d)
             End Set
-        End Property
-
-        ''' <summary>Closed curve; setting it only matters for a polyline.</summary>
-        Public Overridable Property Closed As Boolean
-            Get
-                Return False
-            End Get
-            Set(value As Boolean)
-            End Set
-        End Property
-
-        Public Overridable ReadOnly Property Area As Double
-            Get
-                Return 0
-            End Get
-        End Property
-
-        Public Overridable ReadOnly Property Length As Double
-            Get
-                Return 0
-            End Get
         End Property
     End Class
 
@@ -279,19 +249,6 @@ Namespace Teigha.DatabaseServices
             Set(value As Point3d)
                 _end = value
             End Set
-        End Property
-
-        Public Overrides ReadOnly Property Length As Double
-            Get
-                Return _start.DistanceTo(_end)
-            End Get
-        End Property
-
-        ''' <summary>Angle of the line in the XY plane (0..2π).</summary>
-        Public ReadOnly Property Angle As Double
-            Get
-                Return NormAngle(Math.Atan2(_end.Y - _start.Y, _end.X - _start.X))
-            End Get
         End Property
 
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
@@ -366,7 +323,7 @@ Namespace Teigha.DatabaseServices
         End Property
 
         ''' <summary>The swept angle (0..2π].</summary>
-        Public ReadOnly Property TotalAngle As Double
+        Private ReadOnly Property TotalAngle As Double
             Get
                 Dim t = NormAngle(_endAngle - _startAngle)
                 If t = 0 Then t = TwoPi
@@ -388,20 +345,6 @@ Namespace Teigha.DatabaseServices
             End Get
             Set(value As Point3d)
             End Set
-        End Property
-
-        Public Overrides ReadOnly Property Length As Double
-            Get
-                Return _radius * TotalAngle
-            End Get
-        End Property
-
-        ''' <summary>Area between the arc and its chord.</summary>
-        Public Overrides ReadOnly Property Area As Double
-            Get
-                Dim t = TotalAngle
-                Return _radius * _radius / 2 * (t - Math.Sin(t))
-            End Get
         End Property
 
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
@@ -466,20 +409,12 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
-        Public Property Normal As Vector3d
+        Friend Property Normal As Vector3d
             Get
                 Return _normal
             End Get
             Set(value As Vector3d)
                 _normal = value
-            End Set
-        End Property
-
-        Public Overrides Property Closed As Boolean
-            Get
-                Return True
-            End Get
-            Set(value As Boolean)
             End Set
         End Property
 
@@ -497,24 +432,6 @@ Namespace Teigha.DatabaseServices
             End Get
             Set(value As Point3d)
             End Set
-        End Property
-
-        Public Overrides ReadOnly Property Area As Double
-            Get
-                Return Math.PI * _radius * _radius
-            End Get
-        End Property
-
-        Public ReadOnly Property Circumference As Double
-            Get
-                Return TwoPi * _radius
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property Length As Double
-            Get
-                Return Circumference
-            End Get
         End Property
 
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
@@ -549,12 +466,8 @@ Namespace Teigha.DatabaseServices
         Friend Verts As New List(Of PlVertex)
         Private _closed As Boolean
         Private _elevation As Double
-        Private _normal As Vector3d = Vector3d.ZAxis
 
         Public Sub New()
-        End Sub
-
-        Public Sub New(vertices As Integer)
         End Sub
 
         ''' <summary>Inserts a vertex before the one at index (index = count appends).</summary>
@@ -575,12 +488,6 @@ Namespace Teigha.DatabaseServices
             Return New Point3d(p.X, p.Y, _elevation)
         End Function
 
-        Public Sub SetPointAt(index As Integer, pt As Point2d)
-            Dim v = Verts(index)
-            v.Pt = pt
-            Verts(index) = v
-        End Sub
-
         Public Function GetBulgeAt(index As Integer) As Double
             Return Verts(index).Bulge
         End Function
@@ -597,7 +504,7 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
-        Public Overrides Property Closed As Boolean
+        Public Property Closed As Boolean
             Get
                 Return _closed
             End Get
@@ -615,21 +522,11 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
-        Public Property Normal As Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Vector3d)
-                _normal = value
-            End Set
-        End Property
-
         Public Overrides Property StartPoint As Point3d
             Get
                 Return GetPoint3dAt(0)
             End Get
             Set(value As Point3d)
-                SetPointAt(0, New Point2d(value.X, value.Y))
             End Set
         End Property
 
@@ -640,7 +537,6 @@ Namespace Teigha.DatabaseServices
                 Return GetPoint3dAt(Verts.Count - 1)
             End Get
             Set(value As Point3d)
-                SetPointAt(Verts.Count - 1, New Point2d(value.X, value.Y))
             End Set
         End Property
 
@@ -657,7 +553,7 @@ Namespace Teigha.DatabaseServices
         End Property
 
         ''' <summary>Enclosed area including arc segments (absolute; the closing segment is straight when not Closed).</summary>
-        Public Overrides ReadOnly Property Area As Double
+        Public ReadOnly Property Area As Double
             Get
                 If Verts.Count < 2 Then Return 0
                 Return Math.Abs(RingArea(Pts, Bulges, _closed))
@@ -665,7 +561,7 @@ Namespace Teigha.DatabaseServices
         End Property
 
         ''' <summary>Length including arc segments and, when Closed, the closing segment.</summary>
-        Public Overrides ReadOnly Property Length As Double
+        Public ReadOnly Property Length As Double
             Get
                 If Verts.Count < 2 Then Return 0
                 Return RingLength(Pts, Bulges, _closed)
@@ -716,19 +612,15 @@ Namespace Teigha.DatabaseServices
 
     Public Enum HatchObjectType
         HatchObject = 0
-        GradientObject = 1
     End Enum
 
     Public Enum HatchStyle
         Normal = 0
         Outer = 1
-        Ignore = 2
     End Enum
 
     Public Enum HatchPatternType
-        UserDefined = 0
         PreDefined = 1
-        CustomDefined = 2
     End Enum
 
     Public Class BulgeVertex
@@ -757,18 +649,6 @@ Namespace Teigha.DatabaseServices
         Implements IEnumerable(Of BulgeVertex)
 
         Friend ReadOnly Items As New List(Of BulgeVertex)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(index As Integer) As BulgeVertex
-            Get
-                Return Items(index)
-            End Get
-        End Property
 
         Public Function GetEnumerator() As IEnumerator(Of BulgeVertex) Implements IEnumerable(Of BulgeVertex).GetEnumerator
             Return Items.GetEnumerator()
@@ -862,18 +742,6 @@ Namespace Teigha.DatabaseServices
             Loops.AddRange(newLoops)
         End Sub
 
-        Public Sub AppendLoop(loopType As HatchLoopTypes, vertices As Point2dCollection, bulges As DoubleCollection)
-            Dim bv As New List(Of BulgeVertex)
-            For i = 0 To vertices.Count - 1
-                Dim b As Double = 0
-                If bulges IsNot Nothing AndAlso i < bulges.Count Then b = bulges(i)
-                bv.Add(New BulgeVertex(vertices(i), b))
-            Next
-            ' A repeated first vertex at the end closes nothing more.
-            If bv.Count > 1 AndAlso bv(0).Vertex.GetDistanceTo(bv(bv.Count - 1).Vertex) = 0 Then bv.RemoveAt(bv.Count - 1)
-            Loops.Add(New HatchLoop(loopType, bv))
-        End Sub
-
         Public ReadOnly Property NumberOfLoops As Integer
             Get
                 Return Loops.Count
@@ -916,7 +784,7 @@ Namespace Teigha.DatabaseServices
             _patternName = patternName
         End Sub
 
-        Public ReadOnly Property PatternName As String
+        Friend ReadOnly Property PatternName As String
             Get
                 Return _patternName
             End Get
@@ -974,10 +842,6 @@ Namespace Teigha.DatabaseServices
         Public Sub New()
         End Sub
 
-        Public Sub New(position As Point3d)
-            _position = position
-        End Sub
-
         Public Property Position As Point3d
             Get
                 Return _position
@@ -1021,7 +885,6 @@ Namespace Teigha.DatabaseServices
 
     Public Enum TextVerticalMode
         TextBase = 0
-        TextBottom = 1
         TextVerticalMid = 2
         TextTop = 3
     End Enum
@@ -1167,7 +1030,6 @@ Namespace Teigha.DatabaseServices
         Inherits DBText
 
         Private _tag As String = ""
-        Private _prompt As String = ""
         Private _constant, _invisible As Boolean
 
         Public Sub New()
@@ -1182,15 +1044,6 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
-        Public Property Prompt As String
-            Get
-                Return _prompt
-            End Get
-            Set(value As String)
-                _prompt = value
-            End Set
-        End Property
-
         Public Property Constant As Boolean
             Get
                 Return _constant
@@ -1200,7 +1053,7 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
-        Public Property Invisible As Boolean
+        Friend Property Invisible As Boolean
             Get
                 Return _invisible
             End Get
@@ -1240,7 +1093,7 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
-        Public Property Invisible As Boolean
+        Friend Property Invisible As Boolean
             Get
                 Return _invisible
             End Get
@@ -1482,24 +1335,13 @@ Namespace Teigha.DatabaseServices
     Public Class Viewport
         Inherits Entity
 
-        Private _center As Point3d
         Private _width, _height As Double
         Private _viewCenter As Point2d
         Private _viewHeight As Double = 1
         Private _twist As Double
-        Friend m_number As Integer
 
         Public Sub New()
         End Sub
-
-        Public Property CenterPoint As Point3d
-            Get
-                Return _center
-            End Get
-            Set(value As Point3d)
-                _center = value
-            End Set
-        End Property
 
         Public Property Width As Double
             Get
@@ -1546,23 +1388,8 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
-        ''' <summary>The viewport's number in its layout (given when appended).</summary>
-        Public ReadOnly Property Number As Integer
-            Get
-                Return m_number
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property GeometricExtents As Extents3d
-            Get
-                Return New Extents3d(New Point3d(_center.X - _width / 2, _center.Y - _height / 2, _center.Z),
-                                     New Point3d(_center.X + _width / 2, _center.Y + _height / 2, _center.Z))
-            End Get
-        End Property
-
         Public Overrides Sub TransformBy(transform As Matrix3d)
             Dim s = ScaleOf(transform)
-            _center = _center.TransformBy(transform)
             _width *= s
             _height *= s
         End Sub

@@ -9,7 +9,6 @@ Namespace Teigha.DatabaseServices
     ''' <summary>Base of everything a database holds. A transaction snapshots an object's fields on first open
     ''' (TakeSnapshot) and writes them back on rollback (RestoreFrom).</summary>
     Public MustInherit Class DBObject
-        Implements IDisposable
 
         Friend m_db As Database
         Friend m_handle As Long
@@ -78,13 +77,6 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
-        Public Sub CreateExtensionDictionary()
-            If m_extDict IsNot Nothing Then Return
-            Touch()
-            m_extDict = New DBDictionary()
-            If m_db IsNot Nothing Then m_db.Register(m_extDict, Me) Else m_extDict.m_owner = Me
-        End Sub
-
         ''' <summary>Erases (or, with False, unerases) the object; undone by a rollback.</summary>
         Public Sub [Erase](Optional erasing As Boolean = True)
             Touch()
@@ -92,12 +84,6 @@ Namespace Teigha.DatabaseServices
         End Sub
 
         Public Sub UpgradeOpen()
-        End Sub
-
-        Public Sub DowngradeOpen()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         ''' <summary>Extended data of all applications (get); set replaces the data of each application named by a 1001 value.</summary>
@@ -353,9 +339,6 @@ Namespace Teigha.DatabaseServices
             Touch()
             Entities.Add(entity)
             If entity.m_layer Is Nothing AndAlso m_db IsNot Nothing AndAlso m_db.ClayerRec IsNot Nothing Then entity.m_layer = m_db.ClayerRec.Name
-            If TypeOf entity Is Viewport AndAlso CType(entity, Viewport).m_number = 0 Then
-                CType(entity, Viewport).m_number = Entities.OfType(Of Viewport).Count()
-            End If
             If m_db IsNot Nothing Then m_db.Register(entity, Me) Else entity.m_owner = Me
             Return entity.ObjectId
         End Function
@@ -369,17 +352,10 @@ Namespace Teigha.DatabaseServices
             Return GetEnumerator()
         End Function
 
-        Public ReadOnly Property IsLayout As Boolean
+        Friend ReadOnly Property IsLayout As Boolean
             Get
                 Return LayoutObj IsNot Nothing OrElse Name.StartsWith("*Model_Space", StringComparison.OrdinalIgnoreCase) OrElse
                     Name.StartsWith("*Paper_Space", StringComparison.OrdinalIgnoreCase)
-            End Get
-        End Property
-
-        Public ReadOnly Property LayoutId As ObjectId
-            Get
-                If LayoutObj Is Nothing Then Return ObjectId.Null
-                Return LayoutObj.ObjectId
             End Get
         End Property
 
@@ -448,7 +424,6 @@ Namespace Teigha.DatabaseServices
         Friend HasTransparency As Boolean
         Private _transparency As Transparency
         Private _plottable As Boolean = True
-        Private _off, _frozen, _locked As Boolean
 
         Public Sub New()
         End Sub
@@ -478,33 +453,6 @@ Namespace Teigha.DatabaseServices
             Set(value As Transparency)
                 _transparency = value
                 HasTransparency = True
-            End Set
-        End Property
-
-        Public Property IsOff As Boolean
-            Get
-                Return _off
-            End Get
-            Set(value As Boolean)
-                _off = value
-            End Set
-        End Property
-
-        Public Property IsFrozen As Boolean
-            Get
-                Return _frozen
-            End Get
-            Set(value As Boolean)
-                _frozen = value
-            End Set
-        End Property
-
-        Public Property IsLocked As Boolean
-            Get
-                Return _locked
-            End Get
-            Set(value As Boolean)
-                _locked = value
             End Set
         End Property
 
@@ -565,12 +513,6 @@ Namespace Teigha.DatabaseServices
             Return obj.ObjectId
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Entries.Where(Function(e) Not e.Value.m_erased).Count()
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator(Of DBDictionaryEntry) Implements IEnumerable(Of DBDictionaryEntry).GetEnumerator
             Return Entries.Where(Function(e) Not e.Value.m_erased).Select(Function(e) New DBDictionaryEntry(e.Key, e.Value.ObjectId)).ToList().GetEnumerator()
         End Function
@@ -608,12 +550,6 @@ Namespace Teigha.DatabaseServices
             _key = key
             m_value = value
         End Sub
-
-        Public ReadOnly Property Key As String
-            Get
-                Return _key
-            End Get
-        End Property
 
         Public ReadOnly Property Value As ObjectId
             Get
@@ -670,7 +606,6 @@ Namespace Teigha.DatabaseServices
     Public Class HyperLink
         Public Property Name As String = ""
         Public Property Description As String = ""
-        Public Property SubLocation As String = ""
 
         Public Sub New()
         End Sub
@@ -678,7 +613,6 @@ Namespace Teigha.DatabaseServices
 
     ''' <summary>The hyperlinks of one entity (a view of the entity's list).</summary>
     Public Class HyperLinkCollection
-        Implements IEnumerable(Of HyperLink)
 
         Private ReadOnly _ent As Entity
 
@@ -690,12 +624,6 @@ Namespace Teigha.DatabaseServices
             _ent.Links.Add(h)
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _ent.Links.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(index As Integer) As HyperLink
             Get
                 Return _ent.Links(index)
@@ -705,14 +633,6 @@ Namespace Teigha.DatabaseServices
         Public Sub Clear()
             _ent.Links.Clear()
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator(Of HyperLink) Implements IEnumerable(Of HyperLink).GetEnumerator
-            Return _ent.Links.ToList().GetEnumerator()
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return GetEnumerator()
-        End Function
     End Class
 
 End Namespace

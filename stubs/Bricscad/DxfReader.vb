@@ -130,12 +130,7 @@ Namespace Teigha.DatabaseServices
                             For Each g In r.Groups
                                 Select Case g.Key
                                     Case 2 : l.Name = g.Value
-                                    Case 70
-                                        l.IsFrozen = (I(g.Value) And 1) <> 0
-                                        l.IsLocked = (I(g.Value) And 4) <> 0
-                                    Case 62
-                                        l.ColorIdx = CShort(Math.Abs(I(g.Value)))
-                                        l.IsOff = I(g.Value) < 0
+                                    Case 62 : l.ColorIdx = CShort(Math.Abs(I(g.Value)))
                                     Case 290 : l.IsPlottable = I(g.Value) <> 0
                                     Case 440 : l.Transparency = New Teigha.Colors.Transparency(CByte(I(g.Value) And &HFF))
                                 End Select
@@ -413,7 +408,7 @@ Namespace Teigha.DatabaseServices
                         link = New HyperLink With {.Name = g.Value}
                         ent.Links.Add(link)
                     ElseIf g.Key = 1000 AndAlso link IsNot Nothing Then
-                        If inLink = 0 Then link.Description = g.Value Else link.SubLocation = g.Value
+                        If inLink = 0 Then link.Description = g.Value
                         inLink += 1
                     End If
                     Continue For
@@ -449,7 +444,6 @@ Namespace Teigha.DatabaseServices
                 Dim b = If(isPaper AndAlso paper IsNot Nothing, paper, target)
                 b.Entities.Add(e)
                 e.m_owner = b
-                If TypeOf e Is Viewport AndAlso CType(e, Viewport).m_number = 0 Then CType(e, Viewport).m_number = b.Entities.OfType(Of Viewport).Count()
             Next
         End Sub
 
@@ -547,7 +541,6 @@ Namespace Teigha.DatabaseServices
                         Case 2
                             If TypeOf t Is AttributeDefinition Then CType(t, AttributeDefinition).Tag = g.Value
                             If TypeOf t Is AttributeReference Then CType(t, AttributeReference).Tag = g.Value
-                        Case 3 : If TypeOf t Is AttributeDefinition Then CType(t, AttributeDefinition).Prompt = g.Value
                         Case 70
                             Dim f = I(g.Value)
                             If TypeOf t Is AttributeDefinition Then
@@ -577,7 +570,6 @@ Namespace Teigha.DatabaseServices
                         Case 41 : vp.Height = D(g.Value)
                         Case 45 : vp.ViewHeight = D(g.Value)
                         Case 51 : vp.TwistAngle = Rad(D(g.Value))
-                        Case 69 : vp.m_number = I(g.Value)
                     End Select
                 End If
             Next
@@ -606,7 +598,6 @@ Namespace Teigha.DatabaseServices
                         CType(e, Hatch).Loops.Add(New HatchLoop(l.Key, l.Value))
                     Next
                 Case TypeOf e Is Viewport
-                    CType(e, Viewport).CenterPoint = Pt(10)
                     CType(e, Viewport).ViewCenter = New Point2d(Get0(c, 12), Get0(c, 22))
             End Select
             ReadExtDict(e, r)

@@ -55,8 +55,8 @@ Namespace Teigha.DatabaseServices
             G(0, "TABLE") : G(2, "LAYER") : H(5, _db.LayerTbl) : G(70, layers.Count)
             For Each l In layers
                 G(0, "LAYER") : Common(l) : G(2, l.Name)
-                G(70, If(l.IsFrozen, 1, 0) + If(l.IsLocked, 4, 0))
-                G(62, If(l.IsOff, -CInt(l.ColorIdx), CInt(l.ColorIdx)))
+                G(70, 0)
+                G(62, CInt(l.ColorIdx))
                 G(6, "CONTINUOUS")
                 G(290, If(l.IsPlottable, 1, 0))
                 If l.HasTransparency Then G(440, &H2000000 Or l.Transparency.Alpha)
@@ -191,8 +191,7 @@ Namespace Teigha.DatabaseServices
                     G(75, CInt(ht.HatchStyle)) : G(76, CInt(ht.PatType)) : G(98, 0)
                 Case TypeOf e Is Viewport
                     Dim vp = CType(e, Viewport)
-                    P(10, vp.CenterPoint) : G(40, vp.Width) : G(41, vp.Height)
-                    G(68, 1) : G(69, vp.Number)
+                    G(40, vp.Width) : G(41, vp.Height)
                     G(12, vp.ViewCenter.X) : G(22, vp.ViewCenter.Y)
                     G(45, vp.ViewHeight) : G(51, Deg(vp.TwistAngle))
             End Select
@@ -207,7 +206,7 @@ Namespace Teigha.DatabaseServices
             If t.HorizontalMode <> TextHorizontalMode.TextLeft OrElse t.VerticalMode <> TextVerticalMode.TextBase Then P(11, t.AlignmentPoint)
             If TypeOf t Is AttributeDefinition Then
                 Dim ad = CType(t, AttributeDefinition)
-                G(3, ad.Prompt) : G(2, ad.Tag) : G(70, If(ad.Invisible, 1, 0) + If(ad.Constant, 2, 0))
+                G(2, ad.Tag) : G(70, If(ad.Invisible, 1, 0) + If(ad.Constant, 2, 0))
                 If t.VerticalMode <> TextVerticalMode.TextBase Then G(74, CInt(t.VerticalMode))
             ElseIf TypeOf t Is AttributeReference Then
                 Dim ar = CType(t, AttributeReference)
@@ -240,7 +239,6 @@ Namespace Teigha.DatabaseServices
                 G(1001, "PE_URL")
                 For Each l In ent.Links
                     G(1000, l.Name) : G(1002, "{") : G(1000, l.Description)
-                    If l.SubLocation <> "" Then G(1000, l.SubLocation)
                     G(1002, "}")
                 Next
             End If

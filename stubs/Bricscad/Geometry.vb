@@ -42,22 +42,12 @@ Namespace Teigha.Geometry
             Return m.Apply(Me)
         End Function
 
-        Public Function GetVectorTo(p As Point3d) As Vector3d
+        Private Function GetVectorTo(p As Point3d) As Vector3d
             Return New Vector3d(p.X - _x, p.Y - _y, p.Z - _z)
         End Function
 
-        Public Function Add(v As Vector3d) As Point3d
-            Return New Point3d(_x + v.X, _y + v.Y, _z + v.Z)
-        End Function
-
-        Public Shared Operator +(p As Point3d, v As Vector3d) As Point3d
-            Return p.Add(v)
-        End Operator
         Public Shared Operator -(a As Point3d, b As Point3d) As Vector3d
             Return b.GetVectorTo(a)
-        End Operator
-        Public Shared Operator -(p As Point3d, v As Vector3d) As Point3d
-            Return New Point3d(p.X - v.X, p.Y - v.Y, p.Z - v.Z)
         End Operator
 
         Public Overrides Function ToString() As String
@@ -88,11 +78,6 @@ Namespace Teigha.Geometry
 
         Public Function GetDistanceTo(p As Point2d) As Double
             Return Math.Sqrt((p.X - _x) ^ 2 + (p.Y - _y) ^ 2)
-        End Function
-
-        Public Overrides Function ToString() As String
-            Return "(" & _x.ToString(Globalization.CultureInfo.InvariantCulture) & "," &
-                _y.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
         End Function
     End Structure
 
@@ -146,46 +131,11 @@ Namespace Teigha.Geometry
             End Get
         End Property
 
-        Public Shared ReadOnly Property XAxis As Vector3d
-            Get
-                Return New Vector3d(1, 0, 0)
-            End Get
-        End Property
-        Public Shared ReadOnly Property YAxis As Vector3d
-            Get
-                Return New Vector3d(0, 1, 0)
-            End Get
-        End Property
         Public Shared ReadOnly Property ZAxis As Vector3d
             Get
                 Return New Vector3d(0, 0, 1)
             End Get
         End Property
-
-        Public Shared Operator +(a As Vector3d, b As Vector3d) As Vector3d
-            Return New Vector3d(a.X + b.X, a.Y + b.Y, a.Z + b.Z)
-        End Operator
-        Public Shared Operator -(a As Vector3d, b As Vector3d) As Vector3d
-            Return New Vector3d(a.X - b.X, a.Y - b.Y, a.Z - b.Z)
-        End Operator
-        Public Shared Operator -(a As Vector3d) As Vector3d
-            Return New Vector3d(-a.X, -a.Y, -a.Z)
-        End Operator
-        Public Shared Operator *(s As Double, v As Vector3d) As Vector3d
-            Return New Vector3d(s * v.X, s * v.Y, s * v.Z)
-        End Operator
-        Public Shared Operator *(v As Vector3d, s As Double) As Vector3d
-            Return New Vector3d(s * v.X, s * v.Y, s * v.Z)
-        End Operator
-
-        ''' <summary>The vector transformed by the linear part of m (for the stand-in's own code).</summary>
-        Friend Function TransformBy(m As Matrix3d) As Vector3d
-            Return m.Apply(Me)
-        End Function
-
-        Public Overrides Function ToString() As String
-            Return New Point3d(_x, _y, _z).ToString()
-        End Function
     End Structure
 
     ''' <summary>A 4x4 transformation matrix, row-major, acting on column vectors (p' = M·p).
@@ -220,12 +170,6 @@ Namespace Teigha.Geometry
             End Get
         End Property
 
-        Public Shared Function Displacement(v As Vector3d) As Matrix3d
-            Dim m = Identity.Cells()
-            m(0, 3) = v.X : m(1, 3) = v.Y : m(2, 3) = v.Z
-            Return New Matrix3d(m)
-        End Function
-
         ''' <summary>Rotation by angle (radians, counter-clockwise looking down the axis) about the axis through center.</summary>
         Public Shared Function Rotation(angle As Double, axis As Vector3d, center As Point3d) As Matrix3d
             Dim len = axis.Length
@@ -240,15 +184,6 @@ Namespace Teigha.Geometry
             For r As Integer = 0 To 2
                 Dim rc = m(r, 0) * center.X + m(r, 1) * center.Y + m(r, 2) * center.Z
                 m(r, 3) = Comp(center, r) - rc
-            Next
-            Return New Matrix3d(m)
-        End Function
-
-        Public Shared Function Scaling(scaleAll As Double, center As Point3d) As Matrix3d
-            Dim m = Identity.Cells()
-            For r As Integer = 0 To 2
-                m(r, r) = scaleAll
-                m(r, 3) = Comp(center, r) * (1 - scaleAll)
             Next
             Return New Matrix3d(m)
         End Function
@@ -326,29 +261,6 @@ Namespace Teigha.Geometry
             Dim w = m(3, 0) * p.X + m(3, 1) * p.Y + m(3, 2) * p.Z + m(3, 3)
             If w <> 0 AndAlso w <> 1 Then Return New Point3d(x / w, y / w, z / w)
             Return New Point3d(x, y, z)
-        End Function
-
-        ''' <summary>Applies the linear part of the matrix to a vector (no translation).</summary>
-        Friend Function Apply(v As Vector3d) As Vector3d
-            Dim m = Cells()
-            Return New Vector3d(m(0, 0) * v.X + m(0, 1) * v.Y + m(0, 2) * v.Z,
-                                m(1, 0) * v.X + m(1, 1) * v.Y + m(1, 2) * v.Z,
-                                m(2, 0) * v.X + m(2, 1) * v.Y + m(2, 2) * v.Z)
-        End Function
-
-        Public Overrides Function ToString() As String
-            Dim m = Cells()
-            Dim sb As New Text.StringBuilder("(")
-            For r As Integer = 0 To 3
-                If r > 0 Then sb.Append(",")
-                sb.Append("(")
-                For c As Integer = 0 To 3
-                    If c > 0 Then sb.Append(",")
-                    sb.Append(m(r, c).ToString(Globalization.CultureInfo.InvariantCulture))
-                Next
-                sb.Append(")")
-            Next
-            Return sb.Append(")").ToString()
         End Function
     End Structure
 
@@ -431,10 +343,6 @@ Namespace Teigha.Geometry
         Public Overrides Function GetHashCode() As Integer
             Return _min.GetHashCode() Xor (_max.GetHashCode() * 31)
         End Function
-
-        Public Overrides Function ToString() As String
-            Return "(" & _min.ToString() & "," & _max.ToString() & ")"
-        End Function
     End Structure
 
     ''' <summary>A list of 3D points.</summary>
@@ -453,10 +361,6 @@ Namespace Teigha.Geometry
 
         Public Sub Insert(index As Integer, p As Point3d)
             _items.Insert(index, p)
-        End Sub
-
-        Public Sub RemoveAt(index As Integer)
-            _items.RemoveAt(index)
         End Sub
 
         Public ReadOnly Property Count As Integer
@@ -518,44 +422,6 @@ Namespace Teigha.Geometry
         End Property
 
         Public Function GetEnumerator() As IEnumerator(Of Point2d) Implements IEnumerable(Of Point2d).GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
-    End Class
-
-    ''' <summary>A list of doubles.</summary>
-    Public Class DoubleCollection
-        Implements IEnumerable(Of Double)
-
-        Private ReadOnly _items As New List(Of Double)
-
-        Public Sub New()
-        End Sub
-
-        Public Function Add(value As Double) As Integer
-            _items.Add(value)
-            Return _items.Count - 1
-        End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        ''' <summary>The value at index; throws ArgumentOutOfRangeException for a bad index.</summary>
-        Default Public Property Item(index As Integer) As Double
-            Get
-                Return _items(index)
-            End Get
-            Set(value As Double)
-                _items(index) = value
-            End Set
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of Double) Implements IEnumerable(Of Double).GetEnumerator
             Return _items.GetEnumerator()
         End Function
         Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator

@@ -42,10 +42,6 @@ Namespace Teigha.Runtime
                 Return _dxfName
             End Get
         End Property
-
-        Public Overrides Function ToString() As String
-            Return _name
-        End Function
     End Class
 
 End Namespace
