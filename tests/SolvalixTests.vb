@@ -14,10 +14,10 @@ Public Class SolvalixTests
         b.Doc = Application.DocumentManager.Open(file)
     End Sub
 
-    ''' <summary>Answers the next dialog after 3 s: types text (when given) and presses Return.</summary>
+    ''' <summary>Answers the next dialog (after 3 s, or once it is shown): types text (when given) and presses Return.</summary>
     Private Shared Function Answer(Optional text As String = Nothing) As Process
-        Dim typing = If(text Is Nothing, "", "timeout 20 xdotool search --sync --onlyvisible --name . windowfocus --sync type --delay 50 '" & text & "'; sleep 0.5; ")
-        Return Process.Start("sh", "-c ""sleep 3; " & typing & "xdotool key Return""")
+        Dim typing = If(text Is Nothing, "", " type --delay 50 '" & text & "'")
+        Return Process.Start("sh", "-c ""sleep 3; timeout 60 xdotool search --sync --onlyvisible --name . windowfocus --sync" & typing & "; sleep 0.5; xdotool key Return""")
     End Function
 
     Private Shared Function Value(sql As String) As String
