@@ -20,10 +20,6 @@ Module Program
         Dim commandName = args(1)
 
         Dim pluginPath = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), PluginFileName)
-        If Not File.Exists(pluginPath) Then
-            Console.WriteLine("Plug-in not found: " & pluginPath)
-            Return 1
-        End If
         If Not File.Exists(drawing) Then
             Console.WriteLine("Drawing not found: " & drawing)
             Return 1

@@ -13,7 +13,6 @@ Public Class RKVCommands
     <CommandMethod("RKVADDFUNC")>
     Public Sub RKVAddFunc()
         Dim doc As Document = Application.DocumentManager.MdiActiveDocument
-        If doc Is Nothing Then Return
         Dim res As PromptIntegerResult = doc.Editor.GetInteger(vbLf & "ID der Zusatzfunktion: ")
         If res.Status = PromptStatus.OK Then
             RKV.RKVAddFunc.StartAddFunc(res.Value, New RKV.RKVBase.RKVSettings With {.RKVImport_SaveXrefs = My.Settings.RKVImport_SaveXrefs})

@@ -100,11 +100,9 @@ CREATE TABLE T_ITEMS_LINE (
     AREA_X2      REAL,
     AREA_Y1      REAL,
     AREA_Y2      REAL,
-    START_HANDLE TEXT,
     START_X      REAL,
     START_Y      REAL,
     START_Z      REAL,
-    END_HANDLE   TEXT,
     END_X        REAL,
     END_Y        REAL,
     END_Z        REAL,
@@ -154,25 +152,17 @@ CREATE TABLE T_ITEMS_DRAWING_REF (
     UPDATE_USER TEXT,
     LAYOUT      TEXT,
     LAYOUT_QUAL INTEGER NOT NULL,
-    OBJTYPE     TEXT,
-    METADATA    TEXT
+    OBJTYPE     TEXT
 );
 
 -- Geometry of the items (RKVDataTableNames 5). ID is the item's ID; GEOM_TYPE 'P', 'L' or 'A'.
--- GEOM/GEOMANN are named by the SQL Server branch of saveGeomToDB, the *_TEXT columns by the
--- in-memory table.
 CREATE TABLE T_ITEMS_GEOM (
-    ID           INTEGER NOT NULL,
-    GEOM_TYPE    TEXT NOT NULL,
-    GEOM         BLOB,
-    GEOMANN      BLOB,
-    GEOM_TEXT    TEXT,
-    GEOMANN_TEXT TEXT,
-    RKV_ID       TEXT,
-    DWG_NAME     TEXT,
-    ATTRIBUTES   TEXT,
-    GEWERK_ID    INTEGER,
-    EBENE        TEXT
+    ID        INTEGER NOT NULL,
+    GEOM_TYPE TEXT NOT NULL,
+    GEOM      BLOB,
+    GEOMANN   BLOB,
+    RKV_ID    TEXT,
+    DWG_NAME  TEXT
 );
 
 -- One row per import run (saveLog).

@@ -21,10 +21,10 @@ Public Module mmath
     ''' <summary>
     ''' Plain 2D point-in-polygon test by ray casting (even-odd rule); Z is ignored. The polygon is
     ''' closed implicitly, so the last point need not repeat the first. Points exactly on the
-    ''' boundary may count either way. Fewer than three points or Nothing give False.
+    ''' boundary may count either way. Fewer than three points give False.
     ''' </summary>
     Public Function PointInArea(ByVal pnt As Point3d, ByVal poly As Point2dCollection) As Boolean
-        If poly Is Nothing OrElse poly.Count < 3 Then Return False
+        If poly.Count < 3 Then Return False
         Dim inside As Boolean = False
         Dim j As Integer = poly.Count - 1
         For i As Integer = 0 To poly.Count - 1

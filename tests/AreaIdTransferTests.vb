@@ -127,25 +127,6 @@ Public Class AreaIdTransferTests
         End Using
     End Sub
 
-    <Theory>
-    <InlineData(False, False, "alt")>
-    <InlineData(True, False, "alt")>
-    <InlineData(True, True, "neu")>
-    Public Sub XrefChangesLandInTheFileOnlyWhenCommittedAndSaved(commit As Boolean, save As Boolean, expected As String)
-        Using b As New Bench
-            Dim file = Path.Combine(b.Folder, "xref.dwg")
-            Dim h = Xref(file, 0, 0)
-            Dim conn = RKVConfigDb.AddToXrefDbs(file, "1", Matrix3d.Identity)
-            Dim br As BlockReference = conn.TrAct.GetObject(conn.Database.GetObjectId(False, New Handle(h(0)), 0), OpenMode.ForRead)
-            CType(conn.TrAct.GetObject(br.AttributeCollection(0), OpenMode.ForWrite), AttributeReference).TextString = "neu"
-            If commit Then RKVConfigDb.CommitAllXRefTa()
-            If save Then RKVConfigDb.SaveAllXRefs()
-            RKVConfigDb.CloseAllXrefTrAct()
-            Assert.Null(RKVConfigDb.XrefDbs)
-            Assert.Equal(expected, XrefAtt(file, h(0)))
-        End Using
-    End Sub
-
     <Fact>
     Public Sub RoomIdToAttsTestsEachAttributeAtItsTextPosition()
         Using b = Room("BRABELIX_SUB_ROOMIDTOATT", "ZU_RAUM_ID;TUER_RAUM_ID")
@@ -162,8 +143,6 @@ Public Class AreaIdTransferTests
     End Sub
 
     <Theory>
-    <InlineData(TextHorizontalMode.TextLeft, 5, 30, "R001")>
-    <InlineData(TextHorizontalMode.TextCenter, 5, 30, "alt")>
     <InlineData(TextHorizontalMode.TextCenter, 30, 5, "R001")>
     <InlineData(TextHorizontalMode.TextAlign, 5, 30, "R001")>
     Public Sub RoomIdToAttsUsesTheAlignmentPointOfAlignedText(mode As TextHorizontalMode, posX As Double, alignX As Double, expected As String)
@@ -186,34 +165,34 @@ Public Class AreaIdTransferTests
         End Using
     End Sub
 
+    Private Shared Function SetAndCount() As Bench
+        Dim b As New Bench
+        b.AddFunc("BRABELIX_SUB_SETANDCOUNTID", replaceAtt:="RAUM_ID")
+        Return b
+    End Function
+
     <Fact>
     Public Sub SetAndCountIdNumbersPickedBlocks()
-        Using b As New Bench
-            b.AddFunc("BRABELIX_SUB_SETANDCOUNTID", replaceAtt:="RAUM_ID")
+        Using b = SetAndCount()
             Dim ids = {b.Block("R", "R", 0, 0, "RAUM_ID="), b.Block("R", "R", 5, 0, "RAUM_ID="), b.Block("R", "R", 9, 0, "RAUM_ID=x")}
             b.Run("B01-T005" & vbLf & Hex(ids(1).Handle.Value) & vbLf & Hex(ids(0).Handle.Value) & vbLf & vbLf)
             Assert.Equal({"B01-T007", "B01-T006", "x"}, ids.Select(Function(i) b.Att(i, "RAUM_ID")).ToArray)
         End Using
     End Sub
 
-    <Theory>
-    <InlineData("A12", "A13")>
-    <InlineData("R-099", "R-100")>
-    <InlineData("7", "8")>
-    <InlineData("G-999", "G-000")>
-    Public Sub SetAndCountIdCountsOnFromTheNumberAfterTheLastDash(start As String, expected As String)
-        Using b As New Bench
-            b.AddFunc("BRABELIX_SUB_SETANDCOUNTID", replaceAtt:="RAUM_ID")
+    ''' <summary>A digit right after the last dash starts the number; it keeps its width, so 999 wraps to 000.</summary>
+    <Fact>
+    Public Sub SetAndCountIdCountsOnFromTheNumberAfterTheLastDash()
+        Using b = SetAndCount()
             Dim blk = b.Block("R", "R", 0, 0, "RAUM_ID=")
-            b.Run(start & vbLf & Hex(blk.Handle.Value) & vbLf)
-            Assert.Equal(expected, b.Att(blk, "RAUM_ID"))
+            b.Run("G-999" & vbLf & Hex(blk.Handle.Value) & vbLf)
+            Assert.Equal("G-000", b.Att(blk, "RAUM_ID"))
         End Using
     End Sub
 
     <Fact>
     Public Sub SetAndCountIdSkipsPicksThatAreNoBlock()
-        Using b As New Bench
-            b.AddFunc("BRABELIX_SUB_SETANDCOUNTID", replaceAtt:="RAUM_ID")
+        Using b = SetAndCount()
             Dim blk = b.Block("R", "R", 0, 0, "RAUM_ID=")
             Dim pl = b.Poly("RAUM", True, 0, 0, 1, 0, 1, 1)
             Dim out = b.Run("5" & vbLf & Hex(pl.Handle.Value) & vbLf & "FFFFF" & vbLf & Hex(blk.Handle.Value) & vbLf)

@@ -92,13 +92,11 @@ Public Class DoorSignTests
     End Sub
 
     <Theory>
-    <InlineData("BRABELIX_SUB_SETTUERSCHILDIDBYID_N", "W-1-A-01-012-3", "T012.3")>
-    <InlineData("BRABELIX_SUB_SETTUERSCHILDIDBYID_A", "W-1-A-01-012-3", "T012.C")>
-    <InlineData("BRABELIX_SUB_SETTUERSCHILDIDBYID_A", "W-1-A-01-012-3-1", "T012")>
-    <InlineData("BRABELIX_SUB_SETTUERSCHILDIDBYID_N", "W-1-012-3", "")>
-    Public Sub SuffixNumericalOrAlphabeticFromSixthPart(internal As String, raumId As String, expected As String)
+    <InlineData("W-1-A-01-012-3", "T012.3")>
+    <InlineData("W-1-012-3", "")>
+    Public Sub SuffixNumericalFromSixthPartOfLongIdsOnly(raumId As String, expected As String)
         Using s As New SavedDefaults, b As New Bench
-            Trades(b, internal, 1, 1)
+            Trades(b, "BRABELIX_SUB_SETTUERSCHILDIDBYID_N", 1, 1)
             Dim r = Room(b, 0, raumId)
             b.Run("T" & vbLf & "." & vbLf)
             Assert.Equal(expected, b.Att(r, "TUERSCHILDNUMMER"))

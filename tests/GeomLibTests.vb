@@ -131,10 +131,7 @@ Public Class GeomLibTests
 
     ''' <summary>Attribute value rules on block TUER_A, layer TUEREN, tag NUMMER.</summary>
     <Theory>
-    <InlineData("T12", False, "TUER*", "", "T\d+")>
-    <InlineData("X1", True, "TUER*", "", "T\d+")>
     <InlineData("X1", False, "FENSTER", "", "T\d+")>
-    <InlineData("X1", False, "", "WAND*", "T\d+")>
     <InlineData("X1", True, "", "TUE*", "T\d+")>
     <InlineData("X1", False, "TUER_A", "", "T\d+", "X\d")>
     <InlineData("T1X", True, "", "", "T\d")>

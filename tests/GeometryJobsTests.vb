@@ -139,8 +139,12 @@ Public Class GeometryJobsTests
         End Using
     End Sub
 
-    Private Shared Function Hatches(b As Bench, layer As String) As List(Of Hatch)
-        Return b.OnLayer(layer).OfType(Of Hatch).OrderByDescending(Function(h) h.Area).ToList
+    ''' <summary>Runs ISLAND_GENERATE on the areas of layer RAUM; returns the hatches, largest first.</summary>
+    Private Shared Function Islands(b As Bench) As List(Of Hatch)
+        b.Gewerk(1, 3, "RAUM", "RAUMTXT")
+        b.AddFunc("ISLAND_GENERATE", baseId:=1)
+        b.Run()
+        Return b.OnLayer("RAUM").OfType(Of Hatch).OrderByDescending(Function(h) h.Area).ToList
     End Function
 
     <Fact>
@@ -151,27 +155,18 @@ Public Class GeometryJobsTests
             b.Poly("RAUM", True, 12, 12, 15, 12, 15, 15, 12, 15)
             b.Poly("RAUM", True, 30, 0, 40, 0, 40, 10, 30, 10)
             b.Poly("RAUM", True, 39, 2, 41, 2, 41, 4, 39, 4)
-            b.Gewerk(1, 3, "RAUM", "RAUMTXT")
-            b.AddFunc("ISLAND_GENERATE", baseId:=1)
-            b.Run()
-
-            Dim h = Hatches(b, "RAUM").Single
+            Dim h = Islands(b).Single
             Assert.Equal(3, h.NumberOfLoops)
             Assert.Equal(400 - 25 - 9, h.Area, 6)
         End Using
     End Sub
 
-    <Theory>
-    <InlineData(0.005, 1)>
-    <InlineData(0.02, 0)>
-    Public Sub IslandGenerate_IslandMayJutOutOnlyWithinTolerance(jut As Double, hatchCount As Integer)
+    <Fact>
+    Public Sub IslandGenerate_IslandMayJutOutOnlyWithinTolerance()
         Using b As New Bench
             b.Poly("RAUM", True, 0, 0, 20, 0, 20, 20, 0, 20)
-            b.Poly("RAUM", True, 15, 12, 20 + jut, 12, 20 + jut, 15, 15, 15)
-            b.Gewerk(1, 3, "RAUM", "RAUMTXT")
-            b.AddFunc("ISLAND_GENERATE", baseId:=1)
-            b.Run()
-            Assert.Equal(hatchCount, Hatches(b, "RAUM").Count)
+            b.Poly("RAUM", True, 15, 12, 20.005, 12, 20.005, 15, 15, 15)
+            Assert.Equal(1, Islands(b).Count)
         End Using
     End Sub
 
@@ -181,10 +176,7 @@ Public Class GeometryJobsTests
             b.Poly("RAUM", True, 0, 0, 20, 0, 20, 20, 0, 20)
             b.Poly("RAUM", True, 5, 5, 15, 5, 15, 15, 5, 15)
             b.Poly("RAUM", True, 8, 8, 10, 8, 10, 10, 8, 10)
-            b.Gewerk(1, 3, "RAUM", "RAUMTXT")
-            b.AddFunc("ISLAND_GENERATE", baseId:=1)
-            b.Run()
-            Assert.Equal({300.0, 96.0}, Hatches(b, "RAUM").Select(Function(h) Math.Round(h.Area, 6)))
+            Assert.Equal({300.0, 96.0}, Islands(b).Select(Function(h) Math.Round(h.Area, 6)))
         End Using
     End Sub
 

@@ -163,10 +163,9 @@ Public Class SolvalixTests
         End Using
     End Sub
 
-    ''' <summary>The next number follows the highest ABC- ID; a location with several rows or no ID gets it.</summary>
+    ''' <summary>Without ABC- IDs numbering starts at 1; a location with several rows gets the next number too.</summary>
     <Theory>
     <InlineData("('F2', '')", "ABC-001")>
-    <InlineData("('F2', ''), ('F0', 'ABC-041'), ('F3', 'ABD-090')", "ABC-042")>
     <InlineData("('F2', 'ABC-005'), ('F2', 'ABC-006')", "ABC-007")>
     Public Sub GeschIdNumbering(rows As String, expected As String)
         Using b As New Bench

@@ -146,8 +146,6 @@ Public Module RKVBase
         Public LayerName As String = ""
         Public AttName As String = ""
         Public ValuePattern As String = ""
-        ''' <summary>Error text for a value that does not match; a default text is used when empty.</summary>
-        Public ErrText As String = ""
 
         ''' <summary>
         ''' The rules for this block, layer and attribute name; Nothing when there are no rules.
@@ -174,11 +172,7 @@ Public Module RKVBase
         ''' </summary>
         Public Function isMatching(value As String, ByRef errString As String) As Boolean
             If Regex.IsMatch(If(value, ""), "^(?:" & If(ValuePattern, "") & ")$") Then Return True
-            If ErrText IsNot Nothing AndAlso ErrText.Length > 0 Then
-                errString = ErrText
-            Else
-                errString = "Attributwert '" & value & "' für '" & AttName & "' nicht zulässig"
-            End If
+            errString = "Attributwert '" & value & "' für '" & AttName & "' nicht zulässig"
             Return False
         End Function
     End Class
@@ -206,31 +200,15 @@ Public Module RKVBase
     ''' One attribute of a point or label: the original tag, the translated name and the value.
     ''' </summary>
     Public Class RKVResultAttItem
-        Private ReadOnly _nameOrig As String
-        Private ReadOnly _nameTranslated As String
-        Private ReadOnly _value As String
+        Public ReadOnly Property pNameOrig As String
+        Public ReadOnly Property pNameTranslated As String
+        Public ReadOnly Property pValue As String
 
         Public Sub New(nameOrig As String, nameTranslated As String, value As String)
-            _nameOrig = If(nameOrig, "")
-            _nameTranslated = If(nameTranslated, "")
-            _value = If(value, "")
+            pNameOrig = If(nameOrig, "")
+            pNameTranslated = If(nameTranslated, "")
+            pValue = If(value, "")
         End Sub
-
-        Public ReadOnly Property pNameOrig As String
-            Get
-                Return _nameOrig
-            End Get
-        End Property
-        Public ReadOnly Property pNameTranslated As String
-            Get
-                Return _nameTranslated
-            End Get
-        End Property
-        Public ReadOnly Property pValue As String
-            Get
-                Return _value
-            End Get
-        End Property
     End Class
 
     '==============================================================================================
@@ -329,20 +307,13 @@ Public Module RKVBase
     ''' colours are read from the source entity through the transaction the caller passes.
     ''' </summary>
     Public MustInherit Class RKVResultObj
-        Private ReadOnly _origEntID As ObjectId
         Friend _rkvEntID As ObjectId
-        Private ReadOnly _gewerkID As Integer
-        Private ReadOnly _configID As Integer
-        Private ReadOnly _docName As String
-        Private ReadOnly _inModelSpace As Boolean
         Private _idValue As String = ""
         Private _idValueHID As String = ""
         Private _errString As String = ""
         Private _idDoubled As Boolean = False
         ''' <summary>Outline or line points in host coordinates (empty for points and labels).</summary>
         Friend pGeomPnts As New List(Of Point3d)
-        ''' <summary>The translation collection last passed in, so attribute strings do not depend on it being passed again.</summary>
-        Friend pAttTransColl As Collection = Nothing
 
         ''' <summary>Key 1 of the xref connection (the xref file path); "" for host objects.</summary>
         Public XRefDwgName As String = ""
@@ -352,12 +323,12 @@ Public Module RKVBase
         Public Layouts As Dictionary(Of String, TORTERIOLayoutBewert) = Nothing
 
         Protected Sub New(origEntID As ObjectId, rkvEntID As ObjectId, GewerkID As Integer, ConfigID As Integer, docName As String, inModelSpace As Boolean, XRefMatrix As Matrix3d)
-            _origEntID = origEntID
+            pOrigEntID = origEntID
             _rkvEntID = rkvEntID
-            _gewerkID = GewerkID
-            _configID = ConfigID
-            _docName = If(docName, "")
-            _inModelSpace = inModelSpace
+            pGewerkID = GewerkID
+            pConfigID = ConfigID
+            pAcadDocName = If(docName, "")
+            pOrigEntInModelSpace = inModelSpace
         End Sub
 
         '------------------------------------------------------------------------------------------
@@ -365,10 +336,6 @@ Public Module RKVBase
         '------------------------------------------------------------------------------------------
         ''' <summary>The source entity (block, text, polyline, hatch ...).</summary>
         Public ReadOnly Property pOrigEntID As ObjectId
-            Get
-                Return _origEntID
-            End Get
-        End Property
         ''' <summary>The created result entity; for points and labels the source entity itself.</summary>
         Public ReadOnly Property pRkvEntID As ObjectId
             Get
@@ -377,10 +344,6 @@ Public Module RKVBase
         End Property
         ''' <summary>True when the source entity is owned directly by the host model space.</summary>
         Public ReadOnly Property pOrigEntInModelSpace As Boolean
-            Get
-                Return _inModelSpace
-            End Get
-        End Property
         Public ReadOnly Property pIsFromXRef As Boolean
             Get
                 Return XRefDwgName IsNot Nothing AndAlso XRefDwgName.Length > 0
@@ -389,35 +352,23 @@ Public Module RKVBase
         ''' <summary>Handle of the source entity in the same form as Hex(Handle.Value).</summary>
         Public ReadOnly Property AcadHandle As String
             Get
-                Return Hex(_origEntID.Handle.Value)
+                Return Hex(pOrigEntID.Handle.Value)
             End Get
         End Property
         Public ReadOnly Property pGewerkID As Integer
-            Get
-                Return _gewerkID
-            End Get
-        End Property
         Public ReadOnly Property GewerkID As Integer
             Get
-                Return _gewerkID
+                Return pGewerkID
             End Get
         End Property
         Public ReadOnly Property pConfigID As Integer
-            Get
-                Return _configID
-            End Get
-        End Property
         Public ReadOnly Property ConfigID As Integer
             Get
-                Return _configID
+                Return pConfigID
             End Get
         End Property
         ''' <summary>The host drawing name.</summary>
         Public ReadOnly Property pAcadDocName As String
-            Get
-                Return _docName
-            End Get
-        End Property
         ''' <summary>METADATA column: the xref drawing the object comes from, "" for host objects.</summary>
         Public ReadOnly Property Metadata As String
             Get
@@ -478,11 +429,11 @@ Public Module RKVBase
         Public Function getDoubleIDs(objs As List(Of RKVResultObj), sameGewerk As Boolean, sameType As Boolean) As Boolean
             _idDoubled = False
             Dim myId As String = _idValue.Trim
-            If myId.Length > 0 AndAlso objs IsNot Nothing AndAlso Not TypeOf Me Is RKVResultErrorObj Then
+            If myId.Length > 0 AndAlso Not TypeOf Me Is RKVResultErrorObj Then
                 For Each o As RKVResultObj In objs
-                    If o IsNot Nothing AndAlso o IsNot Me AndAlso Not TypeOf o Is RKVResultErrorObj AndAlso
+                    If o IsNot Me AndAlso Not TypeOf o Is RKVResultErrorObj AndAlso
                         o.pIDResultValue.Trim = myId AndAlso
-                        (Not sameGewerk OrElse o.pGewerkID = _gewerkID) AndAlso
+                        (Not sameGewerk OrElse o.pGewerkID = pGewerkID) AndAlso
                         (Not sameType OrElse o.GetType.Equals(Me.GetType)) Then
                         _idDoubled = True
                         Exit For
@@ -521,8 +472,14 @@ Public Module RKVBase
         ' Read from the source entity
         '------------------------------------------------------------------------------------------
         Protected Function openOrig(trAct As Transaction, mode As Teigha.DatabaseServices.OpenMode) As DBObject
-            If trAct Is Nothing OrElse Not _origEntID.IsValid OrElse _origEntID.IsErased Then Return Nothing
-            Return trAct.GetObject(_origEntID, mode)
+            If trAct Is Nothing OrElse Not pOrigEntID.IsValid OrElse pOrigEntID.IsErased Then Return Nothing
+            Return trAct.GetObject(pOrigEntID, mode)
+        End Function
+
+        ''' <summary>The result polyline of an area or line, or Nothing when there is none.</summary>
+        Public Function getRkvPoly(trAct As Transaction, openMode As Teigha.DatabaseServices.OpenMode) As Polyline
+            If trAct Is Nothing OrElse Not pRkvEntID.IsValid OrElse pRkvEntID.IsErased Then Return Nothing
+            Return TryCast(trAct.GetObject(pRkvEntID, openMode), Polyline)
         End Function
 
         ''' <summary>Layer of the source entity, "" when it cannot be read.</summary>
@@ -557,18 +514,14 @@ Public Module RKVBase
         ''' Extents in host coordinates: of the outline or line points, or the point itself for a
         ''' point (isPoint) or an object without points.
         ''' </summary>
-        Public Overridable Function getExtents(trAct As Transaction, isPoint As Boolean) As Extents3d
-            If isPoint OrElse pGeomPnts.Count = 0 Then
-                Dim p As Point3d = refPoint()
-                Return New Extents3d(p, p)
-            End If
-            Dim minX As Double = Double.MaxValue, minY As Double = Double.MaxValue, minZ As Double = Double.MaxValue
-            Dim maxX As Double = Double.MinValue, maxY As Double = Double.MinValue, maxZ As Double = Double.MinValue
-            For Each p As Point3d In pGeomPnts
-                minX = Math.Min(minX, p.X) : minY = Math.Min(minY, p.Y) : minZ = Math.Min(minZ, p.Z)
-                maxX = Math.Max(maxX, p.X) : maxY = Math.Max(maxY, p.Y) : maxZ = Math.Max(maxZ, p.Z)
+        Public Function getExtents(trAct As Transaction, isPoint As Boolean) As Extents3d
+            Dim p As Point3d = If(isPoint OrElse pGeomPnts.Count = 0, refPoint(), pGeomPnts(0))
+            Dim ext As New Extents3d(p, p)
+            If isPoint Then Return ext
+            For Each q As Point3d In pGeomPnts
+                ext.AddPoint(q)
             Next
-            Return New Extents3d(New Point3d(minX, minY, minZ), New Point3d(maxX, maxY, maxZ))
+            Return ext
         End Function
 
         ''' <summary>The point used for extents when there are no outline points.</summary>
@@ -580,7 +533,7 @@ Public Module RKVBase
         ''' Outline (area, without repeating the first point) or line points, with arcs already split
         ''' at the segment distance given when the object was made.
         ''' </summary>
-        Public Overridable Function getSegmentedVertizes(trAct As Transaction, segDist As Double) As Point3dCollection
+        Public Function getSegmentedVertizes(trAct As Transaction, segDist As Double) As Point3dCollection
             Dim coll As New Point3dCollection()
             For Each p As Point3d In pGeomPnts
                 coll.Add(p)
@@ -630,12 +583,11 @@ Public Module RKVBase
         ''' Is the point inside the area? A point within tol of the outline counts as inside.
         ''' Otherwise rayPasses rays in different directions count outline crossings; a ray through a
         ''' vertex is undecided (a fail). More than rayAllowedFails fails, or no decided ray, give
-        ''' False; else the majority of the decided rays wins. segDist is the step the outline was
-        ''' made with.
+        ''' False; else the majority of the decided rays wins. segDist is unused: the outline was
+        ''' split when the area was made.
         ''' </summary>
         Public Shared Function isInsidePolygon(area As RKVResultArea, pnt As Point3d, tol As Double, segDist As Double, rayPasses As Integer, rayAllowedFails As Integer) As Boolean
-            If area Is Nothing Then Return False
-            Return pointInPoly(area.outline2d, pnt, tol, rayPasses, rayAllowedFails)
+            Return pointInPoly(area._outline, pnt, tol, rayPasses, rayAllowedFails)
         End Function
 
         ''' <summary>
@@ -650,10 +602,7 @@ Public Module RKVBase
         ''' Is the point on the line, within tol of it?
         ''' </summary>
         Public Shared Function isonLine(line As RKVResultLine, pnt As Point3d, tol As Double, segDist As Double, rayPasses As Integer, rayAllowedFails As Integer) As Boolean
-            If line Is Nothing OrElse line.pGeomPnts.Count = 0 Then Return False
-            Dim pts As List(Of Point2d) = to2d(line.pGeomPnts)
-            If pts.Count = 1 Then Return pts(0).GetDistanceTo(New Point2d(pnt.X, pnt.Y)) <= tol
-            Return distToPath(pts, False, pnt.X, pnt.Y) <= tol
+            Return distToPath(to2d(line.pGeomPnts), False, pnt.X, pnt.Y) <= tol
         End Function
 
         ''' <summary>
@@ -678,7 +627,6 @@ Public Module RKVBase
                         For Each lp As AreaOutline In loops
                             Dim a As New RKVResultArea(tent.ObjectId, ObjectId.Null, GewerkID, ConfigID, docName, inMs, XRefMatrix)
                             a.setOutline(lp.Pnts, lp.Z, lp.Area, lp.Length)
-                            a.pAttTransColl = AttTransColl
                             a._rkvEntID = appendResultPoly(TrAct, ModSp, lp.Pnts, True, resLayerID)
                             result.Add(a)
                         Next
@@ -688,7 +636,6 @@ Public Module RKVBase
                         If pts IsNot Nothing AndAlso pts.Count >= 2 Then
                             Dim l As New RKVResultLine(tent.ObjectId, ObjectId.Null, GewerkID, ConfigID, docName, inMs, XRefMatrix)
                             l.pGeomPnts = to3d(pts, z)
-                            l.pAttTransColl = AttTransColl
                             l._rkvEntID = appendResultPoly(TrAct, ModSp, pts, False, resLayerID)
                             result.Add(l)
                         ElseIf pts IsNot Nothing Then
@@ -696,7 +643,6 @@ Public Module RKVBase
                         End If
                     Case 1
                         Dim p As New RKVResultPoint(tent.ObjectId, tent.ObjectId, GewerkID, ConfigID, docName, inMs, XRefMatrix)
-                        p.pAttTransColl = AttTransColl
                         If TypeOf tent Is BlockReference Then
                             Dim bref As BlockReference = tent
                             p.Pnt = bref.Position
@@ -799,12 +745,8 @@ Public Module RKVBase
                 If c.Radius <= 0 Then Return "Kreis ohne Radius"
                 Dim pts As New List(Of Point2d)
                 Dim cnt As Integer = Math.Max(8, segCount(c.Radius, 2 * Math.PI, segDist))
-                For k As Integer = 0 To cnt - 1
-                    Dim a As Double = 2 * Math.PI * k / cnt
-                    pts.Add(New Point2d(c.Center.X + c.Radius * Math.Cos(a), c.Center.Y + c.Radius * Math.Sin(a)))
-                Next
+                addArc(pts, c.Center.X, c.Center.Y, c.Radius, 0, 2 * Math.PI, cnt, 0, cnt - 1)
                 loops.Add(New AreaOutline With {.Pnts = pts, .Z = c.Center.Z, .Area = Math.PI * c.Radius * c.Radius, .Length = 2 * Math.PI * c.Radius})
-                Return ""
             ElseIf TypeOf tent Is Hatch Then
                 ' Every outer loop is an area; inner loops lying inside it are subtracted from its
                 ' area value. A hatch without flagged outer loops takes every loop as outer.
@@ -818,7 +760,7 @@ Public Module RKVBase
                             verts.Add(bv.Vertex)
                             bulges.Add(bv.Bulge)
                         Next
-                        Dim isOuter As Boolean = (hl.LoopType And HatchLoopTypes.External) <> 0 OrElse (hl.LoopType And HatchLoopTypes.Outermost) <> 0
+                        Dim isOuter As Boolean = (hl.LoopType And (HatchLoopTypes.External Or HatchLoopTypes.Outermost)) <> 0
                         addLoop(If(isOuter, outer, inner), verts, bulges, segDist, 0)
                     End If
                 Next
@@ -834,7 +776,6 @@ Public Module RKVBase
                     Next
                     loops.Add(o)
                 Next
-                Return ""
             End If
             Return ""
         End Function
@@ -875,10 +816,7 @@ Public Module RKVBase
                 End While
                 Dim cnt As Integer = segCount(ar.Radius, sweep, segDist)
                 Dim pts As New List(Of Point2d)
-                For k As Integer = 0 To cnt
-                    Dim a As Double = ar.StartAngle + sweep * k / cnt
-                    pts.Add(New Point2d(ar.Center.X + ar.Radius * Math.Cos(a), ar.Center.Y + ar.Radius * Math.Sin(a)))
-                Next
+                addArc(pts, ar.Center.X, ar.Center.Y, ar.Radius, ar.StartAngle, sweep, cnt, 0, cnt)
                 Return pts
             End If
             Return Nothing
@@ -945,8 +883,14 @@ Public Module RKVBase
             signedArea += r * r / 2 * (theta - Math.Sin(theta))
             Dim a1 As Double = Math.Atan2(p1.Y - cy, p1.X - cx)
             Dim cnt As Integer = segCount(r, Math.Abs(theta), segDist)
-            For k As Integer = 1 To cnt - 1
-                Dim a As Double = a1 + theta * k / cnt
+            addArc(pts, cx, cy, r, a1, theta, cnt, 1, cnt - 1)
+        End Sub
+
+        ''' <summary>Adds the points k = kFrom..kTo of the arc from angle a1 over sweep, split into cnt equal pieces.</summary>
+        Private Shared Sub addArc(pts As List(Of Point2d), cx As Double, cy As Double, r As Double, a1 As Double, sweep As Double,
+                                  cnt As Integer, kFrom As Integer, kTo As Integer)
+            For k As Integer = kFrom To kTo
+                Dim a As Double = a1 + sweep * k / cnt
                 pts.Add(New Point2d(cx + r * Math.Cos(a), cy + r * Math.Sin(a)))
             Next
         End Sub
@@ -1014,7 +958,7 @@ Public Module RKVBase
         ''' ray vote decides.
         ''' </summary>
         Friend Shared Function pointInPoly(pts As List(Of Point2d), pnt As Point3d, tol As Double, rayPasses As Integer, rayAllowedFails As Integer) As Boolean
-            If pts Is Nothing OrElse pts.Count < 3 Then Return False
+            If pts.Count < 3 Then Return False
             If distToPath(pts, True, pnt.X, pnt.Y) <= tol Then Return True
             Return insideByRays(pts, pnt.X, pnt.Y, rayPasses, rayAllowedFails)
         End Function
@@ -1076,6 +1020,8 @@ Public Module RKVBase
         Friend pRotation As Double = 0
         Friend pScale As New Scale3d(1, 1, 1)
         Private _atts As New List(Of RKVResultAttItem)
+        ''' <summary>The translation collection last passed in, so attribute strings do not depend on it being passed again.</summary>
+        Friend pAttTransColl As Collection = Nothing
 
         Public Sub New(origEntID As ObjectId, rkvEntID As ObjectId, GewerkID As Integer, ConfigID As Integer, docName As String, inModelSpace As Boolean, XRefMatrix As Matrix3d)
             MyBase.New(origEntID, rkvEntID, GewerkID, ConfigID, docName, inModelSpace, XRefMatrix)
@@ -1237,18 +1183,6 @@ Public Module RKVBase
             End Get
         End Property
 
-        Public ReadOnly Property Labels As List(Of RKVResultLabel)
-            Get
-                Return _labels
-            End Get
-        End Property
-
-        ''' <summary>The result polyline, or Nothing when there is none.</summary>
-        Public Function getRkvPoly(trAct As Transaction, openMode As Teigha.DatabaseServices.OpenMode) As Polyline
-            If trAct Is Nothing OrElse Not pRkvEntID.IsValid OrElse pRkvEntID.IsErased Then Return Nothing
-            Return TryCast(trAct.GetObject(pRkvEntID, openMode), Polyline)
-        End Function
-
         Public Sub addLabel(lab As RKVResultLabel)
             If lab IsNot Nothing AndAlso Not _labels.Contains(lab) Then _labels.Add(lab)
         End Sub
@@ -1271,8 +1205,7 @@ Public Module RKVBase
         Private ReadOnly _labels As New List(Of RKVResultLabel)
         Private _area As Double = 0
         Private _length As Double = 0
-        Private _outline As New List(Of Point2d)
-        Private _pnts As New Point2dCollection()
+        Friend _outline As New List(Of Point2d)
 
         Public Sub New(origEntID As ObjectId, rkvEntID As ObjectId, GewerkID As Integer, ConfigID As Integer, docName As String, inModelSpace As Boolean, XRefMatrix As Matrix3d)
             MyBase.New(origEntID, rkvEntID, GewerkID, ConfigID, docName, inModelSpace, XRefMatrix)
@@ -1280,17 +1213,10 @@ Public Module RKVBase
 
         Friend Sub setOutline(pts As List(Of Point2d), z As Double, area As Double, length As Double)
             _outline = pts
-            _pnts = New Point2dCollection(pts.ToArray)
             pGeomPnts = to3d(pts, z)
             _area = area
             _length = length
         End Sub
-
-        Friend ReadOnly Property outline2d As List(Of Point2d)
-            Get
-                Return _outline
-            End Get
-        End Property
 
         Public Overrides ReadOnly Property Type As String
             Get
@@ -1319,12 +1245,6 @@ Public Module RKVBase
             _labels.Remove(lab)
         End Sub
 
-        ''' <summary>The result polyline, or Nothing when there is none.</summary>
-        Public Function getRkvPoly(trAct As Transaction, openMode As Teigha.DatabaseServices.OpenMode) As Polyline
-            If trAct Is Nothing OrElse Not pRkvEntID.IsValid OrElse pRkvEntID.IsErased Then Return Nothing
-            Return TryCast(trAct.GetObject(pRkvEntID, openMode), Polyline)
-        End Function
-
         Public ReadOnly Property Area As Double
             Get
                 Return _area
@@ -1343,7 +1263,7 @@ Public Module RKVBase
         ''' <summary>The outline points (arcs split), without repeating the first.</summary>
         Public ReadOnly Property Pnts As Point2dCollection
             Get
-                Return _pnts
+                Return New Point2dCollection(_outline.ToArray)
             End Get
         End Property
 
@@ -1355,7 +1275,6 @@ Public Module RKVBase
         ''' The attribute strings of the area's labels (normally exactly one).
         ''' </summary>
         Public Overrides Function getAttributesSqlStr(trAct As Transaction, Optional AttTransColl As Collection = Nothing) As String
-            If AttTransColl IsNot Nothing Then pAttTransColl = AttTransColl
             Dim res As String = ""
             For Each lab As RKVResultLabel In _labels
                 res &= lab.getAttributesSqlStr(trAct, AttTransColl)
@@ -1388,8 +1307,7 @@ Public Module RKVBase
         End Function
 
         Private Shared Function strictlyInside(pts As List(Of Point2d), x As Double, y As Double, tol As Double, rayPasses As Integer, rayAllowedFails As Integer) As Boolean
-            If distToPath(pts, True, x, y) <= tol Then Return False
-            Return insideByRays(pts, x, y, rayPasses, rayAllowedFails)
+            Return distToPath(pts, True, x, y) > tol AndAlso insideByRays(pts, x, y, rayPasses, rayAllowedFails)
         End Function
 
         ''' <summary>True when the segments cross at a point farther than tol from all four ends.</summary>

@@ -16,52 +16,27 @@ Public Class RKVConfigDb
     ''' transaction on it and the insert's transform from xref to host coordinates.
     ''' </summary>
     Public Class XrefConnection
-        Private ReadOnly pTrAct As Transaction
-        Private ReadOnly pMatrix As Matrix3d
-        Private ReadOnly pDatabase As Teigha.DatabaseServices.Database
-
         Public Sub New(trAct As Transaction, matrix As Matrix3d, database As Teigha.DatabaseServices.Database)
-            pTrAct = trAct
-            pMatrix = matrix
-            pDatabase = database
+            Me.TrAct = trAct
+            Me.Matrix = matrix
+            Me.Database = database
         End Sub
 
         ''' <summary>The open transaction on the side database.</summary>
         Public ReadOnly Property TrAct As Transaction
-            Get
-                Return pTrAct
-            End Get
-        End Property
 
         ''' <summary>Transform from xref coordinates to host coordinates.</summary>
         Public ReadOnly Property Matrix As Matrix3d
-            Get
-                Return pMatrix
-            End Get
-        End Property
 
         ''' <summary>The side database read from the xref file.</summary>
         Public ReadOnly Property Database As Teigha.DatabaseServices.Database
-            Get
-                Return pDatabase
-            End Get
-        End Property
     End Class
-
-    Private Shared pXrefDbs As Dictionary(Of String, XrefConnection) = Nothing
 
     ''' <summary>
     ''' The xref connections of the current run, keyed by path and insert handle. Setting Nothing
     ''' resets the list; AddToXrefDbs creates it again on first use.
     ''' </summary>
     Public Shared Property XrefDbs As Dictionary(Of String, XrefConnection)
-        Get
-            Return pXrefDbs
-        End Get
-        Set(value As Dictionary(Of String, XrefConnection))
-            pXrefDbs = value
-        End Set
-    End Property
 
     ''' <summary>
     ''' Path of the configuration database: the user setting RKVConfig_MdbFullFileName, or, when
@@ -76,7 +51,7 @@ Public Class RKVConfigDb
             Return fileName
         End Get
         Set(value As String)
-            My.Settings.RKVConfig_MdbFullFileName = If(value, "")
+            My.Settings.RKVConfig_MdbFullFileName = value
         End Set
     End Property
 
@@ -95,15 +70,15 @@ Public Class RKVConfigDb
         If dt Is Nothing Then Return items
         For Each row As DataRow In dt.Rows
             Dim item As New RKVBase.RKVAddFuncItem()
-            item.FuncID = ColInt(row, "FUNC_ID")
-            item.FuncBez = ColStr(row, "FUNC_BEZ")
-            item.FuncInternal = ColStr(row, "FUNC_INTERNAL")
-            item.ConfigID = ColInt(row, "CONFIG_ID")
-            item.GewerkBaseID = ColInt(row, "GEWERK_BASE_ID")
-            item.GewerkDestID = ColInt(row, "GEWERK_DEST_ID")
-            item.FuncReplaceAtt = ColStr(row, "FUNC_REPLACE_ATT")
-            item.Destinationblock = ColStr(row, "DESTINATION_BLOCK")
-            item.Destinationlayer = ColStr(row, "DESTINATION_LAYER")
+            item.FuncID = CInt(row("FUNC_ID"))
+            item.FuncBez = row("FUNC_BEZ").ToString
+            item.FuncInternal = row("FUNC_INTERNAL").ToString
+            item.ConfigID = CInt(row("CONFIG_ID"))
+            item.GewerkBaseID = CInt(row("GEWERK_BASE_ID"))
+            item.GewerkDestID = CInt(row("GEWERK_DEST_ID"))
+            item.FuncReplaceAtt = row("FUNC_REPLACE_ATT").ToString
+            item.Destinationblock = row("DESTINATION_BLOCK").ToString
+            item.Destinationlayer = row("DESTINATION_LAYER").ToString
             items.Add(item)
         Next
         Return items
@@ -120,22 +95,22 @@ Public Class RKVConfigDb
         If dt Is Nothing Then Return items
         For Each row As DataRow In dt.Rows
             Dim item As New RKVBase.RKVGewerkItem()
-            item.CfgID = ColInt(row, "CONFIG_ID")
-            item.GewerkID = ColInt(row, "GEWERK_ID")
-            item.GewerkUntergruppe = ColStr(row, "GEWERK_UNTERGRUPPE")
-            item.GewerkType = ColInt(row, "GEWERK_TYPE")
-            item.GewerkTypeIsRoom = ColInt(row, "GEWERK_TYPE_IS_ROOM") <> 0
-            item.CheckGeometryType = ColInt(row, "CHECK_GEOMETRY_TYPE") <> 0
-            item.RKVResultLayerName = ColStr(row, "RESULT_LAYER")
-            item.ImportGeomLayerNames = ColStr(row, "IMPORT_GEOM_LAYERS")
-            item.ImportLabelLayerNames = ColStr(row, "IMPORT_LABEL_LAYERS")
-            item.ImportIDVar = ColStr(row, "IMPORT_ID_VAR")
-            item.GeomType = ColInt(row, "GEOM_TYPE")
-            item.GeomObjectName = ColStr(row, "GEOM_OBJECT_NAME")
-            item.LabelObjectName = ColStr(row, "LABEL_OBJECT_NAME")
-            item.IDVar = ColStr(row, "ID_VAR")
-            item.IDVar_HID = ColStr(row, "ID_VAR_HID")
-            item.ErrHyperlink = ColStr(row, "ERR_HYPERLINK")
+            item.CfgID = CInt(row("CONFIG_ID"))
+            item.GewerkID = CInt(row("GEWERK_ID"))
+            item.GewerkUntergruppe = row("GEWERK_UNTERGRUPPE").ToString
+            item.GewerkType = CInt(row("GEWERK_TYPE"))
+            item.GewerkTypeIsRoom = CInt(row("GEWERK_TYPE_IS_ROOM")) <> 0
+            item.CheckGeometryType = CInt(row("CHECK_GEOMETRY_TYPE")) <> 0
+            item.RKVResultLayerName = row("RESULT_LAYER").ToString
+            item.ImportGeomLayerNames = row("IMPORT_GEOM_LAYERS").ToString
+            item.ImportLabelLayerNames = row("IMPORT_LABEL_LAYERS").ToString
+            item.ImportIDVar = row("IMPORT_ID_VAR").ToString
+            item.GeomType = CInt(row("GEOM_TYPE"))
+            item.GeomObjectName = row("GEOM_OBJECT_NAME").ToString
+            item.LabelObjectName = row("LABEL_OBJECT_NAME").ToString
+            item.IDVar = row("ID_VAR").ToString
+            item.IDVar_HID = row("ID_VAR_HID").ToString
+            item.ErrHyperlink = row("ERR_HYPERLINK").ToString
             items.Add(item)
         Next
         Return items
@@ -150,9 +125,9 @@ Public Class RKVConfigDb
         Dim dt As DataTable = RunQuery("SELECT ATT_NAME, ATT_NAME_TRANSLATED FROM T_RKV_ATT_TRANSLATE ORDER BY ID", True)
         If dt Is Nothing Then Return coll
         For Each row As DataRow In dt.Rows
-            Dim key As String = ColStr(row, "ATT_NAME").ToUpper
+            Dim key As String = row("ATT_NAME").ToString.ToUpper
             If key <> "" AndAlso Not coll.Contains(key) Then
-                coll.Add(ColStr(row, "ATT_NAME_TRANSLATED"), key)
+                coll.Add(row("ATT_NAME_TRANSLATED").ToString, key)
             End If
         Next
         Return coll
@@ -165,22 +140,19 @@ Public Class RKVConfigDb
     ''' defaultValue. cfgID does not take part in the lookup.
     ''' </summary>
     Public Shared Function GetRkvIdFromDB(idVar As String, attString As String, cfgID As Integer, defaultValue As String) As String
-        Dim result As String = If(defaultValue, "")
         Dim attValue As String = Nothing
-        For Each entry As String In If(attString, "").Split(New String() {"\n", vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        For Each entry As String In attString.Split(New String() {"\n", vbLf}, StringSplitOptions.RemoveEmptyEntries)
             Dim pos As Integer = entry.IndexOf(":"c)
-            If pos > 0 AndAlso String.Equals(entry.Substring(0, pos).Trim, If(idVar, "").Trim, StringComparison.OrdinalIgnoreCase) Then
+            If pos > 0 AndAlso String.Equals(entry.Substring(0, pos).Trim, idVar.Trim, StringComparison.OrdinalIgnoreCase) Then
                 attValue = entry.Substring(pos + 1).Trim
                 Exit For
             End If
         Next
-        If String.IsNullOrEmpty(attValue) Then Return result
+        If String.IsNullOrEmpty(attValue) Then Return defaultValue
         Dim dt As DataTable = RunQueryParams("SELECT RKV_ID FROM T_OEBBDW_RKVMAP WHERE IFLOT_TPLNR=?", True,
                                              New System.Data.Common.DbParameter() {GetNewParameter("IFLOT_TPLNR", attValue)})
-        If dt IsNot Nothing AndAlso dt.Rows.Count = 1 AndAlso Not IsDBNull(dt.Rows(0)(0)) AndAlso CStr(dt.Rows(0)(0)) <> "" Then
-            result = CStr(dt.Rows(0)(0))
-        End If
-        Return result
+        If dt IsNot Nothing AndAlso dt.Rows.Count = 1 AndAlso dt.Rows(0)(0).ToString <> "" Then Return dt.Rows(0)(0).ToString
+        Return defaultValue
     End Function
 
     '============================================================================================================
@@ -295,22 +267,12 @@ Public Class RKVConfigDb
         Return cmd
     End Function
 
-    Private Shared Function ColStr(row As DataRow, name As String) As String
-        If Not row.Table.Columns.Contains(name) OrElse IsDBNull(row(name)) Then Return ""
-        Return CStr(row(name))
-    End Function
-
-    Private Shared Function ColInt(row As DataRow, name As String) As Integer
-        If Not row.Table.Columns.Contains(name) OrElse IsDBNull(row(name)) Then Return 0
-        Return CInt(row(name))
-    End Function
-
     '============================================================================================================
     ' Xref connections
     '============================================================================================================
 
     Private Shared Function XrefKey(xrefDwgName As String, xrefHandle As String) As String
-        Return If(xrefDwgName, "") & "|" & If(xrefHandle, "")
+        Return xrefDwgName & "|" & xrefHandle
     End Function
 
     ''' <summary>
@@ -320,23 +282,23 @@ Public Class RKVConfigDb
     ''' Nothing when the file does not exist or cannot be read (the latter is reported).
     ''' </summary>
     Public Shared Function AddToXrefDbs(xrefPath As String, xrefHandle As String, blockTransform As Matrix3d) As XrefConnection
-        If pXrefDbs Is Nothing Then pXrefDbs = New Dictionary(Of String, XrefConnection)(StringComparer.OrdinalIgnoreCase)
+        If XrefDbs Is Nothing Then XrefDbs = New Dictionary(Of String, XrefConnection)(StringComparer.OrdinalIgnoreCase)
         Dim key As String = XrefKey(xrefPath, xrefHandle)
-        If pXrefDbs.ContainsKey(key) Then Return pXrefDbs(key)
-        If String.IsNullOrEmpty(xrefPath) OrElse Not System.IO.File.Exists(xrefPath) Then Return Nothing
+        If XrefDbs.ContainsKey(key) Then Return XrefDbs(key)
+        If Not System.IO.File.Exists(xrefPath) Then Return Nothing
         Try
             Dim fullName As String = System.IO.Path.GetFullPath(xrefPath)
-            For Each conn As XrefConnection In pXrefDbs.Values
+            For Each conn As XrefConnection In XrefDbs.Values
                 If String.Equals(System.IO.Path.GetFullPath(conn.Database.Filename), fullName, StringComparison.OrdinalIgnoreCase) Then
                     Dim sharedConn As New XrefConnection(conn.TrAct, blockTransform, conn.Database)
-                    pXrefDbs.Add(key, sharedConn)
+                    XrefDbs.Add(key, sharedConn)
                     Return sharedConn
                 End If
             Next
             Dim db As New Teigha.DatabaseServices.Database(False, True)
             db.ReadDwgFile(xrefPath, System.IO.FileShare.ReadWrite, True, "")
             Dim newConn As New XrefConnection(db.TransactionManager.StartTransaction(), blockTransform, db)
-            pXrefDbs.Add(key, newConn)
+            XrefDbs.Add(key, newConn)
             Return newConn
         Catch ex As Exception
             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd(msg:="XRef konnte nicht geladen werden: " & xrefPath, addmsg:="TORTERIO.RKV.RKVConfigDb.AddToXrefDbs", Exc:=ex)
@@ -346,9 +308,9 @@ Public Class RKVConfigDb
 
     ''' <summary>The connection registered for (path, handle); Nothing for an unknown or empty key.</summary>
     Public Shared Function GetXrefConnection(xrefDwgName As String, xrefHandle As String) As XrefConnection
-        If pXrefDbs Is Nothing OrElse String.IsNullOrEmpty(xrefDwgName) Then Return Nothing
+        If XrefDbs Is Nothing Then Return Nothing
         Dim conn As XrefConnection = Nothing
-        pXrefDbs.TryGetValue(XrefKey(xrefDwgName, xrefHandle), conn)
+        XrefDbs.TryGetValue(XrefKey(xrefDwgName, xrefHandle), conn)
         Return conn
     End Function
 
@@ -373,8 +335,8 @@ Public Class RKVConfigDb
     ''' <summary>The distinct connections by database (inserts of one file share it).</summary>
     Private Shared Function DistinctXrefConnections() As List(Of XrefConnection)
         Dim result As New List(Of XrefConnection)
-        If pXrefDbs Is Nothing Then Return result
-        For Each conn As XrefConnection In pXrefDbs.Values
+        If XrefDbs Is Nothing Then Return result
+        For Each conn As XrefConnection In XrefDbs.Values
             If Not result.Exists(Function(c) c.Database Is conn.Database) Then result.Add(conn)
         Next
         Return result
@@ -403,7 +365,7 @@ Public Class RKVConfigDb
             If conn.TrAct IsNot Nothing Then conn.TrAct.Dispose()
             conn.Database.Dispose()
         Next
-        pXrefDbs = Nothing
+        XrefDbs = Nothing
     End Sub
 
 End Class

@@ -12,27 +12,16 @@ Namespace TORTERIOAcadConn
         ''' The COM document (IAcadDocument) of doc. arg2 is accepted for the callers' parameter
         ''' form; its meaning is not derivable from the calls, and it is not used.
         ''' </summary>
-        Public Shared Function getAcadDocCOM(ByVal doc As Document, Optional ByVal arg2 As Boolean = True) As IAcadDocument
+        Public Shared Function getAcadDocCOM(ByVal doc As Document, ByVal arg2 As Boolean) As IAcadDocument
             Return CType(doc.GetAcadDocument(), IAcadDocument)
         End Function
 
         ''' <summary>
-        ''' Closes doc if it is open in docs: with save it is saved under its own name first,
-        ''' otherwise its changes are discarded. discard is accepted for the callers' parameter form
-        ''' (a drawing closed without save is always discarded).
+        ''' Closes doc: with save it is saved under its own name first, otherwise its changes are
+        ''' discarded. docs and discard are accepted for the callers' parameter form.
         ''' </summary>
         Public Shared Sub closeAcadDocument(ByVal docs As DocumentCollection, ByVal doc As Document, ByVal save As Boolean, ByVal discard As Boolean)
-            Dim isOpen As Boolean = False
-            For Each d As Document In docs
-                If d Is doc Then isOpen = True : Exit For
-            Next
-            If Not isOpen Then Return
-
-            If save Then
-                doc.CloseAndSave(doc.Name)
-            Else
-                doc.CloseAndDiscard()
-            End If
+            If save Then doc.CloseAndSave(doc.Name) Else doc.CloseAndDiscard()
         End Sub
 
     End Class

@@ -50,11 +50,9 @@ Namespace TORTERIOAcadConn
 
         ''' <summary>
         ''' Gives the focus to the drawing before interactive picks. The stand-in host has no window,
-        ''' so this makes the active document the current one again.
+        ''' so there is nothing to do.
         ''' </summary>
         Public Shared Sub AcSetFocus()
-            Dim doc As Document = AcadDocument_Current
-            If doc IsNot Nothing Then Application.DocumentManager.MdiActiveDocument = doc
         End Sub
 
     End Class

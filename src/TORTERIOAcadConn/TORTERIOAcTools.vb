@@ -57,7 +57,7 @@ Namespace TORTERIOAcadConn
         ''' Selects every model-space object on the layer layerName. Returns Nothing when nothing is
         ''' found; addMsg then adds a warning to the message list.
         ''' </summary>
-        Public Function getSelectionSet(ByVal ed As Editor, ByVal layerName As String, Optional ByVal addMsg As Boolean = False) As SelectionSet
+        Public Function getSelectionSet(ByVal ed As Editor, ByVal layerName As String, ByVal addMsg As Boolean) As SelectionSet
             Dim filter As New List(Of TypedValue) From {New TypedValue(DxfCode.LayerName, layerName)}
             Return selectAllFiltered(ed, filter, addMsg, "getSelectionSet", "Keine Objekte auf Layer '" & layerName & "' gefunden")
         End Function
@@ -223,7 +223,7 @@ Namespace TORTERIOAcadConn
             Dim bref As New BlockReference(pnt, btrId)
             bref.ScaleFactors = scale
             bref.Rotation = dRotation
-            If layerId.IsValid Then bref.LayerId = layerId
+            bref.LayerId = layerId
             Dim brefId As ObjectId = modelSpace.AppendEntity(bref)
             TrAct.AddNewlyCreatedDBObject(bref, True)
 
@@ -251,7 +251,7 @@ Namespace TORTERIOAcadConn
         ''' </summary>
         Public Function BlockRefGetAttValue(ByVal TrAct As Transaction, ByVal att As AttributeCollection, ByVal tagName As String) As String
             Dim attRef As AttributeReference = BlockRefGetAttRef(TrAct, att, tagName, Teigha.DatabaseServices.OpenMode.ForRead)
-            If attRef Is Nothing OrElse attRef.TextString Is Nothing Then Return ""
+            If attRef Is Nothing Then Return ""
             Return attRef.TextString
         End Function
 
@@ -274,7 +274,6 @@ Namespace TORTERIOAcadConn
         ''' </summary>
         Public Function BlockRefGetAttRef(ByVal TrAct As Transaction, ByVal att As AttributeCollection, ByVal tagName As String,
                                           Optional ByVal openMode As OpenMode = Teigha.DatabaseServices.OpenMode.ForRead) As AttributeReference
-            If att Is Nothing Then Return Nothing
             For Each attId As ObjectId In att
                 If attId.IsValid AndAlso Not attId.IsErased Then
                     Dim attRef As AttributeReference = TryCast(TrAct.GetObject(attId, openMode), AttributeReference)
@@ -306,7 +305,7 @@ Namespace TORTERIOAcadConn
         ''' and it is not used.
         ''' </summary>
         Public Function selectSingle_byGeomName(ByVal trAct As Transaction, ByVal doc As Document, ByVal prompt As String, ByVal dxfClassName As String,
-                                                ByVal openMode As OpenMode, Optional ByVal arg6 As Boolean = True) As DBObject
+                                                ByVal openMode As OpenMode, ByVal arg6 As Boolean) As DBObject
             Do
                 Dim res As PromptEntityResult = doc.Editor.GetEntity(prompt)
                 Select Case res.Status

@@ -39,8 +39,7 @@ Namespace TORTERIOAcadConn
             ElseIf TypeOf crv Is Arc Then
                 Dim a As Arc = CType(crv, Arc)
                 Dim sweep As Double = a.EndAngle - a.StartAngle
-                While sweep <= 0 : sweep += 2 * Math.PI : End While
-                While sweep > 2 * Math.PI : sweep -= 2 * Math.PI : End While
+                If sweep <= 0 Then sweep += 2 * Math.PI
                 addPoint(pnts, a.StartPoint)
                 addArcInner(pnts, a.Center, a.Radius, a.StartAngle, sweep, arcStep)
                 addPoint(pnts, a.EndPoint)

@@ -41,7 +41,7 @@ Namespace TORTERIOTools
         Public Sub MessageAdd(ByVal msg As String, Optional ByVal addmsg As String = "", Optional ByVal Exc As System.Exception = Nothing,
                               Optional ByVal MsgType As MsgTypes = MsgTypes.[Error], Optional ByVal arg5 As Boolean = False, Optional ByVal arg6 As Object = Nothing)
             LastID += 1
-            Messages.Add(New MessageItem With {.ID = LastID, .Msg = If(msg, ""), .AddMsg = If(addmsg, ""), .Exc = Exc, .MsgType = MsgType})
+            Messages.Add(New MessageItem With {.ID = LastID, .Msg = msg, .AddMsg = addmsg, .Exc = Exc, .MsgType = MsgType})
         End Sub
 
         ''' <summary>

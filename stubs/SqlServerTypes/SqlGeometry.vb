@@ -22,7 +22,6 @@ Namespace Global.Microsoft.SqlServer.Types
         ''' in SQL Server.
         ''' </summary>
         Public Shared Function STGeomFromText(text As System.Data.SqlTypes.SqlChars, srid As Integer) As SqlGeometry
-            If text Is Nothing OrElse text.IsNull Then Throw New System.ArgumentNullException(NameOf(text))
             Dim geometry As NetTopologySuite.Geometries.Geometry = New WKTReader().Read(New String(text.Value))
             geometry.SRID = srid
             Return New SqlGeometry(geometry)
