@@ -58,7 +58,7 @@ Public Class GeomLibTests
             Application.DocumentManager.MdiActiveDocument = host
             Dim xref As BlockReference
             Using tr = host.TransactionManager.StartTransaction()
-                Dim def As New BlockTableRecord With {.Name = "XR", .PathName = xfile}
+                Dim def As New BlockTableRecord With {.Name = "XR", .PathName = "x.dwg"}
                 CType(tr.GetObject(host.Database.BlockTableId, OpenMode.ForWrite), BlockTable).Add(def)
                 tr.AddNewlyCreatedDBObject(def, True)
                 xref = New BlockReference(New Point3d(100, 0, 0), def.ObjectId)
@@ -257,6 +257,7 @@ Public Class GeomLibTests
             Assert.True(Save(b, res))
             Dim geom = RKVGeomLib.inMemoryTableGeom.Select("RKV_ID = 'R1'").Single
             Assert.Equal("POLYGON ((0 0, 8 0, 8 5, 0 5, 0 0))", geom("GEOM_TEXT"))
+            Assert.Equal({"plan.dwg"}, RKVGeomLib.inMemoryTableDrawingRef.Rows.Cast(Of DataRow).Concat({geom}).Select(Function(r) r("DWG_NAME")).Distinct)
             Assert.Equal("POINT (4 2)", geom("GEOMANN_TEXT"))
             Assert.Equal(RKVGeomLib.inMemoryTableAreas.Select("RKV_ID = 'R1'").Single()("ID"), geom("ID"))
             Assert.Equal(2, RKVGeomLib.inMemoryTableDrawingRef.Rows.Count)

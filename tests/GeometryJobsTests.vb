@@ -16,11 +16,6 @@ Public Class GeometryJobsTests
     <Fact>
     Public Sub MoveBasePoint_ReplacesLabelsAtTheFarEndOfTheirLeaders()
         Using b As New Bench
-            Dim sym = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(Path.GetDirectoryName(GetType(RKVConfigDb).Assembly.Location))), "Symbols", "RKV", "OENorm_6241", "AR_RA_RAUMBLOCK.dwg")
-            Using side As New Database(False, True)
-                side.ReadDwgFile(sym, FileShare.Read, True, "")
-                b.Doc.Database.Insert("AR_RA_RAUMBLOCK", side, False)
-            End Using
             b.Block("RAUMSTEMPEL", "RAUMTXT", 10, 10, Stempel.Split(","c))
             b.Block("RAUMSTEMPEL", "RAUMTXT", 40, 10, Stempel.Replace("RNR=5", "RNR=6").Replace("GS=U1", "GS=O2").Replace("RT=A", "RT=0").Split(","c))
             b.Block("RAUMSTEMPEL", "RAUMTXT", 70, 10, Stempel.Split(","c))
@@ -77,7 +72,7 @@ Public Class GeometryJobsTests
             Viewports(b, New Viewport With {.Width = 200, .Height = 100, .ViewCenter = New Point2d(50, 25), .ViewHeight = 50},
                       New Viewport With {.Width = 100, .Height = 100, .ViewCenter = New Point2d(500, 500), .ViewHeight = 200, .TwistAngle = 0.5})
             b.AddFunc("SUB_GEN_AFBLOCKS", replaceAtt:="LAYOUTNAME", destBlock:=frame, destLayer:="AF")
-            b.Run()
+            Assert.Contains("2 Attribute aktualisiert", b.Run())
 
             Dim r = b.OnLayer("AF").OfType(Of BlockReference).OrderBy(Function(x) x.Position.X).ToList
             Assert.Equal({"(50,25,0) 100x50 0", "(500,500,0) 200x200 0.5"}, r.Select(Function(x) x.Position.ToString & " " & x.ScaleFactors.X & "x" & x.ScaleFactors.Y & " " & x.Rotation))

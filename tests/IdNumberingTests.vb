@@ -40,6 +40,27 @@ Public Class IdNumberingTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Room stamps (labels) inside a floor get floor ID + "-000-" + number in their own ID
+    ''' attribute; a stamp without that attribute uses up no number.
+    ''' </summary>
+    <Fact>
+    Public Sub RoomLabelsAreNumberedInTheirIdAttribute()
+        Using b As New Bench
+            b.Gewerk(1, 3, "GESCHOSS", "GESCHTXT", idVar:="GESCH_ID")
+            b.Gewerk(2, 3, "RAUM", "RAUMTXT")
+            b.AddFunc("BRABELIX_SUB_CALCROOMID", 1, 2)
+            b.Poly("GESCHOSS", True, 0, 0, 40, 0, 40, 20, 0, 20)
+            b.Block("GESCHLABEL", "GESCHTXT", 1, 19, "GESCH_ID=EG")
+            Dim s1 = b.Block("STEMPEL", "RAUMTXT", 5, 5, "RAUM_ID=")
+            b.Block("STEMPEL2", "RAUMTXT", 15, 5, "NAME=ohne")
+            Dim s2 = b.Block("STEMPEL", "RAUMTXT", 25, 5, "RAUM_ID=")
+
+            Assert.Contains("2 Blöcke aktualisiert", b.Run())
+            Assert.Equal({"EG-000-001", "EG-000-002"}, {b.Att(s1, "RAUM_ID"), b.Att(s2, "RAUM_ID")}.OrderBy(Function(s) s))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub CellIdIsNotYetImplemented()
         Using b As New Bench

@@ -1343,6 +1343,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                 BLRaumBez.TextString = layoutOb.LayoutName
                                 BLRaumBez.WidthFactor = 1
                                 BLRaumBez.Height = 1
+                                count = count + 1
 
                             Else
                                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd(msg:="Block wurde nicht gefunden(" & Pathname & ")", addmsg:="TORTERIO.RKV.RKVAddFunc.AddFunc_GEN_AF_Blocks")
@@ -1824,7 +1825,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                         ' existing IDs stay as they are.
                                         If Dest1OBJ.IDValue = String.Empty AndAlso (CType(Dest1OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultLabel)) OrElse CType(Dest1OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultPoint))) Then
                                             Dim PntDest1 As Point3d
-                                            If TypeOf Dest1OBJ Is RKVBase.RKVResultPoint Then
+                                            If CType(Dest1OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultPoint)) Then
                                                 PntDest1 = DirectCast(Dest1OBJ, RKVBase.RKVResultPoint).Point
                                             ElseIf TypeOf Dest1OBJ Is RKVBase.RKVResultLabel Then
                                                 PntDest1 = DirectCast(Dest1OBJ, RKVBase.RKVResultLabel).Point
@@ -1836,7 +1837,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                                 ' Format pads to three digits and simply grows past
                                                 ' 999.
                                                 Dim dNewID As String = BaseIDStr & "-" & TypChar & Format(count, "000")
-                                                If TypeOf Dest1OBJ Is RKVBase.RKVResultPoint Then
+                                                If CType(Dest1OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultPoint)) Then
                                                     ' Point objects are blocks, written through the
                                                     ' transaction of the drawing they belong to.
                                                     Dim BlkRef As BlockReference = TrAct3.GetObject(DirectCast(DirectCast(Dest1OBJ, RKVBase.RKVResultPoint), RKVBase.RKVResultObj).pOrigEntID, OpenMode.ForWrite)

@@ -327,7 +327,7 @@ Public Module RKVBase
             _rkvEntID = rkvEntID
             pGewerkID = GewerkID
             pConfigID = ConfigID
-            pAcadDocName = If(docName, "")
+            pAcadDocName = System.IO.Path.GetFileName(If(docName, ""))
             pOrigEntInModelSpace = inModelSpace
         End Sub
 
@@ -367,7 +367,7 @@ Public Module RKVBase
                 Return pConfigID
             End Get
         End Property
-        ''' <summary>The host drawing name.</summary>
+        ''' <summary>The host drawing's file name.</summary>
         Public ReadOnly Property pAcadDocName As String
         ''' <summary>METADATA column: the xref drawing the object comes from, "" for host objects.</summary>
         Public ReadOnly Property Metadata As String

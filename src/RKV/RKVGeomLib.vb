@@ -389,7 +389,7 @@ Public Class RKVGeomLib
                 Dim TBtr As BlockTableRecord = TrAct.GetObject(TBlkRef.BlockTableRecord, Teigha.DatabaseServices.OpenMode.ForRead)
                 If TBtr.IsFromExternalReference AndAlso TBtr.PathName.Length > 0 Then
                     Dim xrefPath As String = TBtr.PathName
-                    If System.IO.File.Exists(xrefPath) = False Then xrefPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(acaddoc.Name) & "\", xrefPath)
+                    If System.IO.File.Exists(xrefPath) = False Then xrefPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(acaddoc.Name), xrefPath)
                     RKVConfigDb.AddToXrefDbs(xrefPath, TBlkRef.Handle.Value.ToString, TBlkRef.BlockTransform)
                     Dim tXRefEntsDict As Dictionary(Of String, Dictionary(Of String, DBObjectCollection)) = LoadFromFile(TrAct, acaddoc, xrefPath, GewerkItem.ImportLabelLayerNames, TBlkRef.BlockTransform, Not TBtr.IsFromOverlayReference, RKVConfigDb.GetXrefConnection(xrefPath, TBlkRef.Handle.Value.ToString), TBlkRef, True)
 
@@ -2391,7 +2391,7 @@ Public Class RKVGeomLib
                                                     RKVConfigDb.GetNewParameter("GEWERK_ID", resObj.GewerkID),
                                                     RKVConfigDb.GetNewParameter("CONFIG_ID", resObj.ConfigID),
                                                     RKVConfigDb.GetNewParameter("RKV_ID", DbText(resObj.IDValue)),
-                                                    RKVConfigDb.GetNewParameter("DWG_NAME", DbText(getAcadDocFileName(AcadDoc))),
+                                                    RKVConfigDb.GetNewParameter("DWG_NAME", DbText(resObj.pAcadDocName)),
                                                     RKVConfigDb.GetNewParameter("DWF_NAME", DbText(tLayout.dwfName)),
                                                     RKVConfigDb.GetNewParameter("HANDLE", Hex(resObj.pOrigEntID.Handle.Value)),
                                                     RKVConfigDb.GetNewParameter("UPDATE_DATE", CDateStr),

@@ -189,7 +189,7 @@ Namespace TORTERIOAcadConn
         ''' with an attribute reference for each non-constant attribute definition of the block.
         ''' symbolDWG is a drawing file (its name without extension is the block name; the file is
         ''' read into a side database and inserted as a block definition) or the name of a block
-        ''' already defined in the drawing. With checkExisting an existing definition of that name is
+        ''' already defined in the drawing or of a drawing in the plug-in's Symbols\RKV\OENorm_6241. With checkExisting an existing definition of that name is
         ''' used instead of reading the file. When the block can be found neither way: with MsgType
         ''' NotSet a FileNotFoundException is thrown, otherwise a message of type MsgType is added
         ''' and ObjectId.Null returned. Returns the id of the new block reference.
@@ -199,6 +199,9 @@ Namespace TORTERIOAcadConn
                                        ByVal MsgType As MsgTypes) As ObjectId
             Dim db As Database = modelSpace.Database
             Dim bt As BlockTable = CType(TrAct.GetObject(db.BlockTableId, Teigha.DatabaseServices.OpenMode.ForRead), BlockTable)
+            ' A bare name that the drawing does not define is read from the plug-in's symbol folder.
+            Dim symbolFile As String = System.IO.Path.Combine(New System.IO.DirectoryInfo(My.Application.Info.DirectoryPath).Parent.Parent.FullName, "Symbols\RKV\OENorm_6241\" & symbolDWG & ".dwg")
+            If Not System.IO.File.Exists(symbolDWG) AndAlso Not bt.Has(symbolDWG) AndAlso System.IO.File.Exists(symbolFile) Then symbolDWG = symbolFile
             Dim fileExists As Boolean = System.IO.File.Exists(symbolDWG)
 
             ' A bare block name is used as is; a file name gives its name without extension.
