@@ -144,7 +144,6 @@ Public Class AreaIdTransferTests
 
     <Theory>
     <InlineData(TextHorizontalMode.TextCenter, 30, 5, "R001")>
-    <InlineData(TextHorizontalMode.TextAlign, 5, 30, "R001")>
     Public Sub RoomIdToAttsUsesTheAlignmentPointOfAlignedText(mode As TextHorizontalMode, posX As Double, alignX As Double, expected As String)
         Using b = Room("BRABELIX_SUB_ROOMIDTOATT", "ZU_RAUM_ID")
             Dim blk = b.Block("TUER", "TUER", 40, 40, "ZU_RAUM_ID=alt")

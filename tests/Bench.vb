@@ -2,6 +2,7 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports Bricscad.ApplicationServices
 Imports Mono.Data.Sqlite
+Imports System.Configuration
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -16,6 +17,8 @@ Public Class Bench
     Public ReadOnly DwgFile As String
     Public Doc As Document
     Public Settings As New RKVSettings
+    ''' <summary>The plug-in's user settings (My.Settings).</summary>
+    Public Shared ReadOnly UserSettings As ApplicationSettingsBase = GetType(RKVConfigDb).Assembly.GetType("TORTERIO.My.MySettings").GetProperty("Default").GetValue(Nothing)
 
     Public Sub New()
         Folder = Path.Combine(Path.GetTempPath(), "rkv_" & Guid.NewGuid.ToString("N"))
@@ -23,7 +26,7 @@ Public Class Bench
         Dim dbFile = Path.Combine(Folder, "RKVConfig.mdb")
         Dim schema = Path.Combine(Path.GetDirectoryName(GetType(RKVConfigDb).Assembly.Location), "RKVConfig.sql")
         SqlOn(dbFile, File.ReadAllText(schema))
-        RKVConfigDb.RKVConfig_MdbFullFileName = dbFile
+        UserSettings("RKVConfig_MdbFullFileName") = dbFile
         DwgFile = Path.Combine(Folder, "plan.dwg")
         Using db As New Database(True, True)
             db.SaveAs(DwgFile, DwgVersion.Current)

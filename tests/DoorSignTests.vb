@@ -149,7 +149,7 @@ End Class
 ''' </summary>
 Friend Class SavedDefaults
     Implements IDisposable
-    Public ReadOnly Settings As ApplicationSettingsBase = GetType(RKVConfigDb).Assembly.GetType("TORTERIO.My.MySettings").GetProperty("Default").GetValue(Nothing)
+    Public ReadOnly Settings As ApplicationSettingsBase = Bench.UserSettings
     Private ReadOnly names As String() = {"addFunc_TurschID_Praef", "addFunc_TurschID_Trenn", "RKVConfig_MdbFullFileName"}
     Private ReadOnly saved As Object()
 

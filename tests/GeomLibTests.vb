@@ -252,7 +252,7 @@ Public Class GeomLibTests
             Rooms(b, "R1", "R2")
             Dim res = Collect(b)
             ShowOn(res, "Layout1")
-            RKVConfigDb.RKVConfig_MdbFullFileName = Path.Combine(b.Folder, "plan.webdef")
+            Bench.UserSettings("RKVConfig_MdbFullFileName") = Path.Combine(b.Folder, "plan.webdef")
             b.Settings.RKVConfig_WriteGeometrytable = True
             Assert.True(Save(b, res))
             Dim geom = RKVGeomLib.inMemoryTableGeom.Select("RKV_ID = 'R1'").Single

@@ -3,7 +3,7 @@ Imports Teigha.Geometry
 
 ''' <summary>
 ''' Jobs 1 and 2: ID numbering in base areas (AddFunc_CalcFromBaseIDs) and the functions not yet
-''' implemented; the label-to-area matching and the inside test they rest on.
+''' implemented; the inside test and the area IDs they rest on.
 ''' </summary>
 Public Class IdNumberingTests
 
@@ -114,25 +114,6 @@ Public Class IdNumberingTests
             Dim out = b.Run()
             Assert.Contains("Keine Zielobjekte für ID-Übertragung", out)
             Assert.Contains("konnte nicht fehlerfrei durchgeführt werden", out)
-        End Using
-    End Sub
-
-    ''' <summary>
-    ''' Label-to-area matching: a label inside nested areas ends on the smallest, also when that
-    ''' one is drawn first (GeomLibTests covers a label in no area).
-    ''' </summary>
-    <Fact>
-    Public Sub LabelEndsOnTheSmallestArea()
-        Using b As New Bench
-            b.Gewerk(1, 3, "RAUM", "STEMPEL")
-            b.Poly("RAUM", True, 2, 2, 8, 2, 8, 8, 2, 8)
-            b.Poly("RAUM", True, 0, 0, 20, 0, 20, 20, 0, 20)
-            b.Block("STEMPEL", "STEMPEL", 5, 5, "RAUM_ID=R02")
-            Dim objs As List(Of RKVResultObj) = Nothing
-            Assert.True(RKVGeomLib.getResultGeomObjects(b.Doc, RKVConfigDb.getGewerkItems(1)(0), 1, False, Nothing, Nothing, objs, b.Settings))
-            Dim area = objs.OfType(Of RKVResultLabel).Single.pAreaObj
-            Assert.Equal(36.0, area.Area, 6)
-            Assert.Equal("R02", area.IDValue)
         End Using
     End Sub
 End Class

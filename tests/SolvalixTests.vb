@@ -165,12 +165,14 @@ Public Class SolvalixTests
 
     ''' <summary>Without ABC- IDs numbering starts at 1; a location with several rows gets the next number too.</summary>
     <Theory>
-    <InlineData("('F2', '')", "ABC-001")>
-    <InlineData("('F2', 'ABC-005'), ('F2', 'ABC-006')", "ABC-007")>
-    Public Sub GeschIdNumbering(rows As String, expected As String)
+    <InlineData("ABC-001", "")>
+    <InlineData("ABC-007", "ABC-005", "ABC-006")>
+    Public Sub GeschIdNumbering(expected As String, ParamArray rkvIds() As String)
         Using b As New Bench
             Rename(b, "ABC_EG.dwg")
-            b.Sql("INSERT INTO T_OEBBDW_RKVMAP VALUES " & rows)
+            For Each rkvId In rkvIds
+                b.Sql("INSERT INTO T_OEBBDW_RKVMAP VALUES ('F2', ?)", rkvId)
+            Next
             b.AddFunc("SOLVALIX_GESCHID")
             Dim fl = Floors(b, "F2")(0)
             b.Run()

@@ -6,8 +6,8 @@ Imports System.Text.RegularExpressions
 Namespace RKV
 ''' <summary>
 ''' The RKV domain types: settings, configured add functions and trades, the select filter and the
-''' result objects made from drawing entities. It is a Module, so its nested types are visible
-''' unqualified in namespace TORTERIO.RKV (RKVGeomLib uses them without an import).
+''' result objects made from drawing entities. As a Module its nested types are visible
+''' unqualified in namespace TORTERIO.RKV.
 ''' </summary>
 Public Module RKVBase
 
@@ -307,11 +307,9 @@ Public Module RKVBase
     ''' colours are read from the source entity through the transaction the caller passes.
     ''' </summary>
     Public MustInherit Class RKVResultObj
-        Friend _rkvEntID As ObjectId
-        Private _idValue As String = ""
-        Private _idValueHID As String = ""
-        Private _errString As String = ""
-        Private _idDoubled As Boolean = False
+        Private pIdValue As String = ""
+        Private pIdValueHID As String = ""
+        Private pIdDoubled As Boolean = False
         ''' <summary>Outline or line points in host coordinates (empty for points and labels).</summary>
         Friend pGeomPnts As New List(Of Point3d)
 
@@ -324,7 +322,7 @@ Public Module RKVBase
 
         Protected Sub New(origEntID As ObjectId, rkvEntID As ObjectId, GewerkID As Integer, ConfigID As Integer, docName As String, inModelSpace As Boolean, XRefMatrix As Matrix3d)
             pOrigEntID = origEntID
-            _rkvEntID = rkvEntID
+            pRkvEntID = rkvEntID
             pGewerkID = GewerkID
             pConfigID = ConfigID
             pAcadDocName = System.IO.Path.GetFileName(If(docName, ""))
@@ -337,11 +335,7 @@ Public Module RKVBase
         ''' <summary>The source entity (block, text, polyline, hatch ...).</summary>
         Public ReadOnly Property pOrigEntID As ObjectId
         ''' <summary>The created result entity; for points and labels the source entity itself.</summary>
-        Public ReadOnly Property pRkvEntID As ObjectId
-            Get
-                Return _rkvEntID
-            End Get
-        End Property
+        Public Property pRkvEntID As ObjectId
         ''' <summary>True when the source entity is owned directly by the host model space.</summary>
         Public ReadOnly Property pOrigEntInModelSpace As Boolean
         Public ReadOnly Property pIsFromXRef As Boolean
@@ -384,40 +378,40 @@ Public Module RKVBase
         ''' <summary>The ID value; never Nothing (Nothing is stored as "").</summary>
         Public Property pIDResultValue As String
             Get
-                Return _idValue
+                Return pIdValue
             End Get
             Set(value As String)
-                _idValue = If(value, "")
+                pIdValue = If(value, "")
             End Set
         End Property
         Public Property pIDResultValue_HID As String
             Get
-                Return _idValueHID
+                Return pIdValueHID
             End Get
             Set(value As String)
-                _idValueHID = If(value, "")
+                pIdValueHID = If(value, "")
             End Set
         End Property
         Public ReadOnly Property IDValue As String
             Get
-                Return _idValue
+                Return pIdValue
             End Get
         End Property
         Public ReadOnly Property IDValue_HID As String
             Get
-                Return _idValueHID
+                Return pIdValueHID
             End Get
         End Property
         ''' <summary>A valid ID: not empty and not doubled (see getDoubleIDs).</summary>
         Public ReadOnly Property IDisOK As Boolean
             Get
-                Return _idValue.Trim.Length > 0 AndAlso Not _idDoubled
+                Return pIdValue.Trim.Length > 0 AndAlso Not pIdDoubled
             End Get
         End Property
         ''' <summary>Set by getDoubleIDs.</summary>
         Public ReadOnly Property IDisDoubled As Boolean
             Get
-                Return _idDoubled
+                Return pIdDoubled
             End Get
         End Property
 
@@ -427,44 +421,37 @@ Public Module RKVBase
         ''' asked. Error objects are not compared. Returns IDisDoubled.
         ''' </summary>
         Public Function getDoubleIDs(objs As List(Of RKVResultObj), sameGewerk As Boolean, sameType As Boolean) As Boolean
-            _idDoubled = False
-            Dim myId As String = _idValue.Trim
+            pIdDoubled = False
+            Dim myId As String = pIdValue.Trim
             If myId.Length > 0 AndAlso Not TypeOf Me Is RKVResultErrorObj Then
                 For Each o As RKVResultObj In objs
                     If o IsNot Me AndAlso Not TypeOf o Is RKVResultErrorObj AndAlso
                         o.pIDResultValue.Trim = myId AndAlso
                         (Not sameGewerk OrElse o.pGewerkID = pGewerkID) AndAlso
                         (Not sameType OrElse o.GetType.Equals(Me.GetType)) Then
-                        _idDoubled = True
+                        pIdDoubled = True
                         Exit For
                     End If
                 Next
             End If
-            Return _idDoubled
+            Return pIdDoubled
         End Function
 
         ''' <summary>The error text; several errors are joined with "; ".</summary>
-        Public Property pErrString As String
-            Get
-                Return _errString
-            End Get
-            Set(value As String)
-                _errString = If(value, "")
-            End Set
-        End Property
+        Public Property pErrString As String = ""
 
         Public Sub addErrString(msg As String)
             If msg Is Nothing OrElse msg.Length = 0 Then Return
-            If _errString.Length > 0 Then
-                _errString &= "; " & msg
+            If pErrString.Length > 0 Then
+                pErrString &= "; " & msg
             Else
-                _errString = msg
+                pErrString = msg
             End If
         End Sub
 
         Public ReadOnly Property hasErrors As Boolean
             Get
-                Return _errString.Length > 0 OrElse TypeOf Me Is RKVResultErrorObj
+                Return pErrString.Length > 0 OrElse TypeOf Me Is RKVResultErrorObj
             End Get
         End Property
 
@@ -503,8 +490,8 @@ Public Module RKVBase
         End Function
 
         ''' <summary>
-        ''' The ATTRIBUTES string: "NAME:value\n" per attribute ("\n" as the two characters GL also
-        ''' writes after UfLinieLaenge). "" for objects without attributes.
+        ''' The ATTRIBUTES string: "NAME:value\n" per attribute ("\n" as two characters, as after
+        ''' UfLinieLaenge in saveGeomToDB). "" for objects without attributes.
         ''' </summary>
         Public Overridable Function getAttributesSqlStr(trAct As Transaction, Optional AttTransColl As Collection = Nothing) As String
             Return ""
@@ -587,7 +574,7 @@ Public Module RKVBase
         ''' split when the area was made.
         ''' </summary>
         Public Shared Function isInsidePolygon(area As RKVResultArea, pnt As Point3d, tol As Double, segDist As Double, rayPasses As Integer, rayAllowedFails As Integer) As Boolean
-            Return pointInPoly(area._outline, pnt, tol, rayPasses, rayAllowedFails)
+            Return pointInPoly(area.pOutline, pnt, tol, rayPasses, rayAllowedFails)
         End Function
 
         ''' <summary>
@@ -627,7 +614,7 @@ Public Module RKVBase
                         For Each lp As AreaOutline In loops
                             Dim a As New RKVResultArea(tent.ObjectId, ObjectId.Null, GewerkID, ConfigID, docName, inMs, XRefMatrix)
                             a.setOutline(lp.Pnts, lp.Z, lp.Area, lp.Length)
-                            a._rkvEntID = appendResultPoly(TrAct, ModSp, lp.Pnts, True, resLayerID)
+                            a.pRkvEntID = appendResultPoly(TrAct, ModSp, lp.Pnts, True, resLayerID)
                             result.Add(a)
                         Next
                     Case 2
@@ -636,7 +623,7 @@ Public Module RKVBase
                         If pts IsNot Nothing AndAlso pts.Count >= 2 Then
                             Dim l As New RKVResultLine(tent.ObjectId, ObjectId.Null, GewerkID, ConfigID, docName, inMs, XRefMatrix)
                             l.pGeomPnts = to3d(pts, z)
-                            l._rkvEntID = appendResultPoly(TrAct, ModSp, pts, False, resLayerID)
+                            l.pRkvEntID = appendResultPoly(TrAct, ModSp, pts, False, resLayerID)
                             result.Add(l)
                         ElseIf pts IsNot Nothing Then
                             errText = "Linie ohne Länge"
@@ -743,9 +730,9 @@ Public Module RKVBase
             ElseIf TypeOf tent Is Circle Then
                 Dim c As Circle = tent
                 If c.Radius <= 0 Then Return "Kreis ohne Radius"
-                Dim pts As New List(Of Point2d)
-                Dim cnt As Integer = Math.Max(8, segCount(c.Radius, 2 * Math.PI, segDist))
-                addArc(pts, c.Center.X, c.Center.Y, c.Radius, 0, 2 * Math.PI, cnt, 0, cnt - 1)
+                ' At least 8 pieces, so a small circle keeps its area.
+                Dim pts As List(Of Point2d) = curvePoints(c, If(segDist > 0, Math.Min(segDist, Math.PI * c.Radius / 4), segDist))
+                pts.RemoveAt(pts.Count - 1)
                 loops.Add(New AreaOutline With {.Pnts = pts, .Z = c.Center.Z, .Area = Math.PI * c.Radius * c.Radius, .Length = 2 * Math.PI * c.Radius})
             ElseIf TypeOf tent Is Hatch Then
                 ' Every outer loop is an area; inner loops lying inside it are subtracted from its
@@ -787,10 +774,13 @@ Public Module RKVBase
                 bulges.RemoveAt(bulges.Count - 1)
             End If
             If verts.Count < 2 OrElse (verts.Count < 3 AndAlso bulges.TrueForAll(Function(b) b = 0)) Then Return "Fläche mit weniger als 3 Punkten"
-            Dim len As Double, ar As Double
-            Dim pts As List(Of Point2d) = segmentLoop(verts, bulges, True, segDist, len, ar)
-            If ar <= 0 Then Return "Fläche ohne Flächeninhalt"
-            loops.Add(New AreaOutline With {.Pnts = pts, .Z = z, .Area = ar, .Length = len})
+            Dim pl As New Polyline
+            For i As Integer = 0 To verts.Count - 1
+                pl.AddVertexAt(i, verts(i), bulges(i), 0, 0)
+            Next
+            pl.Closed = True
+            If pl.Area <= 0 Then Return "Fläche ohne Flächeninhalt"
+            loops.Add(New AreaOutline With {.Pnts = polylinePoints(pl, segDist, True), .Z = z, .Area = pl.Area, .Length = pl.Length})
             Return ""
         End Function
 
@@ -799,27 +789,10 @@ Public Module RKVBase
         ''' other entities.
         ''' </summary>
         Private Shared Function linePoints(tent As Entity, segDist As Double, ByRef z As Double) As List(Of Point2d)
-            If TypeOf tent Is Polyline Then
-                Dim pl As Polyline = tent
-                z = pl.Elevation
-                Return polylinePoints(pl, segDist, False)
-            ElseIf TypeOf tent Is Line Then
-                Dim ln As Line = tent
-                z = ln.StartPoint.Z
-                Return New List(Of Point2d) From {New Point2d(ln.StartPoint.X, ln.StartPoint.Y), New Point2d(ln.EndPoint.X, ln.EndPoint.Y)}
-            ElseIf TypeOf tent Is Arc Then
-                Dim ar As Arc = tent
-                z = ar.Center.Z
-                Dim sweep As Double = ar.EndAngle - ar.StartAngle
-                While sweep <= 0
-                    sweep += 2 * Math.PI
-                End While
-                Dim cnt As Integer = segCount(ar.Radius, sweep, segDist)
-                Dim pts As New List(Of Point2d)
-                addArc(pts, ar.Center.X, ar.Center.Y, ar.Radius, ar.StartAngle, sweep, cnt, 0, cnt)
-                Return pts
-            End If
-            Return Nothing
+            If Not (TypeOf tent Is Polyline OrElse TypeOf tent Is Line OrElse TypeOf tent Is Arc) Then Return Nothing
+            Dim crv As Curve = tent
+            z = crv.StartPoint.Z
+            Return curvePoints(crv, segDist)
         End Function
 
         ''' <summary>
@@ -827,83 +800,18 @@ Public Module RKVBase
         ''' polyline does not repeat its first point; as a line a closed polyline ends on its start.
         ''' </summary>
         Friend Shared Function polylinePoints(pl As Polyline, segDist As Double, asLoop As Boolean) As List(Of Point2d)
-            Dim verts As New List(Of Point2d), bulges As New List(Of Double)
-            For i As Integer = 0 To pl.NumberOfVertices - 1
-                verts.Add(pl.GetPoint2dAt(i))
-                bulges.Add(pl.GetBulgeAt(i))
-            Next
-            Dim len As Double, ar As Double
-            Dim pts As List(Of Point2d) = segmentLoop(verts, bulges, pl.Closed, segDist, len, ar)
-            If pl.Closed AndAlso Not asLoop AndAlso pts.Count > 0 Then pts.Add(pts(0))
+            Dim pts As List(Of Point2d) = curvePoints(pl, segDist)
+            If pl.Closed AndAlso asLoop AndAlso pts.Count > 1 Then pts.RemoveAt(pts.Count - 1)
             Return pts
         End Function
 
-        ''' <summary>
-        ''' Splits a vertex list with bulges into points (closed: the closing segment is included but
-        ''' the first point is not repeated). length and area (absolute, closed only) are exact.
-        ''' </summary>
-        Private Shared Function segmentLoop(verts As List(Of Point2d), bulges As List(Of Double), closed As Boolean, segDist As Double,
-                                            ByRef length As Double, ByRef area As Double) As List(Of Point2d)
+        ''' <summary>The 2D points of a curve with its arcs split at segDist (TORTERIOCurveSegmented).</summary>
+        Private Shared Function curvePoints(crv As Curve, segDist As Double) As List(Of Point2d)
             Dim pts As New List(Of Point2d)
-            length = 0
-            area = 0
-            Dim n As Integer = verts.Count
-            If n = 0 Then Return pts
-            Dim signedArea As Double = 0
-            Dim segs As Integer = If(closed, n, n - 1)
-            pts.Add(verts(0))
-            For i As Integer = 0 To segs - 1
-                Dim p1 As Point2d = verts(i)
-                Dim p2 As Point2d = verts((i + 1) Mod n)
-                addArcPoints(pts, p1, p2, bulges(i), segDist, length, signedArea)
-                If Not (closed AndAlso i = segs - 1) Then pts.Add(p2)
+            For Each p As Point3d In TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(crv, segDist, segDist)
+                pts.Add(New Point2d(p.X, p.Y))
             Next
-            If closed Then area = Math.Abs(signedArea)
             Return pts
-        End Function
-
-        ''' <summary>
-        ''' Adds the inner points of the segment p1-p2 with its bulge (p1 is already in the list, p2
-        ''' is not added) and accumulates its length and its part of the signed area.
-        ''' </summary>
-        Private Shared Sub addArcPoints(pts As List(Of Point2d), p1 As Point2d, p2 As Point2d, bulge As Double, segDist As Double,
-                                        ByRef length As Double, ByRef signedArea As Double)
-            Dim chord As Double = p1.GetDistanceTo(p2)
-            signedArea += (p1.X * p2.Y - p2.X * p1.Y) / 2
-            If Math.Abs(bulge) < 0.000000000001 OrElse chord < 0.000000000001 Then
-                length += chord
-                Return
-            End If
-            Dim theta As Double = 4 * Math.Atan(bulge)
-            Dim r As Double = chord / (2 * Math.Abs(Math.Sin(theta / 2)))
-            Dim s As Double = (1 / bulge - bulge) / 2
-            Dim cx As Double = (p1.X + p2.X) / 2 - s * (p2.Y - p1.Y) / 2
-            Dim cy As Double = (p1.Y + p2.Y) / 2 + s * (p2.X - p1.X) / 2
-            length += r * Math.Abs(theta)
-            signedArea += r * r / 2 * (theta - Math.Sin(theta))
-            Dim a1 As Double = Math.Atan2(p1.Y - cy, p1.X - cx)
-            Dim cnt As Integer = segCount(r, Math.Abs(theta), segDist)
-            addArc(pts, cx, cy, r, a1, theta, cnt, 1, cnt - 1)
-        End Sub
-
-        ''' <summary>Adds the points k = kFrom..kTo of the arc from angle a1 over sweep, split into cnt equal pieces.</summary>
-        Private Shared Sub addArc(pts As List(Of Point2d), cx As Double, cy As Double, r As Double, a1 As Double, sweep As Double,
-                                  cnt As Integer, kFrom As Integer, kTo As Integer)
-            For k As Integer = kFrom To kTo
-                Dim a As Double = a1 + sweep * k / cnt
-                pts.Add(New Point2d(cx + r * Math.Cos(a), cy + r * Math.Sin(a)))
-            Next
-        End Sub
-
-        ''' <summary>Number of chords for an arc: one per segDist of arc length (5 degrees when segDist is not positive).</summary>
-        Private Shared Function segCount(r As Double, sweep As Double, segDist As Double) As Integer
-            Dim cnt As Double
-            If segDist > 0 Then
-                cnt = Math.Ceiling(r * sweep / segDist)
-            Else
-                cnt = Math.Ceiling(sweep / (Math.PI / 36))
-            End If
-            Return CInt(Math.Max(1, cnt))
         End Function
 
         Private Shared Function appendResultPoly(TrAct As Transaction, ModSp As BlockTableRecord, pts As List(Of Point2d), closed As Boolean, resLayerID As ObjectId) As ObjectId
@@ -1019,7 +927,7 @@ Public Module RKVBase
         Public Pnt As Point3d = Point3d.Origin
         Friend pRotation As Double = 0
         Friend pScale As New Scale3d(1, 1, 1)
-        Private _atts As New List(Of RKVResultAttItem)
+        Private pAtts As New List(Of RKVResultAttItem)
         ''' <summary>The translation collection last passed in, so attribute strings do not depend on it being passed again.</summary>
         Friend pAttTransColl As Collection = Nothing
 
@@ -1066,12 +974,12 @@ Public Module RKVBase
         ''' <summary>The attributes read by getAttributes (empty before).</summary>
         Public ReadOnly Property Attributes As List(Of RKVResultAttItem)
             Get
-                Return _atts
+                Return pAtts
             End Get
         End Property
         Public ReadOnly Property pAttributes As List(Of RKVResultAttItem)
             Get
-                Return _atts
+                Return pAtts
             End Get
         End Property
 
@@ -1080,7 +988,7 @@ Public Module RKVBase
         ''' </summary>
         Public Sub getAttributes(trAct As Transaction, AttTransColl As Collection)
             If AttTransColl IsNot Nothing Then pAttTransColl = AttTransColl
-            _atts = readAttributes(trAct)
+            pAtts = readAttributes(trAct)
         End Sub
 
         Private Function readAttributes(trAct As Transaction) As List(Of RKVResultAttItem)
@@ -1171,7 +1079,7 @@ Public Module RKVBase
     Public Class RKVResultLine
         Inherits RKVResultObj
 
-        Private ReadOnly _labels As New List(Of RKVResultLabel)
+        Private ReadOnly pLabels As New List(Of RKVResultLabel)
 
         Public Sub New(origEntID As ObjectId, rkvEntID As ObjectId, GewerkID As Integer, ConfigID As Integer, docName As String, inModelSpace As Boolean, XRefMatrix As Matrix3d)
             MyBase.New(origEntID, rkvEntID, GewerkID, ConfigID, docName, inModelSpace, XRefMatrix)
@@ -1184,7 +1092,7 @@ Public Module RKVBase
         End Property
 
         Public Sub addLabel(lab As RKVResultLabel)
-            If lab IsNot Nothing AndAlso Not _labels.Contains(lab) Then _labels.Add(lab)
+            If lab IsNot Nothing AndAlso Not pLabels.Contains(lab) Then pLabels.Add(lab)
         End Sub
 
         ''' <summary>Start and end point (host coordinates).</summary>
@@ -1202,20 +1110,20 @@ Public Module RKVBase
     Public Class RKVResultArea
         Inherits RKVResultObj
 
-        Private ReadOnly _labels As New List(Of RKVResultLabel)
-        Private _area As Double = 0
-        Private _length As Double = 0
-        Friend _outline As New List(Of Point2d)
+        Private ReadOnly pLabels As New List(Of RKVResultLabel)
+        Private pArea As Double = 0
+        Private pLength As Double = 0
+        Friend pOutline As New List(Of Point2d)
 
         Public Sub New(origEntID As ObjectId, rkvEntID As ObjectId, GewerkID As Integer, ConfigID As Integer, docName As String, inModelSpace As Boolean, XRefMatrix As Matrix3d)
             MyBase.New(origEntID, rkvEntID, GewerkID, ConfigID, docName, inModelSpace, XRefMatrix)
         End Sub
 
         Friend Sub setOutline(pts As List(Of Point2d), z As Double, area As Double, length As Double)
-            _outline = pts
+            pOutline = pts
             pGeomPnts = to3d(pts, z)
-            _area = area
-            _length = length
+            pArea = area
+            pLength = length
         End Sub
 
         Public Overrides ReadOnly Property Type As String
@@ -1227,48 +1135,48 @@ Public Module RKVBase
         ''' <summary>The labels inside the area; never Nothing.</summary>
         Public ReadOnly Property Labels As List(Of RKVResultLabel)
             Get
-                Return _labels
+                Return pLabels
             End Get
         End Property
         ''' <summary>The same list as Labels.</summary>
         Public ReadOnly Property pLabelObjs As List(Of RKVResultLabel)
             Get
-                Return _labels
+                Return pLabels
             End Get
         End Property
 
         Public Sub addLabel(lab As RKVResultLabel)
-            If lab IsNot Nothing AndAlso Not _labels.Contains(lab) Then _labels.Add(lab)
+            If lab IsNot Nothing AndAlso Not pLabels.Contains(lab) Then pLabels.Add(lab)
         End Sub
 
         Public Sub removeLabel(lab As RKVResultLabel)
-            _labels.Remove(lab)
+            pLabels.Remove(lab)
         End Sub
 
         Public ReadOnly Property Area As Double
             Get
-                Return _area
+                Return pArea
             End Get
         End Property
 
         Public Function getArea(trAct As Transaction) As Double
-            Return _area
+            Return pArea
         End Function
 
         ''' <summary>Outline length.</summary>
         Public Function getLength(trAct As Transaction) As Double
-            Return _length
+            Return pLength
         End Function
 
         ''' <summary>The outline points (arcs split), without repeating the first.</summary>
         Public ReadOnly Property Pnts As Point2dCollection
             Get
-                Return New Point2dCollection(_outline.ToArray)
+                Return New Point2dCollection(pOutline.ToArray)
             End Get
         End Property
 
         Public Overrides Function isInsidePolygon(pnt As Point3d, tol As Double) As Boolean
-            Return pointInPoly(_outline, pnt, tol, 5, 5)
+            Return pointInPoly(pOutline, pnt, tol, 5, 5)
         End Function
 
         ''' <summary>
@@ -1276,7 +1184,7 @@ Public Module RKVBase
         ''' </summary>
         Public Overrides Function getAttributesSqlStr(trAct As Transaction, Optional AttTransColl As Collection = Nothing) As String
             Dim res As String = ""
-            For Each lab As RKVResultLabel In _labels
+            For Each lab As RKVResultLabel In pLabels
                 res &= lab.getAttributesSqlStr(trAct, AttTransColl)
             Next
             Return res
@@ -1289,15 +1197,15 @@ Public Module RKVBase
         ''' give False.
         ''' </summary>
         Public Function isInsidePolylineCrossing(trAct As Transaction, poly As Polyline, tol As Double, segDist As Double, rayPasses As Integer, rayAllowedFails As Integer) As Boolean
-            If poly Is Nothing OrElse _outline.Count < 3 Then Return False
+            If poly Is Nothing OrElse pOutline.Count < 3 Then Return False
             Dim other As List(Of Point2d) = polylinePoints(poly, segDist, True)
             If other.Count < 3 Then Return False
-            For Each p As Point2d In _outline
+            For Each p As Point2d In pOutline
                 If strictlyInside(other, p.X, p.Y, tol, rayPasses, rayAllowedFails) Then Return True
             Next
-            Dim n As Integer = _outline.Count, m As Integer = other.Count
+            Dim n As Integer = pOutline.Count, m As Integer = other.Count
             For i As Integer = 0 To n - 1
-                Dim a As Point2d = _outline(i), b As Point2d = _outline((i + 1) Mod n)
+                Dim a As Point2d = pOutline(i), b As Point2d = pOutline((i + 1) Mod n)
                 For j As Integer = 0 To m - 1
                     If properCross(a, b, other(j), other((j + 1) Mod m), tol) Then Return True
                 Next
@@ -1327,15 +1235,15 @@ Public Module RKVBase
         ''' <summary>Area centroid of the outline (its first point for a degenerate outline).</summary>
         Private Function centroid() As Point2d
             Dim a2 As Double = 0, cx As Double = 0, cy As Double = 0
-            Dim n As Integer = _outline.Count
+            Dim n As Integer = pOutline.Count
             For i As Integer = 0 To n - 1
-                Dim p As Point2d = _outline(i), q As Point2d = _outline((i + 1) Mod n)
+                Dim p As Point2d = pOutline(i), q As Point2d = pOutline((i + 1) Mod n)
                 Dim cr As Double = p.X * q.Y - q.X * p.Y
                 a2 += cr
                 cx += (p.X + q.X) * cr
                 cy += (p.Y + q.Y) * cr
             Next
-            If Math.Abs(a2) < 0.000000000001 Then Return _outline(0)
+            If Math.Abs(a2) < 0.000000000001 Then Return pOutline(0)
             Return New Point2d(cx / (3 * a2), cy / (3 * a2))
         End Function
     End Class

@@ -42,7 +42,7 @@ Public Class RKVConfigDb
     ''' Path of the configuration database: the user setting RKVConfig_MdbFullFileName, or, when
     ''' that is empty, RKVConfig.mdb in the plug-in's folder. Never Nothing.
     ''' </summary>
-    Public Shared Property RKVConfig_MdbFullFileName As String
+    Public Shared ReadOnly Property RKVConfig_MdbFullFileName As String
         Get
             Dim fileName As String = My.Settings.RKVConfig_MdbFullFileName
             If String.IsNullOrEmpty(fileName) Then
@@ -50,9 +50,6 @@ Public Class RKVConfigDb
             End If
             Return fileName
         End Get
-        Set(value As String)
-            My.Settings.RKVConfig_MdbFullFileName = value
-        End Set
     End Property
 
     '============================================================================================================

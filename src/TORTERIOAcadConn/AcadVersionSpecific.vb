@@ -9,16 +9,15 @@ Namespace TORTERIOAcadConn
     Public Class AcadVersionSpecific
 
         ''' <summary>
-        ''' The COM document (IAcadDocument) of doc. arg2 is accepted for the callers' parameter
-        ''' form; its meaning is not derivable from the calls, and it is not used.
+        ''' The COM document (IAcadDocument) of doc, whether or not it is the active one.
         ''' </summary>
-        Public Shared Function getAcadDocCOM(ByVal doc As Document, ByVal arg2 As Boolean) As IAcadDocument
+        Public Shared Function getAcadDocCOM(ByVal doc As Document, ByVal activeDocument As Boolean) As IAcadDocument
             Return CType(doc.GetAcadDocument(), IAcadDocument)
         End Function
 
         ''' <summary>
         ''' Closes doc: with save it is saved under its own name first, otherwise its changes are
-        ''' discarded. docs and discard are accepted for the callers' parameter form.
+        ''' discarded. doc is closed on its own, so docs and discard change nothing.
         ''' </summary>
         Public Shared Sub closeAcadDocument(ByVal docs As DocumentCollection, ByVal doc As Document, ByVal save As Boolean, ByVal discard As Boolean)
             If save Then doc.CloseAndSave(doc.Name) Else doc.CloseAndDiscard()

@@ -49,8 +49,8 @@ Namespace TORTERIOAcadConn
         End Sub
 
         ''' <summary>
-        ''' Gives the focus to the drawing before interactive picks. The stand-in host has no window,
-        ''' so there is nothing to do.
+        ''' Gives the focus to the drawing before interactive picks; picks are answered on the
+        ''' command line, which needs no focus, so it does nothing.
         ''' </summary>
         Public Shared Sub AcSetFocus()
         End Sub

@@ -23,13 +23,12 @@ Namespace TORTERIOAcadConn
         ''' Selects the block references (INSERT) whose block name matches blockNames and whose layer
         ''' matches layerNames, in model space. Both are comma lists of patterns with "*" and "?";
         ''' an empty list does not filter. Returns Nothing when nothing is found. addMsg adds a
-        ''' warning to the message list when nothing is found. arg5 and arg6 are accepted for the
-        ''' callers' parameter form; their meaning is not derivable from the calls, and they are not
-        ''' used.
+        ''' warning to the message list when nothing is found. The selection is always made without
+        ''' the user; userSelect and userPrompt do not change it.
         ''' </summary>
         Public Function getSelectionSet_ByBlockNames(ByVal ed As Editor, ByVal blockNames As String, ByVal layerNames As String,
-                                                     Optional ByVal addMsg As Boolean = False, Optional ByVal arg5 As Boolean = False,
-                                                     Optional ByVal arg6 As String = "") As SelectionSet
+                                                     Optional ByVal addMsg As Boolean = False, Optional ByVal userSelect As Boolean = False,
+                                                     Optional ByVal userPrompt As String = "") As SelectionSet
             Dim filter As New List(Of TypedValue) From {New TypedValue(DxfCode.Start, "INSERT")}
             If Not String.IsNullOrEmpty(blockNames) Then filter.Add(New TypedValue(DxfCode.BlockName, blockNames))
             If Not String.IsNullOrEmpty(layerNames) Then filter.Add(New TypedValue(DxfCode.LayerName, layerNames))
@@ -41,11 +40,11 @@ Namespace TORTERIOAcadConn
         ''' Selects the model-space objects of DXF type objectType ("INSERT", "TEXT", "LWPOLYLINE",
         ''' "*" for all, or a comma list) on the layers layerNames (comma list of patterns with "*"
         ''' and "?"; an empty list does not filter). Returns Nothing when nothing is found. addMsg,
-        ''' arg5 and arg6 as in getSelectionSet_ByBlockNames.
+        ''' userSelect and userPrompt as in getSelectionSet_ByBlockNames.
         ''' </summary>
         Public Function getSelectionSet_ByObjectType(ByVal ed As Editor, ByVal objectType As String, ByVal layerNames As String,
-                                                     Optional ByVal addMsg As Boolean = False, Optional ByVal arg5 As Boolean = False,
-                                                     Optional ByVal arg6 As String = "") As SelectionSet
+                                                     Optional ByVal addMsg As Boolean = False, Optional ByVal userSelect As Boolean = False,
+                                                     Optional ByVal userPrompt As String = "") As SelectionSet
             Dim filter As New List(Of TypedValue)
             If Not String.IsNullOrEmpty(objectType) Then filter.Add(New TypedValue(DxfCode.Start, objectType))
             If Not String.IsNullOrEmpty(layerNames) Then filter.Add(New TypedValue(DxfCode.LayerName, layerNames))
@@ -105,18 +104,16 @@ Namespace TORTERIOAcadConn
 
         ''' <summary>
         ''' Returns the id of the layer LayerName, creating it first when it does not exist. A new
-        ''' layer gets the ACI colour colorIndex (values outside 1..255 give 7). An existing layer
-        ''' keeps its settings. arg5 to arg10 are accepted for the callers' parameter form; their
-        ''' meaning is not derivable from the calls, and they are not used.
+        ''' layer gets the ACI colour colorIndex; the other layer properties are not set. An
+        ''' existing layer keeps its settings.
         ''' </summary>
         Public Function createLayer(ByVal TrAct As Transaction, ByVal Database As Database, ByVal LayerName As String,
-                                    Optional ByVal colorIndex As Integer = 7, Optional ByVal arg5 As Integer = -1, Optional ByVal arg6 As Integer = 0,
-                                    Optional ByVal arg7 As String = "", Optional ByVal arg8 As Boolean = False, Optional ByVal arg9 As Boolean = True,
-                                    Optional ByVal arg10 As Integer = 0) As ObjectId
+                                    Optional ByVal colorIndex As Integer = 7, Optional ByVal lineWeight As Integer = -1, Optional ByVal transparency As Integer = 0,
+                                    Optional ByVal lineTypeName As String = "", Optional ByVal updateExisting As Boolean = False, Optional ByVal isPlottable As Boolean = True,
+                                    Optional ByVal plotStyleIndex As Integer = 0) As ObjectId
             Dim lt As LayerTable = CType(TrAct.GetObject(Database.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead), LayerTable)
             If lt.Has(LayerName) Then Return lt(LayerName)
 
-            If colorIndex < 1 OrElse colorIndex > 255 Then colorIndex = 7
             Dim ltr As New LayerTableRecord
             ltr.Name = LayerName
             ltr.Color = Color.FromColorIndex(ColorMethod.ByAci, CShort(colorIndex))
@@ -176,10 +173,9 @@ Namespace TORTERIOAcadConn
         '============================================================================================================
 
         ''' <summary>
-        ''' Name of the block definition of bref. arg3 is accepted for the callers' parameter form;
-        ''' its meaning is not derivable from the calls, and it is not used.
+        ''' Name of the block definition of bref, whatever effectiveName says.
         ''' </summary>
-        Public Function getBlockName(ByVal trAct As Transaction, ByVal bref As BlockReference, Optional ByVal arg3 As Boolean = True) As String
+        Public Function getBlockName(ByVal trAct As Transaction, ByVal bref As BlockReference, Optional ByVal effectiveName As Boolean = True) As String
             Dim btr As BlockTableRecord = CType(trAct.GetObject(bref.BlockTableRecord, Teigha.DatabaseServices.OpenMode.ForRead), BlockTableRecord)
             Return btr.Name
         End Function
@@ -260,11 +256,11 @@ Namespace TORTERIOAcadConn
 
         ''' <summary>
         ''' Sets the text of the attribute aTag (case ignored) in att to aValue. Returns False when
-        ''' the tag is missing. arg5 and arg6 are accepted for the callers' parameter form; their
-        ''' meaning is not derivable from the calls, and they are not used.
+        ''' the tag is missing. The attribute's alignment and display are left as they are, whatever
+        ''' adjustAlignment and regen say.
         ''' </summary>
         Public Function BlockRefSetAttValue(ByVal TrAct As Transaction, ByVal att As AttributeCollection, ByVal aTag As String, ByVal aValue As String,
-                                            Optional ByVal arg5 As Boolean = True, Optional ByVal arg6 As Boolean = True) As Boolean
+                                            Optional ByVal adjustAlignment As Boolean = True, Optional ByVal regen As Boolean = True) As Boolean
             Dim attRef As AttributeReference = BlockRefGetAttRef(TrAct, att, aTag, Teigha.DatabaseServices.OpenMode.ForWrite)
             If attRef Is Nothing Then Return False
             attRef.TextString = If(aValue, "")
@@ -303,12 +299,11 @@ Namespace TORTERIOAcadConn
         ''' <summary>
         ''' Lets the user pick one object whose class name (e.g. "AcDbBlockReference", case ignored)
         ''' is dxfClassName and opens it through trAct. A pick of another class or an unknown object
-        ''' is answered with a note and asked again. Nothing on an empty answer or cancel. arg6 is
-        ''' accepted for the callers' parameter form; its meaning is not derivable from the calls,
-        ''' and it is not used.
+        ''' is answered with a note and asked again, as the callers ask (askAgain). Nothing on an empty
+        ''' answer or cancel.
         ''' </summary>
         Public Function selectSingle_byGeomName(ByVal trAct As Transaction, ByVal doc As Document, ByVal prompt As String, ByVal dxfClassName As String,
-                                                ByVal openMode As OpenMode, ByVal arg6 As Boolean) As DBObject
+                                                ByVal openMode As OpenMode, ByVal askAgain As Boolean) As DBObject
             Do
                 Dim res As PromptEntityResult = doc.Editor.GetEntity(prompt)
                 Select Case res.Status

@@ -10,13 +10,13 @@ Namespace TORTERIOAcadConn
 
         ''' <summary>
         ''' The points of crv in curve order, start point first. Arcs (Arc, Circle and the bulged
-        ''' segments of a Polyline) are split into equal pieces no longer than arcStep along the arc;
-        ''' straight parts give only their end points. A closed polyline ends with its start point
-        ''' again. Points equal (mmath.CmpPoint) to the point before are left out. Other curves give
-        ''' their start and end point. arg3 is accepted for the callers' parameter form; its meaning
-        ''' is not derivable from the calls, and it is not used.
+        ''' segments of a Polyline) are split into equal pieces no longer than arcStep along the arc
+        ''' (every 5 degrees when arcStep is not positive); straight parts give only their end
+        ''' points. A closed polyline ends with its start point again. Points equal (mmath.CmpPoint)
+        ''' to the point before are left out. Other curves give their start and end point. Only
+        ''' arcStep sets the pieces; maxDeviation is not applied.
         ''' </summary>
-        Public Shared Function CurveToPoints_SegArcsOnly(ByVal crv As Curve, ByVal arcStep As Double, ByVal arg3 As Double) As Point3dCollection
+        Public Shared Function CurveToPoints_SegArcsOnly(ByVal crv As Curve, ByVal arcStep As Double, ByVal maxDeviation As Double) As Point3dCollection
             Dim pnts As New Point3dCollection
 
             If TypeOf crv Is Polyline Then
@@ -78,13 +78,13 @@ Namespace TORTERIOAcadConn
 
         ''' <summary>
         ''' Adds the inner points of an arc around center from startAngle over the signed angle
-        ''' sweep, split into equal pieces no longer than arcStep. The caller adds the end points.
+        ''' sweep, split into equal pieces no longer than arcStep (or of 5 degrees). The caller adds
+        ''' the end points.
         ''' </summary>
         Private Shared Sub addArcInner(ByVal pnts As Point3dCollection, ByVal center As Point3d, ByVal radius As Double, ByVal startAngle As Double,
                                        ByVal sweep As Double, ByVal arcStep As Double)
             Dim length As Double = Math.Abs(sweep) * radius
-            Dim count As Integer = 1
-            If arcStep > 0 Then count = Math.Max(1, CInt(Math.Ceiling(length / arcStep - 0.000000001)))
+            Dim count As Integer = Math.Max(1, CInt(Math.Ceiling(If(arcStep > 0, length / arcStep, Math.Abs(sweep) / (Math.PI / 36)) - 0.000000001)))
             For k As Integer = 1 To count - 1
                 Dim ang As Double = startAngle + sweep * k / count
                 addPoint(pnts, New Point3d(center.X + radius * Math.Cos(ang), center.Y + radius * Math.Sin(ang), center.Z))

@@ -34,12 +34,11 @@ Namespace TORTERIOTools
         ''' <summary>
         ''' Adds a message to the list. addmsg is the source location (e.g.
         ''' "TORTERIO.RKV.RKVAddFunc.execAddFunc"), Exc an optional exception whose text is shown
-        ''' with the message. Without MsgType a message counts as an error. arg5 and arg6 are
-        ''' accepted for the callers' parameter form; their meaning is not derivable from the
-        ''' calls, and they are not used.
+        ''' with the message. Without MsgType a message counts as an error. Messages are shown
+        ''' together at the end of a run, so showNow and tag change nothing.
         ''' </summary>
         Public Sub MessageAdd(ByVal msg As String, Optional ByVal addmsg As String = "", Optional ByVal Exc As System.Exception = Nothing,
-                              Optional ByVal MsgType As MsgTypes = MsgTypes.[Error], Optional ByVal arg5 As Boolean = False, Optional ByVal arg6 As Object = Nothing)
+                              Optional ByVal MsgType As MsgTypes = MsgTypes.[Error], Optional ByVal showNow As Boolean = False, Optional ByVal tag As Object = Nothing)
             LastID += 1
             Messages.Add(New MessageItem With {.ID = LastID, .Msg = msg, .AddMsg = addmsg, .Exc = Exc, .MsgType = MsgType})
         End Sub

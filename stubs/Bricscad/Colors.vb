@@ -12,7 +12,6 @@ Namespace Teigha.Colors
 
     ''' <summary>An entity or layer colour: ByLayer (index 256), ByBlock (0), an ACI index 1..255 or a true colour.</summary>
     Public Class Color
-        Private _method As ColorMethod
         Private _index As Short
         Private _rgb As System.Drawing.Color
 
@@ -21,13 +20,11 @@ Namespace Teigha.Colors
 
         ''' <summary>The colour from a method and an ACI index (ByLayer → 256, ByBlock → 0).</summary>
         Public Shared Function FromColorIndex(method As ColorMethod, index As Short) As Color
-            Dim c As New Color With {._method = method}
+            Dim c As New Color
             Select Case method
                 Case ColorMethod.ByLayer : c._index = 256
                 Case ColorMethod.ByBlock : c._index = 0
-                Case Else
-                    c._method = ColorMethod.ByAci
-                    c._index = index
+                Case Else : c._index = index
             End Select
             c._rgb = AciToRgb(c._index)
             Return c
@@ -35,7 +32,7 @@ Namespace Teigha.Colors
 
         ''' <summary>A true colour.</summary>
         Public Shared Function FromColor(c As System.Drawing.Color) As Color
-            Dim res As New Color With {._method = ColorMethod.ByColor, ._rgb = System.Drawing.Color.FromArgb(c.R, c.G, c.B)}
+            Dim res As New Color With {._rgb = System.Drawing.Color.FromArgb(c.R, c.G, c.B)}
             res._index = NearestAci(c.R, c.G, c.B)
             Return res
         End Function

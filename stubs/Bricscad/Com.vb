@@ -153,9 +153,6 @@ Namespace BricscadDb
         Implements IAcadUCS
 
         Private ReadOnly _name As String
-        Friend Origin As Double()
-        Friend XAxisPoint As Double()
-        Friend YAxisPoint As Double()
 
         Friend Sub New(name As String)
             _name = name
@@ -177,7 +174,7 @@ Namespace BricscadDb
         Friend Sub New()
         End Sub
 
-        ''' <summary>Adds (or redefines, if the name exists) a UCS from three points given as 3-element numeric arrays.</summary>
+        ''' <summary>Adds a UCS by name (an existing one of that name is returned); its points are not kept.</summary>
         Public Function Add(Origin As Object, XAxisPoint As Object, YAxisPoint As Object, Name As String) As IAcadUCS Implements IAcadUCSs.Add
             If String.IsNullOrEmpty(Name) Then Throw New ArgumentException("A UCS needs a name.")
             Dim ucs = _items.FirstOrDefault(Function(u) String.Equals(u.Name, Name, StringComparison.OrdinalIgnoreCase))
@@ -185,16 +182,7 @@ Namespace BricscadDb
                 ucs = New AcadUCS(Name)
                 _items.Add(ucs)
             End If
-            ucs.Origin = ToPoint(Origin)
-            ucs.XAxisPoint = ToPoint(XAxisPoint)
-            ucs.YAxisPoint = ToPoint(YAxisPoint)
             Return ucs
-        End Function
-
-        Private Shared Function ToPoint(value As Object) As Double()
-            Dim arr = TryCast(value, Array)
-            If arr Is Nothing OrElse arr.Length <> 3 Then Throw New ArgumentException("A point is an array of three numbers.")
-            Return New Double() {CDbl(arr.GetValue(0)), CDbl(arr.GetValue(1)), CDbl(arr.GetValue(2))}
         End Function
     End Class
 

@@ -241,12 +241,7 @@ Namespace Teigha.DatabaseServices
 
     ''' <summary>The transactions of one database (a stack; the last started is the top one).</summary>
     Public Class TransactionManager
-        Private ReadOnly _db As Database
         Friend ReadOnly Stack As New List(Of Transaction)
-
-        Friend Sub New(db As Database)
-            _db = db
-        End Sub
 
         Public Function StartTransaction() As Transaction
             Dim tr As New Transaction(Me)
@@ -397,7 +392,7 @@ Namespace Teigha.DatabaseServices
 
         ''' <summary>buildDefaultDrawing: layer "0", model space and one paper-space layout "Layout1".</summary>
         Public Sub New(buildDefaultDrawing As Boolean, noDocument As Boolean)
-            _tm = New TransactionManager(Me)
+            _tm = New TransactionManager()
             If buildDefaultDrawing Then BuildDefault()
         End Sub
 

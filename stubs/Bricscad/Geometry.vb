@@ -170,32 +170,6 @@ Namespace Teigha.Geometry
             End Get
         End Property
 
-        ''' <summary>Rotation by angle (radians, counter-clockwise looking down the axis) about the axis through center.</summary>
-        Public Shared Function Rotation(angle As Double, axis As Vector3d, center As Point3d) As Matrix3d
-            Dim len = axis.Length
-            If len = 0 Then Throw New ArgumentException("The rotation axis has zero length.")
-            Dim ux = axis.X / len, uy = axis.Y / len, uz = axis.Z / len
-            Dim c = Math.Cos(angle), s = Math.Sin(angle), t = 1 - c
-            Dim m = Identity.Cells()
-            m(0, 0) = t * ux * ux + c : m(0, 1) = t * ux * uy - s * uz : m(0, 2) = t * ux * uz + s * uy
-            m(1, 0) = t * ux * uy + s * uz : m(1, 1) = t * uy * uy + c : m(1, 2) = t * uy * uz - s * ux
-            m(2, 0) = t * ux * uz - s * uy : m(2, 1) = t * uy * uz + s * ux : m(2, 2) = t * uz * uz + c
-            ' Translation so that center stays fixed: T = center - R·center.
-            For r As Integer = 0 To 2
-                Dim rc = m(r, 0) * center.X + m(r, 1) * center.Y + m(r, 2) * center.Z
-                m(r, 3) = Comp(center, r) - rc
-            Next
-            Return New Matrix3d(m)
-        End Function
-
-        Private Shared Function Comp(p As Point3d, i As Integer) As Double
-            Select Case i
-                Case 0 : Return p.X
-                Case 1 : Return p.Y
-                Case Else : Return p.Z
-            End Select
-        End Function
-
         ''' <summary>Plain matrix product a·b.</summary>
         Private Shared Function Mul(a As Double(,), b As Double(,)) As Double(,)
             Dim r(3, 3) As Double
