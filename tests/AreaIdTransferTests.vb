@@ -1,5 +1,6 @@
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
+Imports Bricscad.ApplicationServices
 
 ''' <summary>Jobs 6, 7, 8: area ID into blocks (host and xref), into attributes by text position, picked blocks numbered.</summary>
 Public Class AreaIdTransferTests
@@ -50,17 +51,17 @@ Public Class AreaIdTransferTests
         End Using
     End Function
 
-    ''' <summary>Attaches xref.dwg of the bench folder (relative path) at x,y.</summary>
-    Private Shared Sub Attach(b As Bench, x As Double, y As Double)
+    ''' <summary>Attaches a drawing of the bench folder (relative path, xref.dwg by default) at x,y, rotated.</summary>
+    Private Shared Sub Attach(b As Bench, x As Double, y As Double, Optional file As String = "xref.dwg", Optional rotation As Double = 0)
         Using tr = b.Doc.TransactionManager.StartTransaction()
             Dim bt As BlockTable = tr.GetObject(b.Doc.Database.BlockTableId, OpenMode.ForWrite)
-            If Not bt.Has("XR") Then
-                Dim def As New BlockTableRecord With {.Name = "XR", .PathName = "xref.dwg"}
+            If Not bt.Has(file) Then
+                Dim def As New BlockTableRecord With {.Name = file, .PathName = file}
                 bt.Add(def)
                 tr.AddNewlyCreatedDBObject(def, True)
             End If
             Dim ms As BlockTableRecord = tr.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
-            Dim br As New BlockReference(New Point3d(x, y, 0), bt("XR"))
+            Dim br As New BlockReference(New Point3d(x, y, 0), bt(file)) With {.Rotation = rotation}
             ms.AppendEntity(br)
             tr.AddNewlyCreatedDBObject(br, True)
             tr.Commit()
@@ -124,6 +125,27 @@ Public Class AreaIdTransferTests
             Assert.Contains("2 Attribute aktualisiert", b.Run())
             Assert.Equal("R001", XrefAtt(file, h(0)))
             Assert.Equal("R002", XrefAtt(file, h(1)))
+        End Using
+    End Sub
+
+    ''' <summary>y.dwg nested at (3,0) in xref.dwg, which sits at (10,0) turned by 90 degrees: its block at (2,1) shows at (9,5).</summary>
+    <Fact>
+    Public Sub RoomIdToBlocksWritesNestedXrefOnEveryRun()
+        Using b = Room("BRABELIX_SUB_ROOMIDTOBLOCKS", "ZU_RAUM_ID")
+            Dim host = b.Doc, xfile = Path.Combine(b.Folder, "xref.dwg"), yfile = Path.Combine(b.Folder, "y.dwg")
+            Xref(xfile)
+            b.Doc = Application.DocumentManager.Open(xfile)
+            Attach(b, 3, 0, "y.dwg")
+            b.Doc.CloseAndSave(xfile)
+            b.Doc = host
+            Application.DocumentManager.MdiActiveDocument = host
+            Attach(b, 10, 0, rotation:=Math.PI / 2)
+            b.Settings.RKVImport_SaveXrefs = True
+            For Each run In {1, 2}
+                Dim h = Xref(yfile, 2, 1)
+                b.Run()
+                Assert.Equal("R001", XrefAtt(yfile, h(0)))
+            Next
         End Using
     End Sub
 

@@ -41,38 +41,50 @@ Public Class GeomLibTests
         Next
     End Sub
 
+    ''' <summary>Inserts the drawing file (path relative to doc) as xref at x,y, rotated.</summary>
+    Private Shared Function AttachXref(doc As Document, file As String, x As Double, y As Double, rotation As Double) As BlockReference
+        Using tr = doc.TransactionManager.StartTransaction()
+            Dim def As New BlockTableRecord With {.Name = Path.GetFileNameWithoutExtension(file).ToUpper, .PathName = file}
+            CType(tr.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable).Add(def)
+            tr.AddNewlyCreatedDBObject(def, True)
+            Dim br As New BlockReference(New Point3d(x, y, 0), def.ObjectId) With {.Rotation = rotation}
+            TORTERIO.TORTERIOAcadConn.getModelSpace(tr, doc.Database, OpenMode.ForWrite).AppendEntity(br)
+            tr.AddNewlyCreatedDBObject(br, True)
+            tr.Commit()
+            Return br
+        End Using
+    End Function
+
+    ''' <summary>Host room R1; x.dwg at (100,0) turned by 90 degrees with X1, and y.dwg nested in it at (0,10) with Y1.</summary>
     <Fact>
     Public Sub GetResultGeomObjectsReadsHostAndXrefAreas()
         Using b As New Bench
             Rooms(b, "R1")
-            Dim host = b.Doc, xfile = Path.Combine(b.Folder, "x.dwg")
+            Dim host = b.Doc, xfile = Path.Combine(b.Folder, "x.dwg"), yfile = Path.Combine(b.Folder, "y.dwg")
             Using db As New Database(True, True)
                 db.SaveAs(xfile, DwgVersion.Current)
+                db.SaveAs(yfile, DwgVersion.Current)
             End Using
+            b.Doc = Application.DocumentManager.Open(yfile)
+            b.Poly("RAUM", True, 0, 0, 6, 0, 6, 4, 0, 4)
+            b.Block("STEMPEL", "LABEL", 3, 2, "RAUM_ID=Y1")
+            b.Doc.CloseAndSave(yfile)
             b.Doc = Application.DocumentManager.Open(xfile)
             b.Poly("RAUM", True, 0, 0, 6, 0, 6, 4, 0, 4)
             b.Block("STEMPEL", "LABEL", 3, 2, "RAUM_ID=X1")
             b.Block("PFEIL", "LABEL", 5, 1)
+            AttachXref(b.Doc, "y.dwg", 0, 10, 0)
             b.Doc.CloseAndSave(xfile)
             b.Doc = host
             Application.DocumentManager.MdiActiveDocument = host
-            Dim xref As BlockReference
-            Using tr = host.TransactionManager.StartTransaction()
-                Dim def As New BlockTableRecord With {.Name = "XR", .PathName = "x.dwg"}
-                CType(tr.GetObject(host.Database.BlockTableId, OpenMode.ForWrite), BlockTable).Add(def)
-                tr.AddNewlyCreatedDBObject(def, True)
-                xref = New BlockReference(New Point3d(100, 0, 0), def.ObjectId)
-                TORTERIO.TORTERIOAcadConn.getModelSpace(tr, host.Database, OpenMode.ForWrite).AppendEntity(xref)
-                tr.AddNewlyCreatedDBObject(xref, True)
-                tr.Commit()
-            End Using
+            Dim xref = AttachXref(host, "x.dwg", 100, 0, Math.PI / 2)
             RKVConfigDb.XrefDbs = Nothing
             b.Settings.RKVConfig_Xref2DB = True
             Try
                 Dim areas = AreasOf(Collect(b))
-                Assert.Equal({"R1", "X1"}, areas.Select(Function(a) a.IDValue))
-                Assert.Equal(100, areas(1).getExtents(Nothing, False).MinPoint.X, 6)
-                Assert.Equal(xfile, areas(1).XRefDwgName)
+                Assert.Equal({"R1", "Y1", "X1"}, areas.Select(Function(a) a.IDValue))
+                Assert.Equal({86.0, 96.0}, areas.Skip(1).Select(Function(a) Math.Round(a.getExtents(Nothing, False).MinPoint.X, 6)))
+                Assert.Equal(xfile, areas(2).XRefDwgName)
                 Using tr = host.TransactionManager.StartTransaction()
                     Dim rb = tr.GetObject(areas(0).pRkvEntID, OpenMode.ForRead).GetXDataForApplication("RKV")
                     Assert.Equal("R1", rb.AsArray()(1).Value)
@@ -157,6 +169,9 @@ Public Class GeomLibTests
             b.Block("STEMPEL", "LABEL", 50, 50, "RAUM_ID=R4")
             b.Poly("RAUM", True, 21, 1, 23, 1, 23, 3, 21, 3)
             b.Block("STEMPEL", "LABEL", 22, 1, "RAUM_ID=R5")
+            b.Gewerk(2, 3, "FLAECHE", "TEXT", labelObject:="TEXTINHALT")
+            b.Poly("FLAECHE", True, 100, 0, 108, 0, 108, 5, 100, 5)
+            b.Text("TEXT", 104, 2, "R7")
             Dim res = Collect(b)
             RKVGeomLib.checkRKVResultObjects(b.Doc, res, RKVConfigDb.getGewerkItems(1), Nothing, False, b.Settings, False, "")
             Dim areas = AreasOf(res)
@@ -167,6 +182,7 @@ Public Class GeomLibTests
             Assert.Equal("Label konnte keinem Flächenobjekt zugeordnet werden", labels("R4").pErrString)
             Assert.Same(areas(3), labels("R5").pAreaObj)
             Assert.Equal("R5", areas(3).IDValue)
+            Assert.Equal("R7", areas(4).IDValue)
         End Using
     End Sub
 
@@ -250,6 +266,8 @@ Public Class GeomLibTests
     Public Sub WebdefWritesInMemoryRows()
         Using b As New Bench
             Rooms(b, "R1", "R2")
+            b.Gewerk(2, 2, "WAND", "", labelObject:="")
+            b.Poly("WAND", False, 0, 10, 8, 10)
             Dim res = Collect(b)
             ShowOn(res, "Layout1")
             Bench.UserSettings("RKVConfig_MdbFullFileName") = Path.Combine(b.Folder, "plan.webdef")
@@ -260,7 +278,8 @@ Public Class GeomLibTests
             Assert.Equal({"plan.dwg"}, RKVGeomLib.inMemoryTableDrawingRef.Rows.Cast(Of DataRow).Concat({geom}).Select(Function(r) r("DWG_NAME")).Distinct)
             Assert.Equal("POINT (4 2)", geom("GEOMANN_TEXT"))
             Assert.Equal(RKVGeomLib.inMemoryTableAreas.Select("RKV_ID = 'R1'").Single()("ID"), geom("ID"))
-            Assert.Equal(2, RKVGeomLib.inMemoryTableDrawingRef.Rows.Count)
+            Assert.Equal(3, RKVGeomLib.inMemoryTableDrawingRef.Rows.Count)
+            Assert.Equal("LINESTRING (0 10, 8 10)", RKVGeomLib.inMemoryTableGeom.Select("GEOM_TYPE = 'L'").Single()("GEOM_TEXT"))
             RKVGeomLib.saveLog(b.Doc, res, b.Settings, RKVConfigDb.getGewerkItems(1), True, False, "Layout1", "plan.dwf", "20240102", "0930", New TORTERIODrawingKonfig, "")
             Assert.Equal("plan.dwf", RKVGeomLib.inMemoryTableUebernahme_LOG.Rows(0)("DWF_NAME"))
         End Using

@@ -181,12 +181,13 @@ Public Class GeometryJobsTests
             b.Poly("FLAECHE", False, 0, 0, 10, 0, 10, 0, 10, 10, 0, 10, 0, 0)
             b.Poly("FLAECHE", True, 20, 0, 30, 0, 30, 10, 30.00005, 10, 20, 10)
             b.Poly("FLAECHE", True, 40, 0, 50, 0, 50, 10, 40, 10)
+            b.Poly("FLAECHE", True, 60, 0, 60, 0, 70, 0, 70, 10)
             b.Gewerk(2, 3, "FLAECHE", "RAUMTXT")
             b.AddFunc("REPAIRPOLYS", baseId:=2, destId:=2)
             b.Run()
 
             Dim pls = b.OnLayer("FLAECHE").OfType(Of Polyline).ToList
-            Assert.Equal({"0,0 10,0 10,10 0,10", "20,0 30,0 30,10 20,10", "40,0 50,0 50,10 40,10"}, pls.Select(AddressOf Verts))
+            Assert.Equal({"0,0 10,0 10,10 0,10", "20,0 30,0 30,10 20,10", "40,0 50,0 50,10 40,10", "60,0 70,0 70,10"}, pls.Select(AddressOf Verts))
             Assert.All(pls, Sub(p) Assert.True(p.Closed))
         End Using
     End Sub

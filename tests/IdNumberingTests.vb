@@ -35,7 +35,7 @@ Public Class IdNumberingTests
             Assert.Contains("3 Blöcke aktualisiert", out)
             Assert.Equal({"R01-" & typ & "005", "R01-" & typ & "006"}, {b.Att(d1, "TUER_ID"), b.Att(d3, "TUER_ID")}.OrderBy(Function(s) s))
             Assert.Equal("R01-" & typ & "004", b.Att(kept, "TUER_ID"))
-            Assert.Equal("R02-" & typ & "008", b.Att(d4, "TUER_ID"))
+            Assert.Equal("R02-" & typ & "007", b.Att(d4, "TUER_ID"))
             Assert.Equal("", b.Att(outside, "TUER_ID"))
         End Using
     End Sub

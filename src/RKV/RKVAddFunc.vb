@@ -321,9 +321,10 @@ Public Class RKVAddFunc
                             Dim polyl As Teigha.DatabaseServices.Polyline = pline
                             Dim poly As New Teigha.Geometry.Point3dCollection
                             For i As Integer = 0 To polyl.NumberOfVertices - 1
-                                ' The vertex loop stops at the first vertex equal to the start, so
-                                ' that vertex and every vertex after it are dropped.
-                                If poly.Count = 0 OrElse Not TORTERIO.mmath.CmpPoint(poly(0), polyl.GetPoint3dAt(i)) Then
+                                ' Once a second vertex is kept, the loop stops at the next vertex equal
+                                ' to the start, so that vertex and every vertex after it are dropped.
+                                ' Before that, a doubled start vertex is skipped below.
+                                If poly.Count < 2 OrElse Not TORTERIO.mmath.CmpPoint(poly(0), polyl.GetPoint3dAt(i)) Then
                                     ' Skips a vertex equal to the one just kept; the first vertex
                                     ' is always kept.
                                     If poly.Count = 0 OrElse Not TORTERIO.mmath.CmpPoint(poly(poly.Count - 1), polyl.GetPoint3dAt(i)) Then
@@ -504,6 +505,7 @@ Public Class RKVAddFunc
             Next
             ' The commit comes only after all three passes; per-block failures do not prevent it.
             trAct.Commit()
+            trAct.Dispose()
             DocLock.Dispose()
             Return True
         Catch ex As Exception
@@ -1171,11 +1173,13 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                 End If
             Next
             trAct.Commit()
+            trAct.Dispose()
             DocLock.Dispose()
             Return True
         Catch ex As Exception
 
             trAct.Dispose()
+            If DocLock IsNot Nothing Then DocLock.Dispose()
             Return False
         End Try
     End Function
@@ -1272,6 +1276,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                 End Try
             Next
             trAct.Commit()
+            trAct.Dispose()
             DocLock.Dispose()
             Return True
         Catch ex As Exception
@@ -1801,9 +1806,8 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                             Catch ex As Exception
 
                             End Try
-                            ' This is the next number for this area. Every area continues one
-                            ' above the highest value seen so far and never restarts at 1.
-                            count = count + 1
+                            ' count holds the highest number seen or given so far; the next ID
+                            ' takes count + 1, so numbering never restarts at 1 and leaves no gap.
                             'nummer hinzufügen bei OK Objekten in Destlayer die inInneren sind von Baseobjekte
                             Try
 
@@ -1832,11 +1836,11 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                             End If
 
                                             If RKVBase.RKVResultObj.isInsidePolygon(DirectCast(DestOBJ, RKVBase.RKVResultArea), PntDest1, RkvSettings.RKVImport_Tolerance, RkvSettings.RKVImport_Hatch2OutlineSegDist, RkvSettings.RKVImport_RayNumberOfPasses, RkvSettings.RKVImport_RayNumberOfAllowedFails) Then
-                                                ' Base "B01", TypChar "T" and count 5 give
+                                                ' Base "B01", TypChar "T" and count 4 give
                                                 ' "B01-T005". TypChar "000-" gives "B01-000-005".
                                                 ' Format pads to three digits and simply grows past
                                                 ' 999.
-                                                Dim dNewID As String = BaseIDStr & "-" & TypChar & Format(count, "000")
+                                                Dim dNewID As String = BaseIDStr & "-" & TypChar & Format(count + 1, "000")
                                                 If CType(Dest1OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultPoint)) Then
                                                     ' Point objects are blocks, written through the
                                                     ' transaction of the drawing they belong to.
@@ -2830,7 +2834,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                 If Not ent Is Nothing AndAlso TypeOf ent Is Teigha.DatabaseServices.BlockReference Then
                     Dim bRef As Teigha.DatabaseServices.BlockReference = ent
                     Dim blkTableRec As Teigha.DatabaseServices.BlockTableRecord = trAct.GetObject(bRef.BlockTableRecord, OpenMode.ForRead)
-                    If blkTableRec.IsFromExternalReference Then idCol.Add(btrObjID)
+                    If blkTableRec.IsFromExternalReference Then idCol.Add(bRef.BlockTableRecord)
                 End If
             Next
             AcadDoc.Database.ReloadXrefs(idCol)

@@ -128,7 +128,7 @@ Public Class RKVGeomLib
                 '---------------------------------------------------------------------------------------------------------------------
             Case GetType(DBText).ToString
                 '---------------------------------------------------------------------------------------------------------------------
-                If selfilter.pLabelObjectName = "DBTEXT" Then
+                If selfilter.pLabelObjectName = "DBTEXT" OrElse selfilter.pLabelObjectName = "TEXTINHALT" Then
                     Dim txtLabel As RKVResultLabel = tresult
                     Dim txt As DBText = tent
                     txtLabel.Pnt = getTextPositionPoint(txt)
@@ -304,7 +304,7 @@ Public Class RKVGeomLib
                                                tTol As Double) As List(Of RKVResultObj)
         '---------------------------------------------------------------------------------------------------------------------
         Dim rkvGeoms As New List(Of RKVResultObj)
-        ' The list is reset for each geometry pass, so nested files are read again on every call.
+        ' The list is reset for each geometry and label pass, so nested files are read again on every call.
         LoadedXRef_files = ";"
         For Each tid As ObjectId In ModSp
             '---------------------------------------------------------------------------------------------------------------------
@@ -380,7 +380,7 @@ Public Class RKVGeomLib
 
         '---------------------------------------------------------------------------------------------------------------------
         Dim rkvLabels As New List(Of RKVResultObj)
-
+        LoadedXRef_files = ";"
         For Each tid As ObjectId In ModSp
             '---------------------------------------------------------------------------------------------------------------------
             Dim tent As Entity = TrAct.GetObject(tid, Teigha.DatabaseServices.OpenMode.ForRead)
@@ -569,7 +569,7 @@ Public Class RKVGeomLib
                                 ' and an absolute spelling of one file would both be loaded.
                                 xrefPath = xrefFile.FullName
 
-                                Dim xrefTransformationMatrix As Matrix3d = TBlkRef.BlockTransform * XRefmat
+                                Dim xrefTransformationMatrix As Matrix3d = XRefmat * TBlkRef.BlockTransform
                                 ' This is the composite key of the outer and inner insert handles,
                                 ' for example "1234_5678" for insert 5678 inside the reference
                                 ' inserted as 1234. The same string registers the connection and
@@ -682,10 +682,9 @@ Public Class RKVGeomLib
 
         Dim result As Dictionary(Of String, Dictionary(Of String, DBObjectCollection))
         Try
-            ' This Static local hides the shared field of the same name. It keeps its content for
-            ' the life of the process and is never reset, so a nested file recorded here once is
-            ' skipped at 626 on every later call.
-            Static LoadedXRef_files As String = ";"
+            ' The list is reset for each call, as for each geometry and label pass, so nested files are read
+            ' again on every call.
+            LoadedXRef_files = ";"
             Layers = ";" & Layers & ";"
             If System.IO.File.Exists(filename) Then
                 If xrefConn Is Nothing Then xrefConn = RKVConfigDb.AddToXrefDbs(filename, xrefBlockRef.Handle.Value.ToString, XRefmat)
@@ -771,7 +770,7 @@ Public Class RKVGeomLib
                                     xrefPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(doc.Name) & "\", xrefPath)
                                 End If
 
-                                Dim xrefTransformationMatrix As Matrix3d = TBlkRef.BlockTransform * XRefmat
+                                Dim xrefTransformationMatrix As Matrix3d = XRefmat * TBlkRef.BlockTransform
                                 Dim xRefHandle As String = xrefBlockRef.Handle.Value.ToString & "_" & TBlkRef.Handle.Value.ToString
                                 Dim XrefConnItem As RKVConfigDb.XrefConnection = RKVConfigDb.AddToXrefDbs(xrefPath, xRefHandle, xrefTransformationMatrix)
                                 If System.IO.File.Exists(xrefPath) = True AndAlso Not LoadedXRef_files.Contains(";" & xrefPath & ";") Then
@@ -2470,17 +2469,31 @@ Public Class RKVGeomLib
                                                 typeTable = RKVDataTableNames(1)
                                                 sqlGeom = "INSERT INTO " & RKVDataTableNames(5) & " (ID ,GEOM_TYPE, GEOM,RKV_ID,DWG_NAME) VALUES (" & itemNewId & ", 'L', geometry::STGeomFromText('LINESTRING ("
                                                 Dim trkvColl As Teigha.Geometry.Point3dCollection = resObj.getSegmentedVertizes(xrefTrAct, RKVSettings.RKVImport_Hatch2OutlineSegDist)
+                                                Dim Linest As String = "LINESTRING ("
                                                 For Each trkvPt As Teigha.Geometry.Point3d In trkvColl
                                                     sqlGeom &= trkvPt.X.ToString.Replace(",", ".") & " " & trkvPt.Y.ToString.Replace(",", ".") & ","
+                                                    Linest &= trkvPt.X.ToString.Replace(",", ".") & " " & trkvPt.Y.ToString.Replace(",", ".") & ","
                                                 Next
                                                 ' Drops the comma after the last vertex: "1 2,3 4,"
                                                 ' becomes "1 2,3 4".
                                                 sqlGeom = sqlGeom.Substring(0, sqlGeom.Length - 1)
                                                 sqlGeom &= ")', 0), ?, ?);"
-                                                RKVConfigDb.RunNonQueryParams(sqlGeom, True, New System.Data.Common.DbParameter() {
-                                                    RKVConfigDb.GetNewParameter("RKV_ID", DbText(resObj.IDValue)),
-                                                    RKVConfigDb.GetNewParameter("DWG_NAME", DbText(resObj.pAcadDocName))
-                                                })
+                                                If Not RKVConfigDb.RKVConfig_MdbFullFileName.ToLower Like "*.webdef" Then
+                                                    RKVConfigDb.RunNonQueryParams(sqlGeom, True, New System.Data.Common.DbParameter() {
+                                                        RKVConfigDb.GetNewParameter("RKV_ID", DbText(resObj.IDValue)),
+                                                        RKVConfigDb.GetNewParameter("DWG_NAME", DbText(resObj.pAcadDocName))
+                                                    })
+                                                Else
+                                                    Dim newRow As System.Data.DataRow = inMemoryTableGeom.NewRow()
+                                                    newRow("ID") = itemNewId
+                                                    newRow("GEOM_TYPE") = "L"
+                                                    newRow("GEOM_TEXT") = Microsoft.SqlServer.Types.SqlGeometry.STGeomFromText(New SqlTypes.SqlChars(New SqlTypes.SqlString(Linest.Substring(0, Linest.Length - 1) & ")")),
+                                                                                                              0).ToString
+                                                    newRow("GEOMANN_TEXT") = ""
+                                                    newRow("RKV_ID") = resObj.IDValue
+                                                    newRow("DWG_NAME") = resObj.pAcadDocName
+                                                    inMemoryTableGeom.Rows.Add(newRow)
+                                                End If
 
                                                 '----------------------------------------------------------------------------------------------------------------------------------------------------------------
                                             Case GetType(RKVResultArea).ToString
@@ -2842,12 +2855,13 @@ Public Class RKVGeomLib
                         End If
                     End If
                 Next
-                ' One transaction covers all items. On an exception it is discarded and False is
-                ' returned, but results added before the failure stay in ReturnResultObjects.
+                ' One transaction covers all items. On an exception it is discarded, the error is
+                ' logged and False is returned, but results added before the failure stay in
+                ' ReturnResultObjects.
                 TrAct.Commit()
                 RetVal = True
             Catch ex As Exception
-
+                MessageAdd("Unbekannter Fehler beim Ermitteln der RKV-Objekte", "TORTERIO.RKV.RKVGeomLib.getResultGeomObjects", ex, MsgTypes.Error)
             Finally
                 If TrAct IsNot Nothing Then
                     TrAct.Dispose()

@@ -340,6 +340,11 @@ Namespace Teigha.DatabaseServices
             _tm.Stack.Remove(Me)
         End Sub
 
+        ''' <summary>Drops the record of obj, so that an abort leaves it as it is now.</summary>
+        Friend Sub Forget(obj As DBObject)
+            If _snapshots.Remove(obj) Then _order.Remove(obj)
+        End Sub
+
         ''' <summary>Undoes every change made through this transaction.</summary>
         Private Sub Abort()
             If _ended Then Return
@@ -562,22 +567,13 @@ Namespace Teigha.DatabaseServices
             LayerTbl.Add(rec)
         End Sub
 
-        ''' <summary>Re-reads the drawing files of the xref definitions used by the given block references
-        ''' (the ids of definitions work as well).</summary>
+        ''' <summary>Re-reads the drawing files of the given xref definitions.</summary>
         Public Sub ReloadXrefs(ids As ObjectIdCollection)
-            Dim btrs As New List(Of BlockTableRecord)
-            For Each id In ids
-                If TypeOf id.Obj Is BlockReference Then
-                    btrs.Add(CType(id.Obj, BlockReference).Btr)
-                ElseIf TypeOf id.Obj Is BlockTableRecord Then
-                    btrs.Add(CType(id.Obj, BlockTableRecord))
-                End If
-            Next
-            LoadXrefs(btrs)
+            LoadXrefs(ids.Select(Function(id) TryCast(id.Obj, BlockTableRecord)).ToList())
         End Sub
 
         ''' <summary>Fills xref definitions (all when btrs is Nothing) with the model-space entities of their files.
-        ''' Missing or unreadable files leave the definition empty. Not recorded in transactions.</summary>
+        ''' Missing or unreadable files leave the definition empty. Not recorded in transactions, nor undone by them.</summary>
         Friend Sub LoadXrefs(btrs As List(Of BlockTableRecord))
             If btrs Is Nothing Then btrs = BlockTbl.Records.OfType(Of BlockTableRecord).ToList()
             Dim saved = _tm.Stack.ToList()
@@ -585,6 +581,7 @@ Namespace Teigha.DatabaseServices
             Try
                 For Each btr In btrs
                     If btr Is Nothing OrElse btr.XrefPath = "" Then Continue For
+                    saved.ForEach(Sub(t) t.Forget(btr))
                     For Each ent In btr.Entities.ToList()
                         Unregister(ent)
                     Next

@@ -185,11 +185,9 @@ Namespace Teigha.Geometry
             Return r
         End Function
 
-        ''' <summary>Composition. CONVENTION: A * B means "first A, then B", i.e.
-        ''' p.TransformBy(A * B) = p.TransformBy(A).TransformBy(B); as matrices on column vectors it is B·A.
-        ''' (So BlockTransform * XRefmat maps nested xref -> xref -> host.)</summary>
+        ''' <summary>The matrix product a·b: p.TransformBy(a * b) = p.TransformBy(b).TransformBy(a).</summary>
         Public Shared Operator *(a As Matrix3d, b As Matrix3d) As Matrix3d
-            Return New Matrix3d(Mul(b.Cells(), a.Cells()))
+            Return New Matrix3d(Mul(a.Cells(), b.Cells()))
         End Operator
 
         ''' <summary>The inverse matrix (Gauss-Jordan); throws for a singular matrix.</summary>
