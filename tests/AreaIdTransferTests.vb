@@ -51,23 +51,6 @@ Public Class AreaIdTransferTests
         End Using
     End Function
 
-    ''' <summary>Attaches a drawing of the bench folder (relative path, xref.dwg by default) at x,y, rotated.</summary>
-    Private Shared Sub Attach(b As Bench, x As Double, y As Double, Optional file As String = "xref.dwg", Optional rotation As Double = 0)
-        Using tr = b.Doc.TransactionManager.StartTransaction()
-            Dim bt As BlockTable = tr.GetObject(b.Doc.Database.BlockTableId, OpenMode.ForWrite)
-            If Not bt.Has(file) Then
-                Dim def As New BlockTableRecord With {.Name = file, .PathName = file}
-                bt.Add(def)
-                tr.AddNewlyCreatedDBObject(def, True)
-            End If
-            Dim ms As BlockTableRecord = tr.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
-            Dim br As New BlockReference(New Point3d(x, y, 0), bt(file)) With {.Rotation = rotation}
-            ms.AppendEntity(br)
-            tr.AddNewlyCreatedDBObject(br, True)
-            tr.Commit()
-        End Using
-    End Sub
-
     ''' <summary>Sets an attribute's alignment, position and alignment point.</summary>
     Private Shared Sub PlaceAtt(b As Bench, blockId As ObjectId, tag As String, mode As TextHorizontalMode, pos As Point3d, align As Point3d)
         Using tr = b.Doc.TransactionManager.StartTransaction()
@@ -102,7 +85,7 @@ Public Class AreaIdTransferTests
         Using b = Room("BRABELIX_SUB_ROOMIDTOBLOCKS", "ZU_RAUM_ID")
             Dim file = Path.Combine(b.Folder, "xref.dwg")
             Dim h = Xref(file, 25, 3, 2, 3)
-            Attach(b, -20, 0)
+            b.AttachXref("xref.dwg", -20, 0)
             Dim hostBlock = b.Block("INV", "INV", 8, 8, "ZU_RAUM_ID=")
             b.Settings.RKVImport_SaveXrefs = saveXrefs
             b.Run()
@@ -119,8 +102,8 @@ Public Class AreaIdTransferTests
             b.Block("STEMPEL", "RAUMSTEMPEL", 105, 5, "RAUM_ID=R002")
             Dim file = Path.Combine(b.Folder, "xref.dwg")
             Dim h = Xref(file, 2, 2, 52, 2)
-            Attach(b, 0, 0)
-            Attach(b, 50, 0)
+            b.AttachXref("xref.dwg", 0, 0)
+            b.AttachXref("xref.dwg", 50, 0)
             b.Settings.RKVImport_SaveXrefs = True
             Assert.Contains("2 Attribute aktualisiert", b.Run())
             Assert.Equal("R001", XrefAtt(file, h(0)))
@@ -135,11 +118,11 @@ Public Class AreaIdTransferTests
             Dim host = b.Doc, xfile = Path.Combine(b.Folder, "xref.dwg"), yfile = Path.Combine(b.Folder, "y.dwg")
             Xref(xfile)
             b.Doc = Application.DocumentManager.Open(xfile)
-            Attach(b, 3, 0, "y.dwg")
+            b.AttachXref("y.dwg", 3, 0)
             b.Doc.CloseAndSave(xfile)
             b.Doc = host
             Application.DocumentManager.MdiActiveDocument = host
-            Attach(b, 10, 0, rotation:=Math.PI / 2)
+            b.AttachXref("xref.dwg", 10, 0, Math.PI / 2)
             b.Settings.RKVImport_SaveXrefs = True
             For Each run In {1, 2}
                 Dim h = Xref(yfile, 2, 1)

@@ -128,6 +128,23 @@ Public Class Bench
         End Using
     End Function
 
+    ''' <summary>Inserts a drawing file (path relative to the drawing) as xref at x,y, rotated; one definition per file.</summary>
+    Public Function AttachXref(file As String, x As Double, y As Double, Optional rotation As Double = 0) As ObjectId
+        Using tr = Doc.TransactionManager.StartTransaction()
+            Dim bt As BlockTable = tr.GetObject(Doc.Database.BlockTableId, OpenMode.ForWrite)
+            If Not bt.Has(file) Then
+                Dim def As New BlockTableRecord With {.Name = file, .PathName = file}
+                bt.Add(def)
+                tr.AddNewlyCreatedDBObject(def, True)
+            End If
+            Dim br As New BlockReference(New Point3d(x, y, 0), bt(file)) With {.Rotation = rotation}
+            ModelSpace(tr).AppendEntity(br)
+            tr.AddNewlyCreatedDBObject(br, True)
+            tr.Commit()
+            Return br.ObjectId
+        End Using
+    End Function
+
     ''' <summary>The value of an attribute of a block reference ("" when missing).</summary>
     Public Function Att(blockId As ObjectId, tag As String) As String
         Using tr = Doc.TransactionManager.StartTransaction()

@@ -41,20 +41,6 @@ Public Class GeomLibTests
         Next
     End Sub
 
-    ''' <summary>Inserts the drawing file (path relative to doc) as xref at x,y, rotated.</summary>
-    Private Shared Function AttachXref(doc As Document, file As String, x As Double, y As Double, rotation As Double) As BlockReference
-        Using tr = doc.TransactionManager.StartTransaction()
-            Dim def As New BlockTableRecord With {.Name = Path.GetFileNameWithoutExtension(file).ToUpper, .PathName = file}
-            CType(tr.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable).Add(def)
-            tr.AddNewlyCreatedDBObject(def, True)
-            Dim br As New BlockReference(New Point3d(x, y, 0), def.ObjectId) With {.Rotation = rotation}
-            TORTERIO.TORTERIOAcadConn.getModelSpace(tr, doc.Database, OpenMode.ForWrite).AppendEntity(br)
-            tr.AddNewlyCreatedDBObject(br, True)
-            tr.Commit()
-            Return br
-        End Using
-    End Function
-
     ''' <summary>Host room R1; x.dwg at (100,0) turned by 90 degrees with X1, and y.dwg nested in it at (0,10) with Y1.</summary>
     <Fact>
     Public Sub GetResultGeomObjectsReadsHostAndXrefAreas()
@@ -73,11 +59,11 @@ Public Class GeomLibTests
             b.Poly("RAUM", True, 0, 0, 6, 0, 6, 4, 0, 4)
             b.Block("STEMPEL", "LABEL", 3, 2, "RAUM_ID=X1")
             b.Block("PFEIL", "LABEL", 5, 1)
-            AttachXref(b.Doc, "y.dwg", 0, 10, 0)
+            b.AttachXref("y.dwg", 0, 10)
             b.Doc.CloseAndSave(xfile)
             b.Doc = host
             Application.DocumentManager.MdiActiveDocument = host
-            Dim xref = AttachXref(host, "x.dwg", 100, 0, Math.PI / 2)
+            Dim xref = b.AttachXref("x.dwg", 100, 0, Math.PI / 2)
             RKVConfigDb.XrefDbs = Nothing
             b.Settings.RKVConfig_Xref2DB = True
             Try
@@ -88,7 +74,7 @@ Public Class GeomLibTests
                 Using tr = host.TransactionManager.StartTransaction()
                     Dim rb = tr.GetObject(areas(0).pRkvEntID, OpenMode.ForRead).GetXDataForApplication("RKV")
                     Assert.Equal("R1", rb.AsArray()(1).Value)
-                    Dim br As BlockReference = tr.GetObject(xref.ObjectId, OpenMode.ForRead)
+                    Dim br As BlockReference = tr.GetObject(xref, OpenMode.ForRead)
                     Dim found = RKVGeomLib.LoadBlockswithAttFromFile(tr, host, xfile, "LABEL", "RAUM_ID", br.BlockTransform, False, Nothing, br)
                     Assert.Equal(1, found(xfile)(br.Handle.Value.ToString).Count)
                 End Using
