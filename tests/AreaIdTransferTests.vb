@@ -2,9 +2,9 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports Bricscad.ApplicationServices
 
-''' <summary>Jobs 6, 7, 8: area ID into blocks (host and xref), into attributes by text position, picked blocks numbered.</summary>
+''' <summary>Area ID into blocks (host and xref), into attributes by text position, picked blocks numbered.</summary>
 Public Class AreaIdTransferTests
-    ''' <summary>Area R001 over 0..10 with its stamp; the job writes the given attribute(s).</summary>
+    ''' <summary>Area R001 over 0..10 with its stamp; the function writes the given attribute(s).</summary>
     Private Shared Function Room(func As String, att As String) As Bench
         Dim b As New Bench
         b.Gewerk(1, 3, "RAUM", "RAUMSTEMPEL")

@@ -1,7 +1,7 @@
 Imports System.Configuration
 Imports Teigha.DatabaseServices
 
-''' <summary>Jobs 9-12: door-sign numbers, workplace numbers and IDs, room number from the door sign.</summary>
+''' <summary>Door-sign numbers, workplace numbers and IDs, room number from the door sign.</summary>
 Public Class DoorSignTests
     ''' <summary>Trade 1: room areas on RAUM labelled by RAUMSTEMPEL blocks; trade 2: workplace blocks on AP.</summary>
     Private Shared Sub Trades(b As Bench, internal As String, baseId As Integer, destId As Integer, Optional replaceAtt As String = "")

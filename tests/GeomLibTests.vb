@@ -2,7 +2,7 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports Bricscad.ApplicationServices
 
-''' <summary>Jobs 26-31: the public calls of RKVGeomLib, called as an import caller does.</summary>
+''' <summary>The public calls of RKVGeomLib, called as an import caller does.</summary>
 Public Class GeomLibTests
 
     ''' <summary>Trade 1: room i (8 x 5 at x = 10 i) on RAUM, its label block on LABEL at (10 i + 4, 2).</summary>

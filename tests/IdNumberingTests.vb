@@ -2,7 +2,7 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
 ''' <summary>
-''' Jobs 1 and 2: ID numbering in base areas (AddFunc_CalcFromBaseIDs) and the functions not yet
+''' ID numbering in base areas (AddFunc_CalcFromBaseIDs) and the functions not yet
 ''' implemented; the inside test and the area IDs they rest on.
 ''' </summary>
 Public Class IdNumberingTests

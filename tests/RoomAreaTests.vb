@@ -1,6 +1,6 @@
 Imports Teigha.DatabaseServices
 
-''' <summary>Jobs 3 to 5: room area check, net room area and perimeter into the room label.</summary>
+''' <summary>Room area check, net room area and perimeter into the room label.</summary>
 Public Class RoomAreaTests
     ''' <summary>Rooms on RAUM (trade 1, label RAUM_ID/RAUM_FLAECHE blocks on RAUM_TXT), shafts on SCHACHT (trade 2).</summary>
     Private Shared Function Setup(internal As String, Optional replaceAtt As String = "RAUM_FLAECHE") As Bench

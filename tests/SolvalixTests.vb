@@ -1,7 +1,7 @@
 Imports Teigha.DatabaseServices
 Imports Bricscad.ApplicationServices
 
-''' <summary>Jobs 15, 17, 19, 20, 21, 22, 24: floor and room data from the SAP tables.</summary>
+''' <summary>Floor and room data from the SAP tables.</summary>
 Public Class SolvalixTests
     Private Const Floor As String = "ARFMGEID-B-------4--"
     Private Const RoomLayer As String = "ARRAEINF-B-------0--"
@@ -213,7 +213,7 @@ Public Class SolvalixTests
         End Using
     End Sub
 
-    ''' <summary>Keys and values with quotes: floor, window and RAUM blocks in one drawing, one job run.</summary>
+    ''' <summary>Keys and values with quotes: floor, window and RAUM blocks in one drawing, one run.</summary>
     <Theory>
     <InlineData("SOLVALIX_IDREP", Floor, "GESCHOSS_ID", "A'B-007-EG")>
     <InlineData("SOLVALIX_TUERFENSTERFROMSAP", "AROFEINF-B-------1--", "ZUSATZINFORMATION_1", "F'1")>

@@ -1,4 +1,4 @@
-''' <summary>Job 25 through the start command: StartAddFunc with the plug-in's settings.</summary>
+''' <summary>StartAddFunc through the start command, with the plug-in's settings.</summary>
 Public Class StartTests
     Private Shared Function RunCommand(answer As String) As String
         Dim out As New StringWriter

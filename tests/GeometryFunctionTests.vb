@@ -1,8 +1,8 @@
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Jobs 13, 14, 16, 18 and 23 and the rules they rest on.</summary>
-Public Class GeometryJobsTests
+''' <summary>Room label blocks moved to their leader ends, blocks over viewports, curves chained into polylines, islands and repaired polylines, and the rules they rest on.</summary>
+Public Class GeometryFunctionTests
     Private Const Stempel As String = "OBNR=1234,OT=7,GS=U1,RMNR=12,RT=A,RNR=5,RAUMNUTZUNG=Buero,RAUMF=20.00,RAUMU=18.00,BODENBELAG=Parkett,RH=2.80,AMT=Bau,FAB=X"
 
     Private Shared Function Rooms(b As Bench) As List(Of BlockReference)
