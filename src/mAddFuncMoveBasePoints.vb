@@ -217,8 +217,7 @@ Module mAddFuncMoveBasePoints
     End Function
 
     Private Function midpnt(ByVal p1 As Point2d, ByVal p2 As Point2d) As Point2d
-        Dim d As New Point2d((p1.X + p2.X) / 2, (p1.Y + p2.Y) / 2)
-        Return d
+        Return New Point2d((p1.X + p2.X) / 2, (p1.Y + p2.Y) / 2)
     End Function
 
     Private Function PntMatchBlk(Pnt2d As Point2d, Blk As BlockReference, ByVal ta As Transaction) As Boolean

@@ -310,7 +310,6 @@ Public Class RKVAddFunc
 
             trAct = AcadDoc.TransactionManager.StartTransaction()
 
-            Dim count As Integer = 0
 
             If RKVObjects.Count > 0 Then
                 For Each RKVObj As RKVBase.RKVResultObj In RKVObjects
@@ -383,7 +382,6 @@ Public Class RKVAddFunc
     ''' is combined with the second underscore part of the file name.
     ''' </summary>
     Public Shared Function SOLVALIX_IDRep(ByRef AcadDoc As Document, ByRef ObjectsDest As List(Of RKVBase.RKVResultObj), ByRef AddFuncItem As RKVBase.RKVAddFuncItem, ByVal Tolerance As Double, ByRef RkvSettings As RKVBase.RKVSettings) As Boolean
-        Dim bRet As Boolean = True
         Dim trAct As Transaction = Nothing
         Dim DocLock As Bricscad.ApplicationServices.DocumentLock = Nothing
 
@@ -528,7 +526,6 @@ Public Class RKVAddFunc
 
             trAct = AcadDoc.TransactionManager.StartTransaction()
 
-            Dim count As Integer = 0
 
             ' With an empty destination list nothing is done and nothing committed. The blocks
             ' themselves are found by selection, not from that list.
@@ -555,7 +552,6 @@ Public Class RKVAddFunc
                                                                      "  FROM [T_OEBBDW_CSV_ZPREQRKV]" & vbCrLf &
                                                                      "  join T_OEBBDW_CSV_ZPREQRKV_MERKMAL ON T_OEBBDW_CSV_ZPREQRKV_MERKMAL.EQUI_OBJNR=[T_OEBBDW_CSV_ZPREQRKV].EQUI_OBJNR" & vbCrLf &
                                                       "  where EQUI_EQUNR='" & SqlText(Right("00000000000000000000" & merkmal, 18)) & "'", True)
-                        Data = Data
                         If Data.Rows.Count = 1 Then
                             ' Window sizes have their "cm" unit text removed; door sizes below are
                             ' written as stored.
@@ -584,7 +580,6 @@ Public Class RKVAddFunc
                                                                      "  FROM [T_OEBBDW_CSV_ZPREQRKV]" & vbCrLf &
                                                                      "  join T_OEBBDW_CSV_ZPREQRKV_MERKMAL ON T_OEBBDW_CSV_ZPREQRKV_MERKMAL.EQUI_OBJNR=[T_OEBBDW_CSV_ZPREQRKV].EQUI_OBJNR" & vbCrLf &
                                                       "  where EQUI_EQUNR='" & SqlText(Right("00000000000000000000" & merkmal, 18)) & "'", True)
-                        Data = Data
                         If Data.Rows.Count = 1 Then
                             TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(trAct, bRef.AttributeCollection, "DIM_BREITE", Data.Rows(0)("TUERLICHTBREITE").ToString)
                             TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(trAct, bRef.AttributeCollection, "DIM_HOEHE", Data.Rows(0)("TUERLICHTHOEHE").ToString)
@@ -632,7 +627,6 @@ Public Class RKVAddFunc
             ' Asked once for all blocks. A cancelled input gives an empty text, which leaves the
             ' lookup key ending in a space.
             Dim Ebene As String = InputBox("Ebene eingeben")
-            Dim count As Integer = 0
 
             If ObjectsDest.Count > 0 Then
 
@@ -641,9 +635,6 @@ Public Class RKVAddFunc
                 modelSpace = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(trAct, AcadDoc.Database, OpenMode.ForWrite)
 
                 Dim poSSet As Bricscad.EditorInput.SelectionSet
-                Dim idblock, raumnr As String, stype As Integer
-                idblock = ""
-                raumnr = ""
 
 
 
@@ -678,7 +669,6 @@ Public Class RKVAddFunc
 Left Join   T_OEBBDW_CSV_ZPRTPRKV_Merkmal on T_OEBBDW_CSV_ZPRTPRKV.IFLO_OBJNR=T_OEBBDW_CSV_ZPRTPRKV_Merkmal.IFLO_OBJNR
 where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuRaumNr, 5)) & "%' AND EARTX='RAUM' AND ILOA_KOKRS=3000", True)
 
-                            Data = Data
                             If Data.Rows.Count = 1 Then
 
 
@@ -798,7 +788,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                         Dim UnknownID As String = ""
                         Dim DoubleID As String = ""
                         For Each OBJ In ObjectsBase
-                            If OBJ.IDisOK AndAlso CType(OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
+                            If OBJ.IDisOK AndAlso OBJ.GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
                                 Dim AreaItem As RKVBase.RKVResultArea = OBJ
                                 Dim TrAct2 As Teigha.DatabaseServices.Transaction = trAct
                                 ' Areas from an xref are read through that xref's transaction.
@@ -926,8 +916,6 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                             txtID = CType(trAct.GetObject(bRef.AttributeCollection.Item(1), OpenMode.ForWrite), Teigha.DatabaseServices.DBText).TextString
                             txtRM = CType(trAct.GetObject(bRef.AttributeCollection.Item(2), OpenMode.ForWrite), Teigha.DatabaseServices.DBText).TextString
 
-                            Dim TextId As String = ""
-                            TextId = CType(trAct.GetObject(bRef.AttributeCollection.Item(1), OpenMode.ForWrite), Teigha.DatabaseServices.DBText).TextString
 
 
                             ' All attributes of the new block start empty, so only the values set
@@ -1074,9 +1062,8 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
             trAct = AcadDoc.Database.TransactionManager.StartTransaction()
             DocLock = AcadDoc.LockDocument
             Dim LayID As ObjectId
-            Dim tmpID As ObjectId
             LayID = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.createLayer(TrAct:=trAct, Database:=AcadDoc.Database, LayerName:="ARRARAID-G-------0--")
-            tmpID = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.createLayer(TrAct:=trAct, Database:=AcadDoc.Database, LayerName:="ARRAEINF-B-------0--")
+            TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.createLayer(TrAct:=trAct, Database:=AcadDoc.Database, LayerName:="ARRAEINF-B-------0--")
             Dim bt As BlockTableRecord = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct:=trAct, Database:=AcadDoc.Database, openOpt:=OpenMode.ForWrite)
             Dim lt As LayerTable = trAct.GetObject(AcadDoc.Database.LayerTableId, OpenMode.ForWrite)
             For Each layerRecId As ObjectId In lt
@@ -1586,7 +1573,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                 Dim count As Integer = 0
 
                 For Each doptM As RKVBase.RKVResultObj In ObjectsDest
-                    If CType(doptM, Object).GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
+                    If doptM.GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
 
 
                         Dim zubaseID As String = ""
@@ -1706,7 +1693,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                 'aus bestehenden nummern suchen
                 For Each BaseOBJ As RKVBase.RKVResultObj In ObjectsBase
 
-                    If CType(BaseOBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
+                    If BaseOBJ.GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
 
                         If BaseOBJ.IDisOK Then
 
@@ -1723,8 +1710,8 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                         ' AndAlso binds tighter than OrElse. The non-empty ID test
                                         ' therefore applies to labels only, while points inside
                                         ' the area are scanned whatever their ID.
-                                        If (Not DestOBJ.IDValue Is Nothing AndAlso DestOBJ.IDValue.Trim <> "") AndAlso CType(DestOBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultLabel)) AndAlso DirectCast(DestOBJ, RKVBase.RKVResultLabel).isInsidePolygon(DirectCast(BaseOBJ, RKVBase.RKVResultArea), RkvSettings.RKVImport_Tolerance, RkvSettings.RKVImport_Hatch2OutlineSegDist, RkvSettings.RKVImport_RayNumberOfPasses, RkvSettings.RKVImport_RayNumberOfAllowedFails) OrElse
-                                           CType(DestOBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultPoint)) AndAlso DirectCast(DestOBJ, RKVBase.RKVResultPoint).isInsidePolygon(DirectCast(BaseOBJ, RKVBase.RKVResultArea), RkvSettings.RKVImport_Tolerance, RkvSettings.RKVImport_Hatch2OutlineSegDist, RkvSettings.RKVImport_RayNumberOfPasses, RkvSettings.RKVImport_RayNumberOfAllowedFails) Then
+                                        If (Not DestOBJ.IDValue Is Nothing AndAlso DestOBJ.IDValue.Trim <> "") AndAlso DestOBJ.GetType.Equals(GetType(RKVBase.RKVResultLabel)) AndAlso DirectCast(DestOBJ, RKVBase.RKVResultLabel).isInsidePolygon(DirectCast(BaseOBJ, RKVBase.RKVResultArea), RkvSettings.RKVImport_Tolerance, RkvSettings.RKVImport_Hatch2OutlineSegDist, RkvSettings.RKVImport_RayNumberOfPasses, RkvSettings.RKVImport_RayNumberOfAllowedFails) OrElse
+                                           DestOBJ.GetType.Equals(GetType(RKVBase.RKVResultPoint)) AndAlso DirectCast(DestOBJ, RKVBase.RKVResultPoint).isInsidePolygon(DirectCast(BaseOBJ, RKVBase.RKVResultArea), RkvSettings.RKVImport_Tolerance, RkvSettings.RKVImport_Hatch2OutlineSegDist, RkvSettings.RKVImport_RayNumberOfPasses, RkvSettings.RKVImport_RayNumberOfAllowedFails) Then
 
                                             ' With TypChar "T", an ID "B01-T012" yields 12. Val
                                             ' reads leading digits only, so a last segment that
@@ -1764,7 +1751,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                         End If
                     End If
 
-                    If CType(DestOBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
+                    If DestOBJ.GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
 
                         If DestOBJ.IDisOK Then
 
@@ -1776,7 +1763,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
 
                                 If Not BaseObjPoly Is Nothing Then
                                     For Each DestOBJ1 As RKVBase.RKVResultObj In ObjectsDest
-                                        If (Not DestOBJ1.IDValue Is Nothing AndAlso DestOBJ1.IDValue.Trim <> "") AndAlso CType(DestOBJ1, Object).GetType.Equals(GetType(RKVBase.RKVResultLabel)) AndAlso DirectCast(DestOBJ1, RKVBase.RKVResultLabel).isInsidePolygon(DirectCast(DestOBJ, RKVBase.RKVResultArea), RkvSettings.RKVImport_Tolerance, RkvSettings.RKVImport_Hatch2OutlineSegDist, RkvSettings.RKVImport_RayNumberOfPasses, RkvSettings.RKVImport_RayNumberOfAllowedFails) Then
+                                        If (Not DestOBJ1.IDValue Is Nothing AndAlso DestOBJ1.IDValue.Trim <> "") AndAlso DestOBJ1.GetType.Equals(GetType(RKVBase.RKVResultLabel)) AndAlso DirectCast(DestOBJ1, RKVBase.RKVResultLabel).isInsidePolygon(DirectCast(DestOBJ, RKVBase.RKVResultArea), RkvSettings.RKVImport_Tolerance, RkvSettings.RKVImport_Hatch2OutlineSegDist, RkvSettings.RKVImport_RayNumberOfPasses, RkvSettings.RKVImport_RayNumberOfAllowedFails) Then
 
                                             If DestOBJ1.pIDResultValue.Contains("-") Then
                                                 Dim tmp As String
@@ -1814,11 +1801,9 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                 If Not BaseObjPoly Is Nothing Then
                                     For Each Dest1OBJ As RKVBase.RKVResultObj In ObjectsDest
                                         Dim TrAct3 As Transaction = TrAct2
-                                        Dim pnt3dMatrix As Teigha.Geometry.Matrix3d = Matrix3d.Identity
                                         If Dest1OBJ.pIsFromXRef Then
                                             Dim db As Teigha.DatabaseServices.Database = RKVConfigDb.GetXrefDb(Dest1OBJ.XRefDwgName, Dest1OBJ.XRefHandle)
                                             TrAct3 = RKVConfigDb.GetXrefTrAct(Dest1OBJ.XRefDwgName, Dest1OBJ.XRefHandle)
-                                            pnt3dMatrix = RKVConfigDb.GetXrefMatrix(Dest1OBJ.XRefDwgName, Dest1OBJ.XRefHandle)
                                             If Not DicTrActs.ContainsKey(db) Then
                                                 DicTrActs.Add(db, TrAct3)
                                             End If
@@ -1827,9 +1812,9 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
 
                                         ' Only labels and points without an ID are numbered;
                                         ' existing IDs stay as they are.
-                                        If Dest1OBJ.IDValue = String.Empty AndAlso (CType(Dest1OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultLabel)) OrElse CType(Dest1OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultPoint))) Then
+                                        If Dest1OBJ.IDValue = String.Empty AndAlso (Dest1OBJ.GetType.Equals(GetType(RKVBase.RKVResultLabel)) OrElse Dest1OBJ.GetType.Equals(GetType(RKVBase.RKVResultPoint))) Then
                                             Dim PntDest1 As Point3d
-                                            If CType(Dest1OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultPoint)) Then
+                                            If Dest1OBJ.GetType.Equals(GetType(RKVBase.RKVResultPoint)) Then
                                                 PntDest1 = DirectCast(Dest1OBJ, RKVBase.RKVResultPoint).Point
                                             ElseIf TypeOf Dest1OBJ Is RKVBase.RKVResultLabel Then
                                                 PntDest1 = DirectCast(Dest1OBJ, RKVBase.RKVResultLabel).Point
@@ -1841,10 +1826,10 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                                 ' Format pads to three digits and simply grows past
                                                 ' 999.
                                                 Dim dNewID As String = BaseIDStr & "-" & TypChar & Format(count + 1, "000")
-                                                If CType(Dest1OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultPoint)) Then
+                                                If Dest1OBJ.GetType.Equals(GetType(RKVBase.RKVResultPoint)) Then
                                                     ' Point objects are blocks, written through the
                                                     ' transaction of the drawing they belong to.
-                                                    Dim BlkRef As BlockReference = TrAct3.GetObject(DirectCast(DirectCast(Dest1OBJ, RKVBase.RKVResultPoint), RKVBase.RKVResultObj).pOrigEntID, OpenMode.ForWrite)
+                                                    Dim BlkRef As BlockReference = TrAct3.GetObject(Dest1OBJ.pOrigEntID, OpenMode.ForWrite)
                                                     ' The text of FuncReplaceAtt before the first
                                                     ' semicolon always names the attribute written for
                                                     ' point objects.
@@ -1961,7 +1946,6 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                 ' Xref blocks are collected only in this case, because only then are the xref
                 ' transactions committed and saved below.
                 If RkvSettings.RKVImport_SaveXrefs Then
-                    Dim lst As New List(Of RKVBase.RKVResultObj)
                     For Each BlockId As ObjectId In modelSpace
                         Dim ent As Teigha.DatabaseServices.Entity = trAct.GetObject(BlockId, OpenMode.ForRead)
 
@@ -1999,8 +1983,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                                 Dim BlRefTmp As Teigha.DatabaseServices.BlockReference = Bobj
                                                 Dim attchild As Teigha.DatabaseServices.AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(TrAct:=xrefConn.TrAct, att:=BlRefTmp.AttributeCollection, tagName:=AddFuncItem.FuncReplaceAtt, openMode:=OpenMode.ForRead)
 
-                                                Dim tmp As New BlockAndAttItem(BlRefTmp.Position, attchild.ObjectId, BlkLayers.Key, BlkNames.Key)
-                                                bRefColl.Add(tmp)
+                                                bRefColl.Add(New BlockAndAttItem(BlRefTmp.Position, attchild.ObjectId, BlkLayers.Key, BlkNames.Key))
 
                                                 Bobj.TransformBy(xrefConn.Matrix.Inverse)
 
@@ -2025,7 +2008,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                     Dim count As Integer = 0
                     If bRefColl.Count > 0 Then
                         For Each OBJ In ObjectsBase
-                            If OBJ.IDisOK AndAlso CType(OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
+                            If OBJ.IDisOK AndAlso OBJ.GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
                                 Dim AreaItem As RKVBase.RKVResultArea = OBJ
                                 Dim TrAct2 As Teigha.DatabaseServices.Transaction = trAct
                                 If OBJ.pIsFromXRef Then
@@ -2162,7 +2145,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                     If attColl.Count > 0 Then
 
                         For Each OBJ In ObjectsBase
-                            If OBJ.IDisOK AndAlso CType(OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
+                            If OBJ.IDisOK AndAlso OBJ.GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
                                 Dim AreaItem As RKVBase.RKVResultArea = OBJ
 
                                 Dim Poly As Teigha.DatabaseServices.Polyline = DirectCast(OBJ, RKVBase.RKVResultArea).getRkvPoly(trAct, OpenMode.ForRead)
@@ -2273,7 +2256,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                     If attColl.Count > 0 Then
 
                         For Each OBJ In ObjectsBase
-                            If OBJ.IDisOK AndAlso CType(OBJ, Object).GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
+                            If OBJ.IDisOK AndAlso OBJ.GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
                                 Dim AreaItem As RKVBase.RKVResultArea = OBJ
 
                                 Dim Poly As Teigha.DatabaseServices.Polyline = DirectCast(OBJ, RKVBase.RKVResultArea).getRkvPoly(trAct, OpenMode.ForRead)
@@ -2288,7 +2271,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                                     ' The door value comes from the area's first label
                                                     ' object. An area without label objects throws and
                                                     ' is skipped by the Catch below.
-                                                    Dim BlockRefBase As Teigha.DatabaseServices.BlockReference = trAct.GetObject(DirectCast(AreaItem.pLabelObjs(0), RKVBase.RKVResultObj).pOrigEntID, OpenMode.ForWrite)
+                                                    Dim BlockRefBase As Teigha.DatabaseServices.BlockReference = trAct.GetObject(AreaItem.pLabelObjs(0).pOrigEntID, OpenMode.ForWrite)
                                                     Dim attBase As Teigha.DatabaseServices.AttributeReference = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttRef(TrAct:=trAct, att:=BlockRefBase.AttributeCollection, tagName:=TuerID, openMode:=OpenMode.ForRead)
                                                     ' A block is marked done only when the label has the
                                                     ' door attribute; otherwise a later area may still
@@ -2510,8 +2493,6 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
 
         Dim trAct As Transaction = Nothing
         Dim DicTrActs As New Dictionary(Of Teigha.DatabaseServices.Database, Teigha.DatabaseServices.Transaction)
-        Dim modelSpace As BlockTableRecord = Nothing
-        Dim ErrorLayerId As ObjectId = ObjectId.Null
 
         ' Check, dass alle Element im Baugeriet eine Flächen haben
         bRet = (Not ObjectsBase Is Nothing AndAlso ObjectsBase.Count > 0)
@@ -2666,8 +2647,6 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
         Dim bRet As Boolean = True
 
         Dim trAct As Transaction = Nothing
-        Dim modelSpace As BlockTableRecord = Nothing
-        Dim ErrorLayerId As ObjectId = ObjectId.Null
 
         ' Check, dass alle Element im Baugeriet eine Flächen haben
         bRet = (Not ObjectsBase Is Nothing AndAlso ObjectsBase.Count > 0)
@@ -2686,14 +2665,6 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
 
                             Dim dbObject As Teigha.DatabaseServices.DBObject = getObjectByObjectID(TrAct:=trAct, AcadObjID:=LabelLine.pOrigEntID, openMode:=OpenMode.ForRead)
                             If dbObject.GetType.Equals(GetType(Teigha.DatabaseServices.BlockReference)) Then
-                                Dim raumflaeche As Double = 0
-
-                                Dim TS As String = RKVBase.RKVResultObj.getTranslatedAttValue(trAct, DirectCast(dbObject, Teigha.DatabaseServices.BlockReference), AddFuncItem.FuncReplaceAtt, AttTransColl)
-                                If Not TS Is Nothing Then
-                                    raumflaeche = Val(TS.Replace(",", "."))
-                                End If
-
-
                                 Dim polyline As Teigha.DatabaseServices.Polyline
                                 ' The area's original entity must be a polyline. Any other type
                                 ' throws, and the whole run is discarded.
@@ -2854,14 +2825,12 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
     ''' area wins.
     ''' </summary>
     Private Class BlockAndAttItem
-        Private ReadOnly _isFromXRef As Boolean
         Friend pPnt As Point3d
         Friend pAttID As ObjectId
         Friend pIsOverridden As Boolean
         Friend blkID As ObjectId
         Private pXRefHandle As String
         Private pXRefDwgName As String
-        Private pXRefMat As Matrix3d
 
         Friend Sub New(ByVal Pnt As Point3d, ByVal AttID As ObjectId)
             pIsOverridden = False

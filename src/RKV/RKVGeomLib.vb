@@ -1059,7 +1059,6 @@ Public Class RKVGeomLib
                 ' The error layer is created lazily, at most once per call, for the first error
                 ' object that needs a marker.
                 Dim errlayerIDA As ObjectId = ObjectId.Null
-                Dim errlayerIDL As ObjectId = ObjectId.Null
 
                 If rkvgeoms IsNot Nothing AndAlso rkvgeoms.Count > 0 Then
                     For Each rkvobj As RKVResultObj In rkvgeoms
@@ -1238,9 +1237,8 @@ Public Class RKVGeomLib
                 Select Case GeomType
                     Case 1, 9 ' = Block / Label
                         '---------------------------------------------------------------------------------------------------------------------
-                        Dim tEntity As Entity = getObjectByObjectID(xrefTrAct, ObjID, OpenMode.ForWrite)
                         Dim pt1 As Geometry.Point3d, pt2 As Geometry.Point3d
-                        If getObjectExtents(tEntity, pt1, pt2) Then
+                        If getObjectExtents(tent, pt1, pt2) Then
                             Dim tCircle As New Circle(New Geometry.Point3d((pt1.X + pt2.X) / 2, (pt1.Y + pt2.Y) / 2, 0),
                                                       New Geometry.Vector3d(0, 0, 1),
                                                       pt1.DistanceTo(pt2) / 2)
@@ -1534,7 +1532,6 @@ Public Class RKVGeomLib
                             Else
                                 beLayer = layerErrArea.ObjectId
                                 layerErrArea = TrAct.GetObject(beLayer, Teigha.DatabaseServices.OpenMode.ForWrite)
-                                Dim tTrsp As Colors.Transparency = New Colors.Transparency(40)
                             End If
                             '------------------------------
                             '==================================================================================================================
@@ -2326,7 +2323,6 @@ Public Class RKVGeomLib
                                             newRow(cols(i)) = tt(i)
                                         Next
                                         inMemoryTableAreas.Rows.Add(newRow)
-                                        tt = tt
                                         newId = newRow("ID")
                                     ElseIf GetType(RKVResultLine).ToString = typ Then
                                         Dim newRow As System.Data.DataRow = inMemoryTableLine.NewRow()
@@ -2335,14 +2331,12 @@ Public Class RKVGeomLib
                                         Next
                                         inMemoryTableLine.Rows.Add(newRow)
                                         newId = newRow("ID")
-                                        tt = tt
                                     ElseIf GetType(RKVResultPoint).ToString = typ Then
                                         Dim newRow As System.Data.DataRow = inMemoryTablePoint.NewRow()
                                         For i As Integer = 0 To cols.Count - 1
                                             newRow(cols(i)) = tt(i)
                                         Next
                                         inMemoryTablePoint.Rows.Add(newRow)
-                                        tt = tt
                                         newId = newRow("ID")
                                     End If
                                     res = True
@@ -2514,14 +2508,14 @@ Public Class RKVGeomLib
                                                         ' 0, 4 0, 4 3, 0 0).
                                                         sqlGeom &= trkvColl(0).X.ToString.Replace(",", ".") & " " & trkvColl(0).Y.ToString.Replace(",", ".")
                                                         sqlGeom &= "))', 0),"
-                                                        sqlGeom &= " geometry::STPointFromText('POINT (" & CType(CType(resObj, RKVResultArea).Labels(0), RKVResultPoint).Point.X.ToString.Replace(",", ".") & " " & CType(CType(resObj, RKVResultArea).Labels(0), RKVResultPoint).Point.Y.ToString.Replace(",", ".") & ")', 0),  ?, ?);"
+                                                        sqlGeom &= " geometry::STPointFromText('POINT (" & CType(resObj, RKVResultArea).Labels(0).Point.X.ToString.Replace(",", ".") & " " & CType(resObj, RKVResultArea).Labels(0).Point.Y.ToString.Replace(",", ".") & ")', 0),  ?, ?);"
                                                         RKVConfigDb.RunNonQueryParams(sqlGeom, True, New System.Data.Common.DbParameter() {
                                                             RKVConfigDb.GetNewParameter("RKV_ID", DbText(resObj.IDValue)),
                                                             RKVConfigDb.GetNewParameter("DWG_NAME", DbText(resObj.pAcadDocName))
                                                         })
                                                     Else
                                                         Dim Labelst As String = "POINT ("
-                                                        Labelst &= CType(CType(resObj, RKVResultArea).Labels(0), RKVResultPoint).Point.X.ToString.Replace(",", ".") & " " & CType(CType(resObj, RKVResultArea).Labels(0), RKVResultPoint).Point.Y.ToString.Replace(",", ".")
+                                                        Labelst &= CType(resObj, RKVResultArea).Labels(0).Point.X.ToString.Replace(",", ".") & " " & CType(resObj, RKVResultArea).Labels(0).Point.Y.ToString.Replace(",", ".")
                                                         Labelst &= ")"
                                                         Dim Geomst As String = "POLYGON (("
                                                         Dim trkvColl As Teigha.Geometry.Point3dCollection = resObj.getSegmentedVertizes(xrefTrAct, RKVSettings.RKVImport_Hatch2OutlineSegDist)
