@@ -123,9 +123,9 @@ Module mAddFuncMoveBasePoints
                     Dim OffsetVect As New Vector2d(BlkMoveInfo.Block.Position.X - BlkMoveInfo.destpnt.X, BlkMoveInfo.Block.Position.Y - BlkMoveInfo.destpnt.Y)
                     ' Alle attributes leeren
                     For Each idRef As ObjectId In NewBLk.AttributeCollection
-                        Dim DBText As AttributeReference = CType(acTrans.GetObject(idRef, OpenMode.ForWrite), AttributeReference)
-                        DBText.Position = New Point3d(DBText.Position.X + OffsetVect.X, DBText.Position.Y + OffsetVect.Y, 0)
-                        DBText.TextString = ""
+                        Dim attRef As AttributeReference = CType(acTrans.GetObject(idRef, OpenMode.ForWrite), AttributeReference)
+                        attRef.Position = New Point3d(attRef.Position.X + OffsetVect.X, attRef.Position.Y + OffsetVect.Y, 0)
+                        attRef.TextString = ""
                     Next
                     Dim NewATR As AttributeReference
 

@@ -268,7 +268,7 @@ Public Class RKVAddFunc
 
                 ' Saved xref files are reloaded so the host drawing shows what was written.
                 If RKVSettings.RKVImport_SaveXrefs Then
-                    RealoadXrefs(AcadDoc)
+                    ReloadXrefs(AcadDoc)
                 End If
             Catch ex As Exception
                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd(msg:="Unbekannter Fehler beim Ausführen einer RKV-Zusatzfunktion (" & AddFuncItem.ToString() & ")", addmsg:="TORTERIO.RKV.RKVAddFunc.execAddFunc", Exc:=ex)
@@ -456,13 +456,13 @@ Public Class RKVAddFunc
 
                                 NewIDBlock = CStr(DestTable.Rows(0)(0))
                                 NewIDBlock = NewIDBlock & "-" & Filename
-                                Dim FrontID = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(trAct, bRef.AttributeCollection, "RAUM_ID")
+                                Dim RaumIdTail = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(trAct, bRef.AttributeCollection, "RAUM_ID")
                                 ' Keeps RAUM_ID from its fifteenth character on and puts the new
                                 ' floor ID in front of it. RKV_ID "A-001", file part "EG" and tail
                                 ' "-R012" give "A-001-EG-R012". A RAUM_ID shorter than 14
                                 ' characters throws, and the block is skipped.
-                                FrontID = FrontID.Substring(14)
-                                TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(trAct, bRef.AttributeCollection, "RAUM_ID", NewIDBlock & FrontID)
+                                RaumIdTail = RaumIdTail.Substring(14)
+                                TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(trAct, bRef.AttributeCollection, "RAUM_ID", NewIDBlock & RaumIdTail)
                             Else
 
                             End If
@@ -1064,7 +1064,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
             Dim LayID As ObjectId
             LayID = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.createLayer(TrAct:=trAct, Database:=AcadDoc.Database, LayerName:="ARRARAID-G-------0--")
             TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.createLayer(TrAct:=trAct, Database:=AcadDoc.Database, LayerName:="ARRAEINF-B-------0--")
-            Dim bt As BlockTableRecord = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct:=trAct, Database:=AcadDoc.Database, openOpt:=OpenMode.ForWrite)
+            Dim modelSpace As BlockTableRecord = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct:=trAct, Database:=AcadDoc.Database, openOpt:=OpenMode.ForWrite)
             Dim lt As LayerTable = trAct.GetObject(AcadDoc.Database.LayerTableId, OpenMode.ForWrite)
             For Each layerRecId As ObjectId In lt
                 Dim ltr As LayerTableRecord = trAct.GetObject(layerRecId, OpenMode.ForRead)
@@ -1082,9 +1082,9 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                             ' ends the work on this layer, including when no curve is left.
                             While go
                                 Dim pnts As New Point3dCollection
-                                Dim gomirror As Boolean = True
-                                While gomirror
-                                    gomirror = False
+                                Dim attached As Boolean = True
+                                While attached
+                                    attached = False
                                     ' After each attached curve the scan restarts from the
                                     ' beginning, since the collection was just changed and the
                                     ' chain ends have moved.
@@ -1105,33 +1105,33 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                                 For Each pnt As Point3d In plpnts
                                                     pnts.Add(pnt)
                                                 Next
-                                                gomirror = True
+                                                attached = True
                                             ElseIf TORTERIO.mmath.CmpPoint(pnts(pnts.Count - 1), plpnts(0)) Then
                                                 For Each pnt As Point3d In plpnts
                                                     pnts.Add(pnt)
                                                 Next
-                                                gomirror = True
+                                                attached = True
                                             ElseIf TORTERIO.mmath.CmpPoint(pnts(pnts.Count - 1), (plpnts(plpnts.Count - 1))) Then
                                                 For i As Integer = plpnts.Count - 1 To 0 Step -1
                                                     pnts.Add(plpnts(i))
                                                 Next
-                                                gomirror = True
+                                                attached = True
                                             ElseIf TORTERIO.mmath.CmpPoint(pnts(0), plpnts(plpnts.Count - 1)) Then
                                                 For i As Integer = plpnts.Count - 1 To 0 Step -1
                                                     pnts.Insert(0, plpnts(i))
                                                 Next
-                                                gomirror = True
+                                                attached = True
                                             ElseIf TORTERIO.mmath.CmpPoint(pnts(0), (plpnts(0))) Then
                                                 For i As Integer = 0 To plpnts.Count - 1
                                                     pnts.Insert(0, plpnts(i))
                                                 Next
-                                                gomirror = True
+                                                attached = True
 
                                             End If
                                         End If
                                         ' Only attached curves are removed and erased. Non-curve
                                         ' entities stay in the collection and are never erased.
-                                        If gomirror Then
+                                        If attached Then
                                             entcoll.Remove(ent)
                                             ent.Erase()
                                             Exit For
@@ -1148,7 +1148,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                         pol.AddVertexAt(i, New Point2d(pnts(i).X, pnts(i).Y), 0.0, 0.0, 0.0)
                                     Next
                                     pol.LayerId = LayID
-                                    bt.AppendEntity(pol)
+                                    modelSpace.AppendEntity(pol)
                                     trAct.AddNewlyCreatedDBObject(pol, True)
                                 Else
                                     go = False
@@ -1475,14 +1475,14 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
             Dim count As Integer = 0
 
             Dim ResultOK As Boolean = True
-            Dim ZURaumIDAtt As String = AddFuncItem.FuncReplaceAtt.Split(";")(0)
+            Dim APNrAtt As String = AddFuncItem.FuncReplaceAtt.Split(";")(0)
             Dim APIDAtr As String = AddFuncItem.FuncReplaceAtt.Split(";")(1)
             If ResultOK Then
 
                 For Each Bloc As RKVBase.RKVResultObj In ObjectsDest
                     Dim blk As BlockReference = trAct.GetObject(Bloc.pOrigEntID, OpenMode.ForWrite)
                     Dim blockZURAUMID As String = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(trAct, blk.AttributeCollection, "ZU_RAUM_ID")
-                    Dim numid As String = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(trAct, blk.AttributeCollection, ZURaumIDAtt)
+                    Dim numid As String = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(trAct, blk.AttributeCollection, APNrAtt)
                     If numid <> String.Empty Then
                         blockZURAUMID = blockZURAUMID & "-AP" & numid
 
@@ -1572,15 +1572,15 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
 
                 Dim count As Integer = 0
 
-                For Each doptM As RKVBase.RKVResultObj In ObjectsDest
-                    If doptM.GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
+                For Each DestOBJ As RKVBase.RKVResultObj In ObjectsDest
+                    If DestOBJ.GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
 
 
                         Dim zubaseID As String = ""
                         ' Only the first label of each area is read and written. Its entity must
                         ' be a block reference, otherwise the assignment throws and the whole run
                         ' is dropped.
-                        Dim blktur As BlockReference = trAct.GetObject(DirectCast(doptM, RKVBase.RKVResultArea).Labels(0).pOrigEntID, OpenMode.ForWrite)
+                        Dim blktur As BlockReference = trAct.GetObject(DirectCast(DestOBJ, RKVBase.RKVResultArea).Labels(0).pOrigEntID, OpenMode.ForWrite)
 
                         zubaseID = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(trAct, blktur.AttributeCollection, "RAUM_ID")
                         If zubaseID <> String.Empty Then
@@ -1864,13 +1864,13 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                 TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(vbCr & count2.ToString & " Blöcke aktualisiert", clearEditor:=True)
                 ' Transactions are committed in dictionary order. When RKVImport_SaveXrefs is set,
                 ' each xref drawing other than the host is saved in its original file version.
-                For Each valut As KeyValuePair(Of Teigha.DatabaseServices.Database, Teigha.DatabaseServices.Transaction) In DicTrActs
-                    If Not valut.Value Is Nothing Then
-                        valut.Value.Commit()
+                For Each dbTrAct As KeyValuePair(Of Teigha.DatabaseServices.Database, Teigha.DatabaseServices.Transaction) In DicTrActs
+                    If Not dbTrAct.Value Is Nothing Then
+                        dbTrAct.Value.Commit()
                     End If
                     If RkvSettings.RKVImport_SaveXrefs Then
-                        If Not valut.Key Is Nothing AndAlso valut.Key IsNot AcadDoc.Database Then
-                            valut.Key.SaveAs(valut.Key.Filename, valut.Key.OriginalFileVersion)
+                        If Not dbTrAct.Key Is Nothing AndAlso dbTrAct.Key IsNot AcadDoc.Database Then
+                            dbTrAct.Key.SaveAs(dbTrAct.Key.Filename, dbTrAct.Key.OriginalFileVersion)
                         End If
                     End If
 
@@ -2612,13 +2612,13 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                 ' Commits run per database after the loop, and xref drawings are saved when
                 ' RKVImport_SaveXrefs is set. An exception before this point leaves all drawings
                 ' unchanged.
-                For Each valut As KeyValuePair(Of Teigha.DatabaseServices.Database, Teigha.DatabaseServices.Transaction) In DicTrActs
-                    If Not valut.Value Is Nothing Then
-                        valut.Value.Commit()
+                For Each dbTrAct As KeyValuePair(Of Teigha.DatabaseServices.Database, Teigha.DatabaseServices.Transaction) In DicTrActs
+                    If Not dbTrAct.Value Is Nothing Then
+                        dbTrAct.Value.Commit()
                     End If
                     If RKVSettings.RKVImport_SaveXrefs Then
-                        If Not valut.Key Is Nothing AndAlso valut.Key IsNot AcadDoc.Database Then
-                            valut.Key.SaveAs(valut.Key.Filename, valut.Key.OriginalFileVersion)
+                        If Not dbTrAct.Key Is Nothing AndAlso dbTrAct.Key IsNot AcadDoc.Database Then
+                            dbTrAct.Key.SaveAs(dbTrAct.Key.Filename, dbTrAct.Key.OriginalFileVersion)
                         End If
                     End If
 
@@ -2792,7 +2792,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
     ''' Reloads the xrefs inserted in model space after their files were saved. Any error is
     ''' ignored, and the transaction is only read from, never committed.
     ''' </summary>
-    Private Shared Sub RealoadXrefs(ByRef AcadDoc As Document)
+    Private Shared Sub ReloadXrefs(ByRef AcadDoc As Document)
         Dim trAct As Transaction = Nothing
 
         Try

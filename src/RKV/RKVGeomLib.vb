@@ -397,18 +397,18 @@ Public Class RKVGeomLib
                         For Each keyWithItemXRef As KeyValuePair(Of String, Dictionary(Of String, DBObjectCollection)) In tXRefEntsDict
                             For Each keyWithItemDwg As KeyValuePair(Of String, DBObjectCollection) In keyWithItemXRef.Value
                                 For Each item As Entity In keyWithItemDwg.Value
-                                    Dim XrefConIne As RKVConfigDb.XrefConnection = RKVConfigDb.GetXrefConnection(keyWithItemXRef.Key, keyWithItemDwg.Key)
+                                    Dim xrefConnItem As RKVConfigDb.XrefConnection = RKVConfigDb.GetXrefConnection(keyWithItemXRef.Key, keyWithItemDwg.Key)
                                     ' This is the same paired transform as in
                                     ' SelFilterXRef2RKVGeoms: into host coordinates for Ent2Label,
                                     ' and back again at 350.
-                                    item.TransformBy(XrefConIne.Matrix)
-                                    Dim RkvXrefLabel As RKVResultObj = Ent2Label(XrefConIne.Database, acaddoc.Name, XrefConIne.TrAct, selfilter, item, ModSp, GewerkItem, ConfigID, AttTransColl, RKVSettings, tTol, XrefConIne.Matrix)
+                                    item.TransformBy(xrefConnItem.Matrix)
+                                    Dim RkvXrefLabel As RKVResultObj = Ent2Label(xrefConnItem.Database, acaddoc.Name, xrefConnItem.TrAct, selfilter, item, ModSp, GewerkItem, ConfigID, AttTransColl, RKVSettings, tTol, xrefConnItem.Matrix)
                                     If RkvXrefLabel IsNot Nothing Then
                                         RkvXrefLabel.XRefDwgName = keyWithItemXRef.Key
                                         RkvXrefLabel.XRefHandle = keyWithItemDwg.Key
                                         rkvLabels.Add(RkvXrefLabel)
                                     End If
-                                    item.TransformBy(XrefConIne.Matrix.Inverse)
+                                    item.TransformBy(xrefConnItem.Matrix.Inverse)
                                 Next
                             Next
                         Next
@@ -442,7 +442,7 @@ Public Class RKVGeomLib
     End Function
 
     '---------------------------------------------------------------------------------------------------------------------
-    Private Shared Function LoadFromFile(ta As Teigha.DatabaseServices.Transaction, doc As Document, filename As String, Layers As String, XRefmat As Matrix3d, recursive As Boolean, xrefConn As RKVConfigDb.XrefConnection, xrefBlockRef As BlockReference, isFirtLevel As Boolean) As Dictionary(Of String, Dictionary(Of String, DBObjectCollection))
+    Private Shared Function LoadFromFile(ta As Teigha.DatabaseServices.Transaction, doc As Document, filename As String, Layers As String, XRefmat As Matrix3d, recursive As Boolean, xrefConn As RKVConfigDb.XrefConnection, xrefBlockRef As BlockReference, isFirstLevel As Boolean) As Dictionary(Of String, Dictionary(Of String, DBObjectCollection))
         '---------------------------------------------------------------------------------------------------------------------
 
         Dim result As Dictionary(Of String, Dictionary(Of String, DBObjectCollection))
@@ -462,8 +462,8 @@ Public Class RKVGeomLib
                 ' The file is recorded so that nested references to it are not loaded again in
                 ' this pass.
                 LoadedXRef_files &= xrefFileName.FullName & ";"
-                Dim XreftTrAct As Transaction = xrefConn.TrAct
-                Dim xrefMs As BlockTableRecord = getModelSpace(XreftTrAct, xrefConn.Database, OpenMode.ForWrite)
+                Dim XrefTrAct As Transaction = xrefConn.TrAct
+                Dim xrefMs As BlockTableRecord = getModelSpace(XrefTrAct, xrefConn.Database, OpenMode.ForWrite)
                 Dim subresult As Dictionary(Of String, Dictionary(Of String, DBObjectCollection)) = Nothing
                 Dim ResultList As New Dictionary(Of String, Dictionary(Of String, DBObjectCollection))
                 If ResultList.ContainsKey(filename) = False Then
@@ -555,10 +555,10 @@ Public Class RKVGeomLib
                 If recursive Then
                     ' Iterate over all objects in the modelspace.
                     For Each Objid As ObjectId In xrefMs
-                        Dim TEnts As Entity = XreftTrAct.GetObject(Objid, Teigha.DatabaseServices.OpenMode.ForRead)
+                        Dim TEnts As Entity = XrefTrAct.GetObject(Objid, Teigha.DatabaseServices.OpenMode.ForRead)
                         If TypeOf TEnts Is BlockReference Then
                             Dim TBlkRef = CType(TEnts, BlockReference)
-                            Dim TBtr = CType(XreftTrAct.GetObject(TBlkRef.BlockTableRecord, Teigha.DatabaseServices.OpenMode.ForRead), BlockTableRecord)
+                            Dim TBtr = CType(XrefTrAct.GetObject(TBlkRef.BlockTableRecord, Teigha.DatabaseServices.OpenMode.ForRead), BlockTableRecord)
                             If TBtr.IsFromExternalReference Then
                                 Dim xrefPath As String = TBtr.PathName
                                 If System.IO.File.Exists(xrefPath) = False Then xrefPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(filename) & "\", xrefPath)
@@ -584,7 +584,7 @@ Public Class RKVGeomLib
                                 ' registered at 470.
                                 If System.IO.File.Exists(xrefPath) = True AndAlso Not LoadedXRef_files.Contains(";" & xrefPath & ";") Then
                                     LoadedXRef_files &= xrefPath & ";"
-                                    subresult = LoadFromFile(XreftTrAct, doc, xrefPath, Layers, xrefTransformationMatrix, recursive, xrefConnNestedConnItem, TBlkRef, False)
+                                    subresult = LoadFromFile(XrefTrAct, doc, xrefPath, Layers, xrefTransformationMatrix, recursive, xrefConnNestedConnItem, TBlkRef, False)
                                     If subresult IsNot Nothing AndAlso subresult.Count > 0 Then
                                         For Each xrefkeyWithItemXRef As KeyValuePair(Of String, Dictionary(Of String, DBObjectCollection)) In subresult
                                             ' An exception while merging one nested file drops the
@@ -641,7 +641,7 @@ Public Class RKVGeomLib
                 For Each Objid As ObjectId In xrefMs
                     ' Write access is needed for TransformBy. The last argument also opens
                     ' entities on locked layers, which would otherwise fail to open for write.
-                    Dim TEnts As Entity = XreftTrAct.GetObject(Objid, OpenMode.ForWrite, False, True)
+                    Dim TEnts As Entity = XrefTrAct.GetObject(Objid, OpenMode.ForWrite, False, True)
                     If CheckIfLayerisInList(Layers, TEnts.Layer) Then
                         ' The entity is moved into host coordinates only so that CheckClip can
                         ' compare it with the clip boundary, which was converted to host
@@ -688,8 +688,8 @@ Public Class RKVGeomLib
             Layers = ";" & Layers & ";"
             If System.IO.File.Exists(filename) Then
                 If xrefConn Is Nothing Then xrefConn = RKVConfigDb.AddToXrefDbs(filename, xrefBlockRef.Handle.Value.ToString, XRefmat)
-                Dim XreftTrAct As Transaction = xrefConn.TrAct
-                Dim xrefMs As BlockTableRecord = getModelSpace(XreftTrAct, xrefConn.Database, OpenMode.ForWrite)
+                Dim XrefTrAct As Transaction = xrefConn.TrAct
+                Dim xrefMs As BlockTableRecord = getModelSpace(XrefTrAct, xrefConn.Database, OpenMode.ForWrite)
                 Dim subresult As Dictionary(Of String, Dictionary(Of String, DBObjectCollection)) = Nothing
                 Dim ResultList As New Dictionary(Of String, Dictionary(Of String, DBObjectCollection))
                 If ResultList.ContainsKey(filename) = False Then
@@ -757,10 +757,10 @@ Public Class RKVGeomLib
                 End If
                 If recursive Then
                     For Each Objid As ObjectId In xrefMs
-                        Dim TEnts As Entity = XreftTrAct.GetObject(Objid, Teigha.DatabaseServices.OpenMode.ForRead)
+                        Dim TEnts As Entity = XrefTrAct.GetObject(Objid, Teigha.DatabaseServices.OpenMode.ForRead)
                         If TypeOf TEnts Is BlockReference Then
                             Dim TBlkRef = CType(TEnts, BlockReference)
-                            Dim TBtr = CType(XreftTrAct.GetObject(TBlkRef.BlockTableRecord, Teigha.DatabaseServices.OpenMode.ForRead), BlockTableRecord)
+                            Dim TBtr = CType(XrefTrAct.GetObject(TBlkRef.BlockTableRecord, Teigha.DatabaseServices.OpenMode.ForRead), BlockTableRecord)
                             If TBtr.IsFromExternalReference Then
                                 Dim xrefPath As String = TBtr.PathName
                                 If System.IO.File.Exists(xrefPath) = False Then
@@ -778,7 +778,7 @@ Public Class RKVGeomLib
                                     ' Nested files are read with LoadFromFile, so their entities
                                     ' are filtered by layer only, not by the attribute test at
                                     ' 668.
-                                    subresult = LoadFromFile(XreftTrAct, doc, xrefPath, Layers, xrefTransformationMatrix, recursive, XrefConnItem, TBlkRef, True)
+                                    subresult = LoadFromFile(XrefTrAct, doc, xrefPath, Layers, xrefTransformationMatrix, recursive, XrefConnItem, TBlkRef, True)
                                     If subresult IsNot Nothing AndAlso subresult.Count > 0 Then
                                         For Each keyWithItemXRef As KeyValuePair(Of String, Dictionary(Of String, DBObjectCollection)) In subresult
                                             Try
@@ -817,10 +817,10 @@ Public Class RKVGeomLib
                     Next
                 End If
                 For Each Objid As ObjectId In xrefMs
-                    Dim TEnts As Entity = XreftTrAct.GetObject(Objid, OpenMode.ForWrite, False, True)
+                    Dim TEnts As Entity = XrefTrAct.GetObject(Objid, OpenMode.ForWrite, False, True)
                     ' From this file's own model space, only block references that are on a listed
                     ' layer and carry the named attribute are collected.
-                    If TypeOf TEnts Is BlockReference AndAlso CheckIfLayerisInList(Layers, TEnts.Layer) AndAlso DoesBlockcontainAtt(CType(TEnts, BlockReference), XreftTrAct, Attributename) Then
+                    If TypeOf TEnts Is BlockReference AndAlso CheckIfLayerisInList(Layers, TEnts.Layer) AndAlso DoesBlockcontainAtt(CType(TEnts, BlockReference), XrefTrAct, Attributename) Then
 
                         TEnts.TransformBy(XRefmat)
                         If CheckClip(TEnts, XClipBounds) Then
@@ -927,8 +927,8 @@ Public Class RKVGeomLib
                 Dim rkvgeomsXref As List(Of RKVResultObj) = SelFilterXRef2RKVGeoms(AcadDoc, TrAct, SelFilter, ModSp, GewerkItem, ConfigID, AttTransColl, RKVSettings, tTol)
                 rkvgeoms.AddRange(rkvgeomsXref)
                 If SelFilter.pGeomType = 3 Then
-                    Dim rkvlablesXref As List(Of RKVResultObj) = SelFilterXRef2RKVLabels(AcadDoc, TrAct, SelFilter, ModSp, GewerkItem, ConfigID, AttTransColl, RKVSettings, tTol)
-                    rkvlabels.AddRange(rkvlablesXref)
+                    Dim rkvlabelsXref As List(Of RKVResultObj) = SelFilterXRef2RKVLabels(AcadDoc, TrAct, SelFilter, ModSp, GewerkItem, ConfigID, AttTransColl, RKVSettings, tTol)
+                    rkvlabels.AddRange(rkvlabelsXref)
                 End If
 
             End If
@@ -2200,15 +2200,15 @@ Public Class RKVGeomLib
                 End If
                 ' Objects from xrefs are stored only when Xref2DB is set.
                 If Not resObj.pIsFromXRef OrElse (resObj.pIsFromXRef AndAlso RKVSettings.RKVConfig_Xref2DB) Then
-                    Dim BeforeAlreadyinDB As Boolean = False
+                    Dim doInsert As Boolean = False
                     If Not RKVConfigDb.RKVConfig_MdbFullFileName.ToLower Like "*.webdef" Then
                         ' True means the object has to be inserted; in-memory mode always inserts.
-                        BeforeAlreadyinDB = Not IsAlreadyinDB(resObj, AcadDoc, xrefTrAct)
+                        doInsert = Not IsAlreadyinDB(resObj, AcadDoc, xrefTrAct)
                     Else
-                        BeforeAlreadyinDB = True
+                        doInsert = True
                     End If
-                    If BeforeAlreadyinDB Then
-                        Dim tExtends As Extents3d = resObj.getExtents(xrefTrAct, GetType(RKVResultPoint).Equals(resObj.GetType))
+                    If doInsert Then
+                        Dim tExtents As Extents3d = resObj.getExtents(xrefTrAct, GetType(RKVResultPoint).Equals(resObj.GetType))
                         Dim doSave As Boolean = True
                         Dim sqlInsert As String = ""
                         ' The list starts with " (" and gets its closing ")" at 1940. Column names
@@ -2217,8 +2217,8 @@ Public Class RKVGeomLib
                         Dim sqlVals As New List(Of Object) From {
                             resObj.pGewerkID, resObj.pConfigID,
                             DbText(getAcadDocFileName(AcadDoc)), Hex(resObj.pOrigEntID.Handle.Value), DbText(resObj.getLayerName(xrefTrAct)),
-                            CDateStr, CTimeStr, tExtends.MinPoint.X, tExtends.MinPoint.Y,
-                            tExtends.MaxPoint.X, tExtends.MaxPoint.Y, DbText(Environment.UserName), "N", DbText(resObj.Metadata)
+                            CDateStr, CTimeStr, tExtents.MinPoint.X, tExtents.MinPoint.Y,
+                            tExtents.MaxPoint.X, tExtents.MaxPoint.Y, DbText(Environment.UserName), "N", DbText(resObj.Metadata)
                         }
                         Select Case resObj.GetType.ToString
                             '===================================================================================================================================
@@ -2779,10 +2779,10 @@ Public Class RKVGeomLib
             ' Extended entity data can only be attached under a registered application name, so
             ' "RKV" must exist before setEedValues runs.
             If EedRegTable.Has("RKV") = False Then
-                Dim tRegAppTabelRec As New RegAppTableRecord
-                tRegAppTabelRec.Name = "RKV"
-                EedRegTable.Add(tRegAppTabelRec)
-                ta.TransactionManager.AddNewlyCreatedDBObject(tRegAppTabelRec, True)
+                Dim tRegAppTableRec As New RegAppTableRecord
+                tRegAppTableRec.Name = "RKV"
+                EedRegTable.Add(tRegAppTableRec)
+                ta.TransactionManager.AddNewlyCreatedDBObject(tRegAppTableRec, True)
             End If
             ta.Commit()
             RetVal = True
