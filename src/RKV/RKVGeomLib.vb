@@ -81,8 +81,8 @@ Public Class RKVGeomLib
 
 
         ' The flag before XRefMatrix is True only when the entity is owned directly by the host
-        ' model space. Entities from xrefs or from block definitions get False, and the error
-        ' markers drawn at 861 require True.
+        ' model space. Entities from xrefs or from block definitions get False, and error markers
+        ' are drawn only for True.
         Dim tresult As RKVResultLabel = New RKVResultLabel(tent.ObjectId, tent.ObjectId, GewerkItem.GewerkID, ConfigID, docName, tent.OwnerId.ToString = ModSp.ObjectId.ToString, XRefMatrix)
 
         ' Matching on the type name selects exact types only. A subclass such as
@@ -329,8 +329,8 @@ Public Class RKVGeomLib
                         xrefPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(acaddoc.Name) & "\", xrefPath.Replace(".\", ""))
                     End If
                     ' The connection is registered under the path and the insert's handle before
-                    ' loading. LoadFromFile files its results under the same pair, and 293 looks
-                    ' the connection up again with those keys.
+                    ' loading. LoadFromFile files its results under the same pair, and the loop
+                    ' below looks the connection up again with those keys.
                     RKVConfigDb.AddToXrefDbs(xrefPath, TBlkRef.Handle.Value.ToString, TBlkRef.BlockTransform)
                     acaddoc.Editor.WriteMessage("Lade aus XRef: " & xrefPath)
                     ' Overlay references are read without recursion, so references nested inside
@@ -345,8 +345,8 @@ Public Class RKVGeomLib
                                 For Each item As Entity In keyWithItemDwg.Value
                                     Dim xrefConnItem As RKVConfigDb.XrefConnection = RKVConfigDb.GetXrefConnection(keyWithItemXRef.Key, keyWithItemDwg.Key)
                                     ' The entity belongs to the xref database and is moved into
-                                    ' host coordinates only for the Ent2Geom call; the inverse at
-                                    ' 301 puts it back. Both calls must stay paired, because the
+                                    ' host coordinates only for the Ent2Geom call; the inverse
+                                    ' after it puts it back. Both calls must stay paired, because the
                                     ' same entity objects are transformed again in later passes
                                     ' and would otherwise stay displaced.
                                     item.TransformBy(xrefConnItem.Matrix)
@@ -400,7 +400,7 @@ Public Class RKVGeomLib
                                     Dim xrefConnItem As RKVConfigDb.XrefConnection = RKVConfigDb.GetXrefConnection(keyWithItemXRef.Key, keyWithItemDwg.Key)
                                     ' This is the same paired transform as in
                                     ' SelFilterXRef2RKVGeoms: into host coordinates for Ent2Label,
-                                    ' and back again at 350.
+                                    ' and back again after it.
                                     item.TransformBy(xrefConnItem.Matrix)
                                     Dim RkvXrefLabel As RKVResultObj = Ent2Label(xrefConnItem.Database, acaddoc.Name, xrefConnItem.TrAct, selfilter, item, ModSp, GewerkItem, ConfigID, AttTransColl, RKVSettings, tTol, xrefConnItem.Matrix)
                                     If RkvXrefLabel IsNot Nothing Then
@@ -469,8 +469,8 @@ Public Class RKVGeomLib
                 If ResultList.ContainsKey(filename) = False Then
                     ResultList.Add(filename, New Dictionary(Of String, DBObjectCollection))
                 End If
-                ' The bucket for this file and insert is created up front. This lets 515 add to it
-                ' without checks, and callers always get an entry even when nothing matched.
+                ' The bucket for this file and insert is created up front. This lets the last loop
+                ' add to it without checks, and callers always get an entry even when nothing matched.
                 If ResultList(filename).ContainsKey(xrefBlockRef.Handle.Value.ToString) = False Then
                     ResultList(filename).Add(xrefBlockRef.Handle.Value.ToString, New DBObjectCollection)
                 End If
@@ -564,8 +564,8 @@ Public Class RKVGeomLib
                                 If System.IO.File.Exists(xrefPath) = False Then xrefPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(filename) & "\", xrefPath)
 
                                 Dim xrefFile As New System.IO.FileInfo(xrefPath)
-                                ' The path is normalised to its full form so the check at 471
-                                ' compares the same form that 388 records. Otherwise a relative
+                                ' The path is normalised to its full form so the check below
+                                ' compares the same form that LoadFromFile records for its file. Otherwise a relative
                                 ' and an absolute spelling of one file would both be loaded.
                                 xrefPath = xrefFile.FullName
 
@@ -581,7 +581,7 @@ Public Class RKVGeomLib
                                 ' not read again, so a drawing that references itself, directly or
                                 ' through a chain, ends the recursion. A file inserted twice is
                                 ' loaded only for its first insert, although each insert is still
-                                ' registered at 470.
+                                ' registered just above.
                                 If System.IO.File.Exists(xrefPath) = True AndAlso Not LoadedXRef_files.Contains(";" & xrefPath & ";") Then
                                     LoadedXRef_files &= xrefPath & ";"
                                     subresult = LoadFromFile(XrefTrAct, doc, xrefPath, Layers, xrefTransformationMatrix, recursive, xrefConnNestedConnItem, TBlkRef, False)
@@ -601,17 +601,17 @@ Public Class RKVGeomLib
                                                     For Each item As Entity In keyWithItemDwg.Value
                                                         ' The nested result arrives in its own file's
                                                         ' coordinates. It is moved with the combined matrix
-                                                        ' for this level's clip test and moved back at 497.
+                                                        ' for this level's clip test and moved back after it.
                                                         item.TransformBy(xrefTransformationMatrix)
                                                         If (CheckClip(item, XClipBounds)) Then
                                                             If ResultList.ContainsKey(xrefkeyWithItemXRef.Key) Then
                                                                 ' A nested LoadFromFile call files its entities
                                                                 ' under the inner insert's handle alone, for example
                                                                 ' "5678". The connection for that file, however, was
-                                                                ' registered at 470 under "1234_5678". When this
+                                                                ' registered above under "1234_5678". When this
                                                                 ' level has no bucket for the inner handle, the
                                                                 ' items are filed under the composite key instead,
-                                                                ' so the lookup by file and handle at 293 finds the
+                                                                ' so the lookup by file and handle in the callers finds the
                                                                 ' registered connection. Contains is a plain
                                                                 ' substring test.
                                                                 If ResultList(xrefkeyWithItemXRef.Key).ContainsKey(keyWithItemDwg.Key) Then
@@ -649,8 +649,8 @@ Public Class RKVGeomLib
                         TEnts.TransformBy(XRefmat)
                         If (CheckClip(TEnts, XClipBounds)) Then
                             ' Entities are stored in their own xref coordinates, because the
-                            ' transform is undone at 517. Every consumer must therefore apply the
-                            ' connection matrix itself, as 294 does.
+                            ' transform is undone after the test. Every consumer must therefore apply the
+                            ' connection matrix itself, as SelFilterXRef2RKVGeoms does.
                             ResultList(filename).Item(xrefBlockRef.Handle.Value.ToString).Add(TEnts)
                         End If
                         TEnts.TransformBy(XRefmat.Inverse)
@@ -776,8 +776,8 @@ Public Class RKVGeomLib
                                 If System.IO.File.Exists(xrefPath) = True AndAlso Not LoadedXRef_files.Contains(";" & xrefPath & ";") Then
                                     LoadedXRef_files &= xrefPath & ";"
                                     ' Nested files are read with LoadFromFile, so their entities
-                                    ' are filtered by layer only, not by the attribute test at
-                                    ' 668.
+                                    ' are filtered by layer only, not by the attribute test
+                                    ' below.
                                     subresult = LoadFromFile(XrefTrAct, doc, xrefPath, Layers, xrefTransformationMatrix, recursive, XrefConnItem, TBlkRef, True)
                                     If subresult IsNot Nothing AndAlso subresult.Count > 0 Then
                                         For Each keyWithItemXRef As KeyValuePair(Of String, Dictionary(Of String, DBObjectCollection)) In subresult
@@ -918,7 +918,7 @@ Public Class RKVGeomLib
                 SelFilter.pGeomType = 2 Then
 
                 ' Host labels are collected for geometry types 2 and 3, but labels from xrefs only
-                ' for type 3 (751).
+                ' for type 3 (below).
                 rkvlabels = SelFilter2RKVLabels(AcadDoc, TrAct, SelFilter, ModSp, GewerkItem, ConfigID, AttTransColl, RKVSettings, tTol)
             End If
             rkvgeoms = SelFilter2RKVGeoms(AcadDoc, TrAct, SelFilter, ModSp, GewerkItem, ConfigID, AttTransColl, RKVSettings, tTol)
@@ -963,7 +963,7 @@ Public Class RKVGeomLib
                                         If RKVResultObj.isInsidePolygon(areaobj, tLab.getPosition(xrefTrAct), tTol, tSegDist, 5, 5) Then
                                             ' A label inside several overlapping areas is added to
                                             ' each of them. pAreaObj ends up on the last area
-                                            ' processed, so the order from 249 decides which one
+                                            ' processed, so the size order from SelFilter2RKVGeoms decides which one
                                             ' that is.
                                             areaobj.addLabel(tLab)
                                             tLab.pAreaObj = areaobj
@@ -1286,7 +1286,7 @@ Public Class RKVGeomLib
                         hatch.LayerId = ErrLayerID
                         If (xrefConn IsNot Nothing) Then
                             ' The hatch is moved from xref into host coordinates, as the circle is
-                            ' at 1019.
+                            ' for types 1 and 9.
                             hatch.TransformBy(xrefConn.Matrix)
                         End If
                         hatch.ColorIndex = 256
@@ -1381,7 +1381,7 @@ Public Class RKVGeomLib
                     Dim tGewerkItem As RKVGewerkItem = RKVGewerkItem.getGewerkItem(GewerkItems, resobj.pGewerkID)
 
                     ' Errors present before this pass are remembered, so a marker is drawn only
-                    ' for objects whose first error arises here (1245).
+                    ' for objects whose first error arises here.
                     Dim hasErrBefore As Boolean = resobj.hasErrors
 
                     Dim ShapeType As Integer = 0
@@ -1419,7 +1419,7 @@ Public Class RKVGeomLib
                             Case GetType(RKVResultArea).ToString
                                 Dim Areaobj As RKVResultArea = resobj
                                 ' The label count rules apply only when ImportIDVar is set; the
-                                ' duplicate test at 1216 runs regardless.
+                                ' duplicate test below runs regardless.
                                 If tGewerkItem.ImportIDVar.Trim.Length > 0 Then
                                     If Areaobj.pLabelObjs Is Nothing Then
                                         Areaobj.addErrString("Kein Label für Flächenobjekt vorhanden")
@@ -1869,7 +1869,7 @@ Public Class RKVGeomLib
         End If
 
         ' The placeholders are positional, so this list must stay in the same order as the column
-        ' list at 1582.
+        ' list of the INSERT below.
         Dim sqlpa As New List(Of System.Data.Common.DbParameter) From {
             RKVConfigDb.GetNewParameter("UEB_DATE", LogDate),
             RKVConfigDb.GetNewParameter("UEB_TIME", Logtime),
@@ -2211,7 +2211,7 @@ Public Class RKVGeomLib
                         Dim tExtents As Extents3d = resObj.getExtents(xrefTrAct, GetType(RKVResultPoint).Equals(resObj.GetType))
                         Dim doSave As Boolean = True
                         Dim sqlInsert As String = ""
-                        ' The list starts with " (" and gets its closing ")" at 1940. Column names
+                        ' The list starts with " (" and gets its closing ")" before the insert. Column names
                         ' and sqlVals must stay in the same order, index by index.
                         Dim sqlIdx As String = " (GEWERK_ID,CONFIG_ID,DWG_NAME,HANDLE,LAYERNAME,UPDATE_DATE,UPDATE_TIME,AREA_X1,AREA_Y1,AREA_X2,AREA_Y2,UPDATE_USER,RKV_EDIT,METADATA"
                         Dim sqlVals As New List(Of Object) From {
@@ -2447,7 +2447,7 @@ Public Class RKVGeomLib
                                                     newRow("GEOM_TYPE") = "P"
                                                     ' SqlGeometry parses the WKT and stores its
                                                     ' normalised text. Invalid text throws and is caught
-                                                    ' at 2157.
+                                                    ' by the Catch of this object below.
                                                     newRow("GEOM_TEXT") = Microsoft.SqlServer.Types.SqlGeometry.STGeomFromText(New SqlTypes.SqlChars(New SqlTypes.SqlString(Pointst)),
                                                                                                               0).ToString
                                                     newRow("GEOMANN_TEXT") = ""
