@@ -323,12 +323,6 @@ Public Class RKVConfigDb
         Return If(conn Is Nothing, Nothing, conn.TrAct)
     End Function
 
-    ''' <summary>The insert transform of (path, handle); Identity for an unknown key.</summary>
-    Public Shared Function GetXrefMatrix(xrefDwgName As String, xrefHandle As String) As Matrix3d
-        Dim conn As XrefConnection = GetXrefConnection(xrefDwgName, xrefHandle)
-        Return If(conn Is Nothing, Matrix3d.Identity, conn.Matrix)
-    End Function
-
     ''' <summary>The distinct connections by database (inserts of one file share it).</summary>
     Private Shared Function DistinctXrefConnections() As List(Of XrefConnection)
         Dim result As New List(Of XrefConnection)
