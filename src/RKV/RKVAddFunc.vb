@@ -795,7 +795,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                 If OBJ.pIsFromXRef Then
                                     TrAct2 = RKVConfigDb.GetXrefConnection(OBJ.XRefDwgName, OBJ.XRefHandle).TrAct
                                 End If
-                                Dim Poly As Teigha.DatabaseServices.Polyline = DirectCast(OBJ, RKVBase.RKVResultArea).getRkvPoly(TrAct2, OpenMode.ForRead)
+                                Dim Poly As Teigha.DatabaseServices.Polyline = AreaItem.getRkvPoly(TrAct2, OpenMode.ForRead)
 
                                 Try
                                     If Not Poly Is Nothing Then
@@ -1699,7 +1699,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
 
                             Dim BaseIDStr As String = BaseOBJ.pIDResultValue
                             Dim BaseIDArea As RKVBase.RKVResultArea = DirectCast(BaseOBJ, RKVBase.RKVResultArea)
-                            Dim BaseObjPoly As Teigha.DatabaseServices.Polyline = DirectCast(BaseOBJ, RKVBase.RKVResultArea).getRkvPoly(trAct, OpenMode.ForRead)
+                            Dim BaseObjPoly As Teigha.DatabaseServices.Polyline = BaseIDArea.getRkvPoly(trAct, OpenMode.ForRead)
 
                             ' Errors inside one area are swallowed so the remaining areas are
                             ' still scanned. The failing area adds nothing to the counter.
@@ -1757,7 +1757,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
 
                             Dim BaseIDStr As String = DestOBJ.pIDResultValue
                             Dim BaseIDArea As RKVBase.RKVResultArea = DirectCast(DestOBJ, RKVBase.RKVResultArea)
-                            Dim BaseObjPoly As Teigha.DatabaseServices.Polyline = DirectCast(DestOBJ, RKVBase.RKVResultArea).getRkvPoly(trAct, OpenMode.ForRead)
+                            Dim BaseObjPoly As Teigha.DatabaseServices.Polyline = BaseIDArea.getRkvPoly(trAct, OpenMode.ForRead)
 
                             Try
 
@@ -2014,7 +2014,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                 If OBJ.pIsFromXRef Then
                                     TrAct2 = RKVConfigDb.GetXrefConnection(OBJ.XRefDwgName, OBJ.XRefHandle).TrAct
                                 End If
-                                Dim Poly As Teigha.DatabaseServices.Polyline = DirectCast(OBJ, RKVBase.RKVResultArea).getRkvPoly(TrAct2, OpenMode.ForRead)
+                                Dim Poly As Teigha.DatabaseServices.Polyline = AreaItem.getRkvPoly(TrAct2, OpenMode.ForRead)
 
                                 Try
                                     If Not Poly Is Nothing Then
@@ -2148,7 +2148,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                             If OBJ.IDisOK AndAlso OBJ.GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
                                 Dim AreaItem As RKVBase.RKVResultArea = OBJ
 
-                                Dim Poly As Teigha.DatabaseServices.Polyline = DirectCast(OBJ, RKVBase.RKVResultArea).getRkvPoly(trAct, OpenMode.ForRead)
+                                Dim Poly As Teigha.DatabaseServices.Polyline = AreaItem.getRkvPoly(trAct, OpenMode.ForRead)
                                 Try
                                     If Not Poly Is Nothing Then
                                         For Each att As BlockAndAttItem In attColl
@@ -2259,7 +2259,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                             If OBJ.IDisOK AndAlso OBJ.GetType.Equals(GetType(RKVBase.RKVResultArea)) Then
                                 Dim AreaItem As RKVBase.RKVResultArea = OBJ
 
-                                Dim Poly As Teigha.DatabaseServices.Polyline = DirectCast(OBJ, RKVBase.RKVResultArea).getRkvPoly(trAct, OpenMode.ForRead)
+                                Dim Poly As Teigha.DatabaseServices.Polyline = AreaItem.getRkvPoly(trAct, OpenMode.ForRead)
                                 Try
                                     If Not Poly Is Nothing Then
                                         For Each att As BlockAndAttItem In attColl
@@ -2280,7 +2280,7 @@ where IFLOT_TPLNR like '" & SqlText(merkmal) & " " & SqlText(Right("00000" & ZuR
                                                         ' Opened for write even when the block sits on a
                                                         ' locked layer.
                                                         Dim BlockRefDest As Teigha.DatabaseServices.BlockReference = trAct.GetObject(att.blkID, OpenMode.ForWrite, False, True)
-                                                        TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(trAct:=trAct, att:=BlockRefDest.AttributeCollection, aTag:=RaumID, aValue:=DirectCast(attBase, DBText).TextString)
+                                                        TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(trAct:=trAct, att:=BlockRefDest.AttributeCollection, aTag:=RaumID, aValue:=attBase.TextString)
                                                         att.pIsOverridden = True
                                                         count = count + 1
                                                     End If
