@@ -72,12 +72,17 @@ Public Class Bench
     ''' returns what was written to the command line.
     ''' </summary>
     Public Function Run(Optional input As String = "") As String
+        Return OnConsole(input, Sub() RKVAddFunc.StartAddFunc(1, Settings))
+    End Function
+
+    ''' <summary>Runs action with the given lines as command-line answers; returns what was written to the command line.</summary>
+    Public Shared Function OnConsole(input As String, action As Action) As String
         Dim out As New StringWriter
         Dim oldOut = Console.Out, oldIn = Console.In
         Console.SetOut(out)
         Console.SetIn(New StringReader(input))
         Try
-            RKVAddFunc.StartAddFunc(1, Settings)
+            action()
         Finally
             Console.SetOut(oldOut)
             Console.SetIn(oldIn)

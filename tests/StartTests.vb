@@ -1,17 +1,7 @@
 ''' <summary>StartAddFunc through the start command, with the plug-in's settings.</summary>
 Public Class StartTests
     Private Shared Function RunCommand(answer As String) As String
-        Dim out As New StringWriter
-        Dim oldOut = Console.Out, oldIn = Console.In
-        Console.SetOut(out)
-        Console.SetIn(New StringReader(answer))
-        Try
-            Call New TORTERIO.RKVCommands().RKVAddFunc()
-        Finally
-            Console.SetOut(oldOut)
-            Console.SetIn(oldIn)
-        End Try
-        Return out.ToString
+        Return Bench.OnConsole(answer, Sub() Call New TORTERIO.RKVCommands().RKVAddFunc())
     End Function
 
     <Fact>
